@@ -79,6 +79,7 @@ Public Module CANDef
     '	if PDUF => 240		PDUS= group extension to PDU-2 format									'
     'Shifted 8 to the right to removed Priority part of message							'
     '--------------------------------------------------------------------------------------'
+    <System.Runtime.CompilerServices.Extension>
     Public Function GetPGN(ByRef lMsg As LongCANMsg) As Integer
         'If the PDU format is less than 240, then PDF-1
         If ((lMsg.m_dwID >> 8) And &HFFFF) < &HF000 Then
@@ -106,6 +107,7 @@ Public Module CANDef
         Return ((lMsg.m_dwID >> 8) And &H3FF00)
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function GetSourceAddress(ByRef lMsg As LongCANMsg) As Byte
         ' The source address is the low byte of the ID in both PDU formats.
         Return (lMsg.m_dwID And &HFF)
@@ -117,6 +119,7 @@ Public Module CANDef
     '	if PDUF < 240 then PDU 1 format can exist												'
     '	if PDUF >= 240 then PDU 2 format can exists 												'
     '--------------------------------------------------------------------------------------'
+    <System.Runtime.CompilerServices.Extension>
     Public Function GetDestAddress(ByRef lMsg As LongCANMsg) As Byte
         'A PDU 2 format message has no destination address, so it is sent to the global address
         If (lMsg.m_dwID And &HF00000) = &HF00000 Then
@@ -161,6 +164,7 @@ Public Module CANDef
     'This function loads the pgn field within a message.
     ' note: if the pgn < f000 then leave the pdu2 format
     ' else jues use the six bytes from the pgn and keep truncated to pdu2 format.
+    <System.Runtime.CompilerServices.Extension>
     Public Sub SetPGN(ByRef lMsg As LongCANMsg, ByVal pgn As Integer)
         If (GetPGN(lMsg) And &HF000) = &HF000 Then
             ' The branch follows the format already in lMsg, not the format of the new pgn. For
@@ -175,6 +179,7 @@ Public Module CANDef
     End Sub
     '/////////////////////////////////////////////////////////////////////////////////////
     'This function loads the Source address field within a message.
+    <System.Runtime.CompilerServices.Extension>
     Public Sub SetSourceAddress(ByRef lMsg As LongCANMsg, ByVal sourceAddr As Byte)
         lMsg.m_dwID = (lMsg.m_dwID And &HFFFFFF00) Or sourceAddr
     End Sub

@@ -145,14 +145,14 @@ Public Class FastPacketProtocol
                 s = "r "
             End If
 
-            If lMsg.m_idType = LongCANMsg.IDTypeEnum.XTD Then
+            If lMsg.m_idType = LongCANMsg.IDTypeEnum.Extended Then
                 s &= "xtd "
             Else
                 s &= "std "
             End If
             s &= lMsg.m_Network.ToString & " "
 
-            If lMsg.m_idType = LongCANMsg.IDTypeEnum.XTD Then
+            If lMsg.m_idType = LongCANMsg.IDTypeEnum.Extended Then
                 s &= lMsg.m_dwID.ToString("X8")
             Else
                 s &= lMsg.m_dwID.ToString("X3")

@@ -131,14 +131,14 @@ Public Class Nmea2000Class
                 line = "r "
             End If
 
-            If lMsg.m_idType = LongCanMsgLib.LongCANMsg.IDTypeEnum.EXT Then
+            If lMsg.m_idType = LongCanMsgLib.LongCANMsg.IDTypeEnum.Extended Then
                 line = line & "xtd "
             Else
                 line = line & "std "
             End If
 
             line = line & (lMsg.m_Network + 1).ToString & " "
-            If lMsg.m_idType = LongCanMsgLib.LongCANMsg.IDTypeEnum.EXT Then
+            If lMsg.m_idType = LongCanMsgLib.LongCANMsg.IDTypeEnum.Extended Then
                 line = line & lMsg.m_dwID.ToString("X8")
             Else
                 line = line & lMsg.m_dwID.ToString("X3")
