@@ -28,4 +28,111 @@ Public Class NetworkTests
             Assert.Equal(CByte(&H80), bus.Net.MyAddress)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PartnerIDs_RequestedByStack_AnsweredByBAMAndRTSCTS_EndUpInPartner()
+        NetworkMgt.SendECUInfoRequests = True
+        Try
+            Using bus As New J1939TestBus("ID")
+                bus.ClaimOwnAddress()
+                bus.Claim(&H30, &H12345UL)
+                ' Once the partner's claim has settled, the stack asks it for both IDs.
+                Assert.NotNull(bus.WaitFor(Function(m) m.m_dwID = &H18EA30F9 AndAlso m.m_bData(0) = &HC5 AndAlso m.m_bData(1) = &HFD, 10000))
+                SendBAM(bus, &H30, &HFDC5, Text.Encoding.ASCII.GetBytes("P1234,A*5678,B*"))
+                Assert.NotNull(bus.WaitFor(Function(m) m.m_dwID = &H18EA30F9 AndAlso m.m_bData(0) = &HDA AndAlso m.m_bData(1) = &HFE))
+                ' Byte 0 of a software ID is its field count.
+                SendRTSCTS(bus, &H30, &HFEDA, {CByte(2)}.Concat(Text.Encoding.ASCII.GetBytes("APP,X,1.2*BLD,X,1.0*")).ToArray())
+
+                Dim partner As ECUPartner = bus.Net.MyAddressToECUPartnerTable.Item(CByte(&H30))
+                Assert.True(J1939TestBus.WaitUntil(Function() partner.SoftwareID IsNot Nothing AndAlso partner.ECUID IsNot Nothing))
+                Assert.Equal("APP,X,1.2*BLD,X,1.0*", partner.SoftwareID)
+                Assert.Equal("P1234,A*5678,B*", partner.ECUID)
+                Assert.Equal("1234", partner.GetECUPN())
+                Assert.Equal("5678", partner.GetECUSN())
+            End Using
+        Finally
+            NetworkMgt.SendECUInfoRequests = False
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TransportProtocol_LongMessageGoesOutAsBAMToGlobal_AndRTSCTSToOneAddress()
+        NetworkMgt.SendECUInfoRequests = False
+        Dim payload = Enumerable.Range(1, 20).Select(Function(i) CByte(i)).ToArray()
+        Using bus As New J1939TestBus("TP")
+            bus.ClaimOwnAddress()
+            bus.Claim(&H30, &H12345UL)
+
+            ' PGN FFAF is PDU2, so the message goes to global by BAM.
+            Dim bam As New LongCANMsg(payload.Length) With {.m_dwID = &H18FFAF00}
+            payload.CopyTo(bam.m_bData, 0)
+            Assert.True(NetworkMgt.TxMsgHandler(bam, Nothing, bus.Net))
+            Dim announce = bus.WaitForID(&H18ECFFF9)
+            Assert.Equal(New Byte() {&H20, 20, 0, 3, &HFF, &HAF, &HFF, 0}, announce.m_bData.Take(8).ToArray())
+            Assert.Equal(payload, ReadDataPackets(bus, &H18EBFFF9, 3, payload.Length))
+
+            ' PGN EF00 to address 30 goes by RTS/CTS; this test answers as the receiver.
+            Dim cmdt As New LongCANMsg(payload.Length) With {.m_dwID = &H18EF3000}
+            payload.CopyTo(cmdt.m_bData, 0)
+            Assert.True(NetworkMgt.TxMsgHandler(cmdt, Nothing, bus.Net))
+            Dim rts = bus.WaitForID(&H18EC30F9)
+            Assert.Equal(New Byte() {&H10, 20, 0, 3, 3, 0, &HEF, 0}, rts.m_bData.Take(8).ToArray())
+            bus.Receive(&H18ECF930, &H11, 3, 1, &HFF, &HFF, 0, &HEF, 0)
+            Assert.Equal(payload, ReadDataPackets(bus, &H18EB30F9, 3, payload.Length))
+            bus.Receive(&H18ECF930, &H13, 20, 0, 3, &HFF, 0, &HEF, 0)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BusLoad_IsTheShareOfTheWindowThatFramesOccupy()
+        NetworkMgt.SendECUInfoRequests = False
+        Using bus As New J1939TestBus("BL")
+            ' 100 extended 8-byte frames (131 bits each) in 0.5 s at 250 kbit/s: 13100 / 125000.
+            For i = 0 To 99
+                NetworkMgt.AddReceiveMessage(New LongCANMsg(8) With {.m_dwID = &H18FEF140, .m_Network = bus.Key, .m_dblTime = i * 0.005})
+            Next
+            Assert.True(J1939TestBus.WaitUntil(Function() bus.Net.MyMsgCount = 100UL))
+            Assert.Equal(10.48, bus.Net.InstantaneousBusLoad, 6)
+            ' A frame a second later leaves the earlier ones outside the window.
+            NetworkMgt.AddReceiveMessage(New LongCANMsg(8) With {.m_dwID = &H18FEF140, .m_Network = bus.Key, .m_dblTime = 1.5})
+            Assert.True(J1939TestBus.WaitUntil(Function() bus.Net.MyMsgCount = 101UL))
+            Assert.Equal(0.1048, bus.Net.InstantaneousBusLoad, 6)
+        End Using
+    End Sub
+
+    Private Shared Sub SendBAM(bus As J1939TestBus, source As Byte, pgn As Integer, data As Byte())
+        Dim packets = CByte((data.Length + 6) \ 7)
+        bus.Receive(&H18ECFF00 Or source, &H20, CByte(data.Length And &HFF), CByte(data.Length >> 8), packets, &HFF, CByte(pgn And &HFF), CByte(pgn >> 8), 0)
+        SendDataPackets(bus, &H18EBFF00 Or source, data)
+    End Sub
+
+    Private Shared Sub SendRTSCTS(bus As J1939TestBus, source As Byte, pgn As Integer, data As Byte())
+        Dim packets = CByte((data.Length + 6) \ 7)
+        bus.Receive(&H18ECF900 Or source, &H10, CByte(data.Length And &HFF), CByte(data.Length >> 8), packets, &HFF, CByte(pgn And &HFF), CByte(pgn >> 8), 0)
+        Dim cts = bus.WaitForID(&H18EC00F9 Or (CInt(source) << 8))
+        Assert.Equal(&H11, cts.m_bData(0))
+        SendDataPackets(bus, &H18EBF900 Or source, data)
+        Assert.Equal(&H13, bus.WaitForID(&H18EC00F9 Or (CInt(source) << 8)).m_bData(0))
+    End Sub
+
+    Private Shared Sub SendDataPackets(bus As J1939TestBus, id As Integer, data As Byte())
+        For seq = 1 To (data.Length + 6) \ 7
+            Dim frame = Enumerable.Repeat(CByte(&HFF), 8).ToArray()
+            frame(0) = CByte(seq)
+            For i = 0 To 6
+                If (seq - 1) * 7 + i < data.Length Then frame(1 + i) = data((seq - 1) * 7 + i)
+            Next
+            bus.Receive(id, frame)
+        Next
+    End Sub
+
+    Private Shared Function ReadDataPackets(bus As J1939TestBus, id As Integer, count As Integer, length As Integer) As Byte()
+        Dim data As New List(Of Byte)
+        For seq = 1 To count
+            Dim dt = bus.WaitForID(id)
+            Assert.Equal(CByte(seq), dt.m_bData(0))
+            data.AddRange(dt.m_bData.Skip(1).Take(7))
+        Next
+        Return data.Take(length).ToArray()
+    End Function
 End Class
