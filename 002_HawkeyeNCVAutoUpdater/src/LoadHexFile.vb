@@ -1,0 +1,117 @@
+Imports System.IO
+''' <summary>
+''' Reads an Intel HEX file (record types 00-05) into a HexFileInfoClass, and writes memory
+''' blocks back out as Intel HEX. 002 and 003 both compile this one file against their own
+''' FlashDef. Lines before the first record are the file's header, one key=value a line: every
+''' pair goes into configStringToDataTable (ECU P/N, MN, FC, ...), "Software Version" also sets
+''' softwareVersion and "Boot Load" = 1 asks for the boot-load command.
+''' </summary>
+Public Module LoadHexFile
+    Public Const SOFTWARE_VERSION_KEY As String = "Software Version"
+    Public Const BOOT_LOAD_KEY As String = "Boot Load"
+
+    Public Sub ReadFileIntoList(ByVal path As String, ByVal lines As List(Of String))
+        If File.Exists(path) Then lines.AddRange(File.ReadAllLines(path).Where(Function(l) l.Trim() <> ""))
+    End Sub
+
+    ''' <summary>Parses the lines of a file; Nothing when a record is malformed or fails its checksum.</summary>
+    Public Function LoadIntelHexFileToServiceToolMemory(ByVal lines As List(Of String), ByVal path As String) As HexFileInfoClass
+        Dim info As New HexFileInfoClass
+        info.configStringToDataTable = New Hashtable
+        Dim baseAddress As UInteger = 0
+        Dim regions As Array = FlashDef.GetFlashRegions
+        Dim flash As HexFileInfoClass.FlashMemoryInfo = info.Flash
+        flash.numOfRegions = regions.GetLength(0)
+        ReDim flash.banksToErase(flash.numOfRegions - 1)
+        For i As Integer = 0 To flash.numOfRegions - 1
+            flash.regions(i, 0) = CInt(regions(i, 0))
+            flash.regions(i, 1) = CInt(regions(i, 1))
+        Next
+        info.Flash = flash
+
+        For Each rawLine As String In lines
+            Dim line As String = rawLine.Trim()
+            If Not line.StartsWith(":") Then
+                ' Header lines count only before the first record.
+                Dim pair As String() = line.Split(New Char() {"="c}, 2)
+                If info.ProgrammingData.Count > 0 OrElse pair.Length <> 2 Then Return Nothing
+                info.configStringToDataTable(pair(0).Trim()) = pair(1).Trim()
+                Continue For
+            End If
+            Dim record As Byte()
+            Try
+                record = Enumerable.Range(0, (line.Length - 1) \ 2).Select(Function(i) Convert.ToByte(line.Substring(1 + 2 * i, 2), 16)).ToArray()
+            Catch ex As FormatException
+                Return Nothing
+            End Try
+            If record.Length < 5 OrElse record.Length <> record(0) + 5 OrElse (record.Sum(Function(b) CInt(b)) And &HFF) <> 0 Then Return Nothing
+            Dim data As Byte() = record.Skip(4).Take(record(0)).ToArray()
+            Select Case record(3)
+                Case 0
+                    Dim lineData As New HexFileInfoClass.ProgramLineData
+                    lineData.address = baseAddress + ((CUInt(record(1)) << 8) Or record(2))
+                    lineData.length = CUInt(data.Length)
+                    lineData.data = data
+                    info.ProgrammingData.Add(lineData)
+                    info.totalByteCount += data.Length
+                    info.dataChecksum = (info.dataChecksum + CULng(data.Sum(Function(b) CLng(b)))) And &HFFFFFFFFUL
+                    For i As Integer = 0 To flash.numOfRegions - 1
+                        If lineData.address <= CUInt(regions(i, 1)) AndAlso lineData.address + lineData.length - 1 >= CUInt(regions(i, 0)) Then flash.banksToErase(i) = 1
+                    Next
+                Case 1
+                    Exit For
+                Case 2
+                    baseAddress = ((CUInt(data(0)) << 8) Or data(1)) << 4
+                Case 4
+                    baseAddress = ((CUInt(data(0)) << 8) Or data(1)) << 16
+                Case 3, 5
+                    ' Start addresses are not programmed.
+                Case Else
+                    Return Nothing
+            End Select
+        Next
+
+        If info.configStringToDataTable.ContainsKey(SOFTWARE_VERSION_KEY) Then info.softwareVersion = CStr(info.configStringToDataTable(SOFTWARE_VERSION_KEY))
+        info.SendBLCommand = CStr(info.configStringToDataTable(BOOT_LOAD_KEY)) = "1"
+        Return info
+    End Function
+
+    ''' <summary>Splits each block into records of at most recordSize bytes.</summary>
+    Public Function Reformat_Record_Data(ByVal blocks As List(Of HexFileInfoClass.ProgramLineData), ByVal recordSize As Integer) As List(Of HexFileInfoClass.ProgramLineData)
+        Dim records As New List(Of HexFileInfoClass.ProgramLineData)
+        For Each block In blocks
+            For offset As Integer = 0 To CInt(block.length) - 1 Step recordSize
+                Dim record As New HexFileInfoClass.ProgramLineData
+                record.address = block.address + CUInt(offset)
+                record.data = block.data.Skip(offset).Take(Math.Min(recordSize, CInt(block.length) - offset)).ToArray()
+                record.length = CUInt(record.data.Length)
+                records.Add(record)
+            Next
+        Next
+        Return records
+    End Function
+
+    ''' <summary>
+    ''' Writes the records as Intel HEX data records, each upper address half announced by an
+    ''' extended linear address record, and the end-of-file record when writeEof is set.
+    ''' </summary>
+    Public Sub Make_IntelRecord_File(ByVal fileName As String, ByVal records As List(Of HexFileInfoClass.ProgramLineData), ByVal append As Boolean, ByVal writeEof As Boolean)
+        Using writer As New StreamWriter(fileName, append)
+            Dim upper As Long = -1
+            For Each record In records
+                If (record.address >> 16) <> upper Then
+                    upper = record.address >> 16
+                    writer.WriteLine(FormatRecord(0, 4, {CByte(upper >> 8), CByte(upper And &HFF)}))
+                End If
+                writer.WriteLine(FormatRecord(CInt(record.address And &HFFFF), 0, record.data))
+            Next
+            If writeEof Then writer.WriteLine(FormatRecord(0, 1, {}))
+        End Using
+    End Sub
+
+    Private Function FormatRecord(ByVal address As Integer, ByVal recordType As Byte, ByVal data As Byte()) As String
+        Dim bytes As Byte() = {CByte(data.Length), CByte(address >> 8), CByte(address And &HFF), recordType}.Concat(data).ToArray()
+        Dim checksum As Byte = CByte((256 - (bytes.Sum(Function(b) CInt(b)) And &HFF)) And &HFF)
+        Return ":" & String.Concat(bytes.Concat({checksum}).Select(Function(b) b.ToString("X2")))
+    End Function
+End Module
