@@ -100,4 +100,11 @@ Module FlashDef
                 {&H68F90100UI, &H68FD00FFUI},
                 {&H68FD0100UI, &H690100FFUI}
                 }
+
+    ''' <summary>The flash map LoadHexFile flags regions in: this program's STM32F42x sectors.</summary>
+    Public ReadOnly Property GetFlashRegions() As Array
+        Get
+            Return STM32F42xFMR
+        End Get
+    End Property
 End Module
