@@ -338,8 +338,7 @@ Public Class SimulatedECU
             Objects(writeAddress) = data
             Log("object " & writeAddress.ToString("X8") & " written, " & data.Length & " bytes")
         Else
-            WriteMemory(writeAddress, data)
-            Log("wrote " & data.Length & " bytes at " & writeAddress.ToString("X"))
+            WriteMemory(writeAddress, data, "")
         End If
         DM15(sa, 4, data.Length)
     End Sub
@@ -358,10 +357,11 @@ Public Class SimulatedECU
         Return data
     End Function
 
-    Private Sub WriteMemory(start As UInteger, data() As Byte)
+    Private Sub WriteMemory(start As UInteger, data() As Byte, logPrefix As String)
         For i As Integer = 0 To data.Length - 1
             Memory(start + CUInt(i)) = data(i)
         Next
+        Log(logPrefix & "wrote " & data.Length & " bytes at " & start.ToString("X"))
         CheckVersion()
     End Sub
 
@@ -410,8 +410,7 @@ Public Class SimulatedECU
                 segmentAddress = BitConverter.ToUInt32(d, 4)
             Case 5
                 If Not globalSelected Then Return
-                WriteMemory(segmentAddress, d.Skip(1).Take(segmentLength).ToArray)
-                Log("global: wrote " & Math.Min(segmentLength, d.Length - 1) & " bytes at " & segmentAddress.ToString("X"))
+                WriteMemory(segmentAddress, d.Skip(1).Take(segmentLength).ToArray, "global: ")
             Case 6
                 If Not globalSelected Then Return
                 Dim sent As UInteger = BitConverter.ToUInt32(d, 1)
