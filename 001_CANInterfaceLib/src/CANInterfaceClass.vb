@@ -205,6 +205,18 @@ Public Class CANInterfaceClass
             Console.WriteLine("No STLINK VSET BRIDGE USB DLL Exists, STLinkUSBDriver.dll")
             WriteLineToDebugFile("STLinkUSBDriver.dll could not be loaded due to execption: " & ex.Message)
         End Try
+        Try
+            canProbe.Add(New IXXATCanProbeHWInterface(rxMsgCollection, Me, statusCollection))
+        Catch ex As Exception
+            Console.WriteLine("No IXXAT USB DLL Exists, Ixxat.Vci3")
+            WriteLineToDebugFile("Ixxat.Vci3 could not be loaded due to exception: " & ex.Message)
+        End Try
+        Try
+            canProbe.Add(New VectorXLModuleClass(rxMsgCollection, Me, statusCollection))
+        Catch ex As Exception
+            Console.WriteLine("No Vector XL DLL Exists, vxlapi_NET")
+            WriteLineToDebugFile("vxlapi_NET could not be loaded due to exception: " & ex.Message)
+        End Try
         canProbe.Add(New UDPClientCANClass(rxMsgCollection, Me))
         canProbe.Add(New TCPClientCANClass(rxMsgCollection, Me))
     End Sub

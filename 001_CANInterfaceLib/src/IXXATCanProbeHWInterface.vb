@@ -38,6 +38,7 @@ Public Class IXXATCanProbeHWInterface
 
     Dim msgRxCollection As BlockingCollection(Of LongCANMsg)
     Dim msgStatusCollection As BlockingCollection(Of CANInterfaceClass.StatusClass)
+    Dim mCanIntObj As CANInterfaceClass
 
     'Events to indicate CAN messages were received and probes were found
     Public Shared Event ReceiveCANMsgs(ByRef canMsg As LongCANMsg, ByVal probeKey As Object)
@@ -48,6 +49,7 @@ Public Class IXXATCanProbeHWInterface
         ' The event is Shared, so every manager added here receives probes found by every
         ' instance.
         AddHandler RegisterCANProbes, AddressOf canIntClass.RegisterCANProbes
+        mCanIntObj = canIntClass
 
         probeTable = New Hashtable
 
@@ -491,6 +493,7 @@ Public Class IXXATCanProbeHWInterface
 
     Public Overrides Function _disconnectProbe() As Boolean
 
+        RemoveHandler RegisterCANProbes, AddressOf mCanIntObj.RegisterCANProbes
         CloseAll()
 
         Return True

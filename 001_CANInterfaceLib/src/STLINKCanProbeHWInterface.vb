@@ -1789,7 +1789,7 @@ Public Class STLINKCanProbeHWInterface
                                 Dim sLen As Byte = canRxMsg(msgIdx).DLC
                                 ' Every received frame is created as EXTENDED_CAN_ID, whatever its
                                 ' IDE bit.
-                                lMsg = New LongCanMsg(sLen, Nothing, LongCanMsg.IDTypeEnum.EXTENDED_CAN_ID)
+                                lMsg = New LongCanMsg(sLen, Nothing, LongCanMsg.IDTypeEnum.Extended)
                                 ConvertToLongCanMsg(lMsg, canRxMsg(msgIdx), indx, ucTxRxMessage)
                                 ' Data for successive frames is packed back to back in
                                 ' ucTxRxMessage, so the offset advances by each frame's DLC.
@@ -2070,9 +2070,9 @@ Public Class STLINKCanProbeHWInterface
         Next
 
 
-        If lMsg.m_idType = LongCanMsg.IDTypeEnum.STANDARD_CAN_ID Then
+        If lMsg.m_idType = LongCanMsg.IDTypeEnum.Standard Then
             txMsg.IDE = Brg_CanMsgIdT.CAN_ID_STANDARD
-        ElseIf lMsg.m_idType = LongCanMsg.IDTypeEnum.EXTENDED_CAN_ID Then
+        ElseIf lMsg.m_idType = LongCanMsg.IDTypeEnum.Extended Then
             txMsg.IDE = Brg_CanMsgIdT.CAN_ID_EXTENDED
         End If
 

@@ -359,7 +359,7 @@ Public Class SysWORXXModuleClass
 
             msgLen = usbCanMsg(iCount).m_bDLC
 
-            canLongMsg = New LongCanMsgLib.LongCANMsg(CInt(msgLen), nullByte, IDTypeEnum.Ext_29bit)
+            canLongMsg = New LongCanMsgLib.LongCANMsg(CInt(msgLen), nullByte, IDTypeEnum.Extended)
 
             'create long can message
             ConvertToLongCanMsg(canLongMsg, usbCanMsg(iCount))
@@ -513,7 +513,7 @@ Public Class SysWORXXModuleClass
     Next
 
     CANMsg(0).m_bDLC = CType(lMsg.m_bDLC, Byte)
-    If lMsg.m_idType = IDTypeEnum.Ext_29bit Then
+    If lMsg.m_idType = IDTypeEnum.Extended Then
       CANMsg(0).m_bFF = &H80
     Else
       CANMsg(0).m_bFF = 0
@@ -595,7 +595,7 @@ Public Class SysWORXXModuleClass
     ' Bit &H80 of m_bFF is the extended ID flag, the same bit TransmitMsg sets. Messages start
     ' as Ext_29bit and drop to Std_11bit only when this bit is clear.
     If (CANMsg.m_bFF And &H80) = 0 Then
-      lMsg.m_idType = IDTypeEnum.Std_11bit
+      lMsg.m_idType = IDTypeEnum.Standard
     End If
 
     For i = 0 To CANMsg.m_bDLC - 1

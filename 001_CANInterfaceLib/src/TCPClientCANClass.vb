@@ -82,7 +82,7 @@ Public Class TCPClientCANClass
     ''' Interactive overload. A bad address still goes on to the port prompt, and only then returns
     ''' CH_NOT_CONNECTED.
     ''' </summary>
-    Private Function CreateIPConnection(ByRef myHandle As Object, _
+    Private Overloads Function CreateIPConnection(ByRef myHandle As Object, _
                                         ByVal lAppHandle As Object) _
                                                As CANInterfaceClass.ChannelConnectionStatusEnum
 
@@ -123,7 +123,7 @@ Public Class TCPClientCANClass
     End Function
 
 
-    Friend Overrides Function CreateIPConnection(ByRef myHandle As Object, _
+    Friend Overloads Overrides Function CreateIPConnection(ByRef myHandle As Object, _
                                                  ByVal lAppHandle As Object, _
                                                  ByVal ipAddress As IPAddress, _
                                                  ByVal port As Integer) _

@@ -60,6 +60,10 @@ Public Class UDPClientCANClass
         RaiseEvent RegisterCANProbes(lInfo)
     End Sub
 
+    Public Overrides Function _connectToCANprobe(ByVal myHandle As Object, Optional ByVal lAppHandle As Object = Nothing, Optional ByVal baud As CANInterfaceClass.BaudRateEnum = CANInterfaceClass.BaudRateEnum._250kbps) As CANInterfaceClass.ChannelConnectionStatusEnum
+        Return CreateUDPConnection(myHandle, lAppHandle)
+    End Function
+
     Friend Function CreateUDPConnection(ByRef myHandle As Object, ByVal lAppHandle As Object) As CANInterfaceClass.ChannelConnectionStatusEnum
         Dim errorDetected As Boolean = False
         Dim lIPAddress As IPAddress = IPAddress.Loopback
@@ -182,7 +186,7 @@ Public Class UDPClientCANClass
                 If bytesReceived.Length < 10 + CInt(rxDLC) Then
                     Continue Do
                 End If
-                rxMsg = New LongCANMsg(rxDLC, Nothing, LongCANMsg.IDTypeEnum.CAN_ID_EXTENDED)
+                rxMsg = New LongCANMsg(rxDLC, Nothing, LongCANMsg.IDTypeEnum.Extended)
                 If IsNothing(rxMsg.m_bData) OrElse rxMsg.m_bData.Length < CInt(rxDLC) Then
                     Continue Do
                 End If

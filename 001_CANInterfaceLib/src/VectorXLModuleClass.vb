@@ -41,6 +41,7 @@ Public Class VectorXLModuleClass
     Public Shared Event RegisterCANProbes(ByVal newProbe As InterfaceInfoStruct)
     Private msgRxCollection As BlockingCollection(Of LongCANMsg)
     Private msgStatusCollection As BlockingCollection(Of CANInterfaceClass.StatusClass)
+    Private mCanIntObj As CANInterfaceClass
 
 
     Public Sub New(ByRef msgRxColl As BlockingCollection(Of LongCANMsg), ByRef canIntClass As CANInterfaceClass, Optional ByRef stColl As BlockingCollection(Of StatusClass) = Nothing)
@@ -48,6 +49,7 @@ Public Class VectorXLModuleClass
         ' The event is Shared, so each construction adds one more handler, and every handler
         ' receives every registration.
         AddHandler RegisterCANProbes, AddressOf canIntClass.RegisterCANProbes
+        mCanIntObj = canIntClass
         m_USBCan = New XLDriver
         probeTable = New Hashtable
         If Not IsNothing(msgRxColl) Then msgRxCollection = msgRxColl
@@ -110,6 +112,7 @@ Public Class VectorXLModuleClass
 
                 'Increase amount of available physical hardware
                 appChannel += 1
+                availablePort1 = True
             Next
         Else
             'This application is already defined in hwconfig
@@ -268,7 +271,7 @@ Loop1:
                         If canMsg.tag = XLDefine.XL_EventTags.XL_RECEIVE_MSG Then
 
                             Dim dlc As Short = canMsg.tagData.can_Msg.dlc
-                            lMsg = New LongCANMsg(dlc, Nothing, LongCANMsg.IDTypeEnum.PROBE_11BIT)
+                            lMsg = New LongCANMsg(dlc, Nothing, LongCANMsg.IDTypeEnum.Extended)
                             ConvertToLongCanMsg(lMsg, canMsg)
                             lMsg.m_Network = key
                             lMsg.m_TxMsg = False
@@ -300,7 +303,7 @@ Loop1:
         Next
         canMsg.tagData.can_Msg.dlc = lMsg.m_bDLC
         canMsg.tagData.can_Msg.id = lMsg.m_dwID
-        If lMsg.m_idType = LongCANMsg.IDTypeEnum.PROBE_11BIT Then
+        If lMsg.m_idType = LongCANMsg.IDTypeEnum.Extended Then
             canMsg.tagData.can_Msg.id = canMsg.tagData.can_Msg.id Or &H80000000UI
         End If
         ' m_dblTime is in units 1000 times larger than timeStamp, so 1.5 becomes 1500. CInt
@@ -340,6 +343,7 @@ Loop1:
     End Function
 
     Public Overrides Function _disconnectProbe() As Boolean
+        RemoveHandler RegisterCANProbes, AddressOf mCanIntObj.RegisterCANProbes
         'Handle kills
         If Not rxThread Is Nothing Then
             CloseUSBInstance()

@@ -1,0 +1,17 @@
+Imports System.Configuration
+
+''' <summary>Starts the simulated bus with the ports of App.config and prints every frame on it.</summary>
+Module Program
+    Sub Main()
+        Dim settings = ConfigurationManager.AppSettings
+        Dim bus As New Bus(CInt(settings("UdpListenPort")), CInt(settings("UdpSendPort")), CInt(settings("TcpPort")), CInt(settings("ProbePort")))
+        AddHandler bus.FrameOnBus, Sub(frame As LongCANMsg, origin As Object)
+                                       Console.WriteLine("{0,10:F3} {1:X8} [{2}] {3}  from {4}", frame.m_dblTime, frame.m_dwID, frame.m_bDLC,
+                                                         BitConverter.ToString(frame.m_bData, 0, frame.m_bDLC), origin)
+                                   End Sub
+        bus.Start()
+        Console.WriteLine("SimBus: UDP in {0}, out {1}; TCP 127.0.0.1:{2}; probes UDP {3}. Ctrl+C stops.",
+                          settings("UdpListenPort"), settings("UdpSendPort"), settings("TcpPort"), settings("ProbePort"))
+        Thread.Sleep(Timeout.Infinite)
+    End Sub
+End Module
