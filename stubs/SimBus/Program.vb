@@ -7,7 +7,9 @@ Module Program
         Dim bus As New Bus(CInt(settings("UdpListenPort")), CInt(settings("UdpSendPort")), CInt(settings("TcpPort")), CInt(settings("ProbePort")))
         AddHandler bus.FrameOnBus, Sub(frame As LongCANMsg, origin As Object)
                                        Console.WriteLine("{0,10:F3} {1:X8} [{2}] {3}  from {4}", frame.m_dblTime, frame.m_dwID, frame.m_bDLC,
-                                                         BitConverter.ToString(frame.m_bData, 0, frame.m_bDLC), origin)
+                                                         BitConverter.ToString(frame.m_bData, 0, frame.m_bDLC),
+                                                         If(TypeOf origin Is TcpClient, "TCP " & CType(origin, TcpClient).Client.RemoteEndPoint.ToString(),
+                                                            If(TypeOf origin Is UdpClient, "UDP interface", "probe " & origin.ToString())))
                                    End Sub
         bus.Start()
         Console.WriteLine("SimBus: UDP in {0}, out {1}; TCP 127.0.0.1:{2}; probes UDP {3}. Ctrl+C stops.",
