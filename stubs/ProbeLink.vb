@@ -3,9 +3,6 @@
 ' stand-in project compiles this file in; SimBus uses its frame layout too. A channel sends UDP
 ' datagrams to the bus's probe port on loopback (environment variable SIMBUS_PROBE_PORT, default
 ' 34202); any datagram attaches it, a one-byte datagram detaches it.
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading
 
 ''' <summary>A CAN frame as the stand-ins carry it. Data holds exactly DLC bytes.</summary>
 Friend Class BusFrame

@@ -1,8 +1,3 @@
-Imports System.Collections.Concurrent
-Imports System.Net
-Imports System.Reflection
-Imports System.Threading
-Imports System.Windows.Forms
 Imports InterfaceType = CANInterfaceLib.CANInterfaceClass.InterfaceTypeEnum
 Imports Status = CANInterfaceLib.CANInterfaceClass.ChannelConnectionStatusEnum
 

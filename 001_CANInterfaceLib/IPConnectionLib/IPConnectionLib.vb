@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading
 
 ''' <summary>
 ''' Opens the IP client connections a program uses and closes every one of them on Dispose.

@@ -1,7 +1,3 @@
-Imports System.Collections.Concurrent
-Imports System.Reflection
-Imports System.Runtime.InteropServices
-Imports LongCanMsgLib
 
 ''' <summary>
 ''' The DPA5 adapter through its RP1210 driver DGDPA5MA.dll. Only the driver check is here yet:
@@ -16,7 +12,7 @@ Public Class DPA5CanProbeHWInterface
     Public Overrides Property InterfaceType As InterfaceTypeEnum = InterfaceTypeEnum.DPA5_RP1210_CAN_INTERFACE
 
     Public Sub New(ByRef msgRxColl As BlockingCollection(Of LongCANMsg), ByRef canIntClass As CANInterfaceClass, Optional ByRef stColl As BlockingCollection(Of StatusClass) = Nothing)
-        Marshal.Prelink(GetType(DPA5CanProbeHWInterface).GetMethod("RP1210_ClientConnect", BindingFlags.NonPublic Or BindingFlags.Static))
+        Runtime.InteropServices.Marshal.Prelink(GetType(DPA5CanProbeHWInterface).GetMethod("RP1210_ClientConnect", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static))
     End Sub
 
     Public Overrides Sub _checkForCANProbes()

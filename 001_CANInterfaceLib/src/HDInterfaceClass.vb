@@ -1,6 +1,3 @@
-Imports System.Net
-Imports LongCanMsgLib
-Imports CANInterfaceLib.CANInterfaceClass
 
 ''' <summary>
 ''' Base of every probe class: CANInterfaceClass holds them in one list and calls these members

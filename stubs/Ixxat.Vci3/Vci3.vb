@@ -2,10 +2,6 @@
 ' USB-CAN interfaces, written from what 001's IXXATCanProbeHWInterface calls and nothing more. The
 ' device list holds one device with one CAN port; a channel opened on it carries frames to and
 ' from the simulated bus (stubs/SimBus) through ProbeLink while the controller's line is started.
-Imports System.Collections.Concurrent
-Imports System.Threading
-Imports Ixxat.Vci3.Bal
-Imports Ixxat.Vci3.Bal.Can
 
 Public Class VciServer
     Public Shared Function GetDeviceManager() As IVciDeviceManager

@@ -1,4 +1,3 @@
-Imports System.Configuration
 
 ''' <summary>Starts the simulated bus with the ports of App.config and prints every frame on it.</summary>
 Module Program

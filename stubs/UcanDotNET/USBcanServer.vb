@@ -1,7 +1,6 @@
 ' Stand-in for the UcanDotNET driver assembly of the SysWORXX USB-CAN module, written from what
 ' 001's SysWORXXModuleClass calls and nothing more. It presents one device (index 0) with one
 ' channel, whose frames go to and come from the simulated bus (stubs/SimBus) through ProbeLink.
-Imports System.Collections.Concurrent
 
 Public Class USBcanServer
 

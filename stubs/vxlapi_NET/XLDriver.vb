@@ -2,8 +2,6 @@
 ' VectorXLModuleClass calls and nothing more. The driver knows one device with one CAN channel
 ' (mask 1); a port activated on it carries frames to and from the simulated bus (stubs/SimBus)
 ' through ProbeLink. Application configs and ports live as long as the process.
-Imports System.Collections.Concurrent
-Imports System.Threading
 
 Public Class XLDefine
     Public Enum XL_Status As Short
