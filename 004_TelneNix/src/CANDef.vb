@@ -297,6 +297,9 @@ Public Module CANDef
                     Loop Until (streamReader.EndOfStream)
                 End If
             ElseIf fileType = "dbc" Then
+                ' DBC keys are the UInt32 identifiers that the PARSE_DB_VERSION lookups build.
+                msgDef = New CANParse
+                canDBVersion = PARSE_DB_VERSION
                 ' mode and count are declared outside the loop so the same variables are passed
                 ' for every line. Blank lines are skipped before parsing.
                 Dim mode As CANParse.DBCDataType = CANParse.DBCDataType.UNKNOWN_

@@ -1180,7 +1180,7 @@ startLookHere:
                                 If (numBits <= 64) And (numBits > 0) Then
                                     maxVal = (2 ^ (numBits - 1))
                                 End If
-                                If (tempDouble > maxVal) Then
+                                If (tempDouble >= maxVal) Then
                                     tempDouble = tempDouble - (maxVal * 2)
                                 End If
                             Else
@@ -1344,7 +1344,7 @@ startLookHere:
             ' If using big endian, merge by putting new byte in the least significant bit (>>)
             ' Else, use regular merge by putting new byte in most significant bit(<<)
             If (useBigEndian = True) Then
-                returnLong = (returnLong << totalShift) Or data(dataIdx)
+                returnLong = (returnLong << 8) Or data(dataIdx)
             Else
                 ' Example: bytes &H34 then &H12, start 0, length 16 gives &H1234. The big endian
                 ' merge gives &H3412.
@@ -1494,7 +1494,8 @@ startLookHere:
                 newCANSignal.exponent2 = 1
                 valueStr = (splitLine(4)).Split("@"c)
                 splitLine = valueStr(0).Split("|"c)
-                newCANSignal.numOfBits = CUInt(splitLine(1)) - CUInt(splitLine(0))
+                newCANSignal.startBit = CInt(splitLine(0))
+                newCANSignal.numOfBits = CInt(splitLine(1))
 
                 If (newHashtable.ContainsKey(newCANSignal.signalName)) Then
                     MsgBox("Signal name " & newCANSignal.signalName & " already exists!", vbExclamation, "ERROR!")

@@ -87,7 +87,7 @@ Public Class DTCClass
                 dtc.time = msg.m_dblTime
                 ' If the same SPN.FMI appears twice in one message, the first one is kept.
                 keyString = dtc.spn & "." & dtc.fmi
-                If Not newDTCs.ContainsKey(keyString) Then
+                If Not newDTCs.ContainsKey(keyString) And keyString <> "0.0" Then
                     newDTCs.Add(keyString, dtc)
                 End If
 

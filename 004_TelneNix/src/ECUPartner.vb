@@ -478,12 +478,11 @@ Public Class ECUPartner
             Dim avg As Double = (delta - messageTimingStats.avgDeltaTime.value) / canMsgs.Count
             messageTimingStats.avgDeltaTime.value += avg
 
-            ' Because of the ElseIf, a delta that sets a new maximum is not compared with the
-            ' minimum in the same call.
             If (delta > messageTimingStats.maxDeltaTime.value) Then
                 messageTimingStats.maxDeltaTime.value = delta
                 messageTimingStats.maxDeltaTime.time = msg.m_dblTime
-            ElseIf (delta < messageTimingStats.minDeltaTime.value) Then
+            End If
+            If (delta < messageTimingStats.minDeltaTime.value) Then
                 messageTimingStats.minDeltaTime.value = delta
                 messageTimingStats.minDeltaTime.time = msg.m_dblTime
             End If

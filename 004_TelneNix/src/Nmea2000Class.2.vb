@@ -53,7 +53,7 @@ Partial Public Class Nmea2000Class
                         bigIntVal += CType(lMsg.m_bData(2 + i), ULong) << (i * 8)
                     Next
                     ' A 24-bit two's-complement field. Raw 16777215 becomes -1.
-                    If bigIntVal > 8388608 Then bigIntVal -= 16777216
+                    If bigIntVal >= 8388608 Then bigIntVal -= 16777216
                     ' The delta is in 1e-5 arc seconds. Raw 360000 gives 3.6 s, and dividing by
                     ' 3600 gives 0.001 degrees.
                     bigIntVal = bigIntVal * (Math.Pow(10, -5))
@@ -66,7 +66,7 @@ Partial Public Class Nmea2000Class
                     For i = 0 To 2 'Delta Longitude: byte 5-7
                         bigIntVal += CType(lMsg.m_bData(5 + i), ULong) << (i * 8)
                     Next
-                    If bigIntVal > 8388608 Then bigIntVal -= 16777216
+                    If bigIntVal >= 8388608 Then bigIntVal -= 16777216
                     bigIntVal = bigIntVal * (Math.Pow(10, -5))
                     bigIntVal /= 3600 ' delta lon in degrees
                     currentGPSSolution.lonDeg = lastMasterGPSSolution.lonDeg + bigIntVal
@@ -98,9 +98,8 @@ Partial Public Class Nmea2000Class
                     For i = 0 To 2 'Delta Altitude: byte 5-7
                         bigIntVal += CType(lMsg.m_bData(5 + i), ULong) << (i * 8)
                     Next
-                    If bigIntVal > 8388608 Then bigIntVal -= 16777216
-                    bigIntVal = bigIntVal * (Math.Pow(10, -5))
-                    bigIntVal /= 3600
+                    If bigIntVal >= 8388608 Then bigIntVal -= 16777216
+                    bigIntVal = bigIntVal * (Math.Pow(10, -3))
                     currentGPSSolution.altitude = lastMasterGPSSolution.altitude + bigIntVal
 
                     If writeToDebugFile Then
@@ -410,7 +409,7 @@ Partial Public Class Nmea2000Class
 
                         locParsedSignalStruct.signalName = "Reference Station ID"
                         locParsedSignalStruct.units = "-"
-                        locParsedSignalStruct.value = ((lMsg.m_bData(43) >> 4) And &HF) And ((lMsg.m_bData(44) << 8) And &H7)
+                        locParsedSignalStruct.value = ((lMsg.m_bData(43) >> 4) And &HF) Or (CInt(lMsg.m_bData(44)) << 4)
                         locParsedSignalStruct.valueEnum = ""
                         parsedDataList.Add(locParsedSignalStruct)
 

@@ -484,6 +484,7 @@ Public Class TransportProtocol
                                     End If
                                 End If
                                 NetworkMgt.TxMsgHandler(tmpMsg, Nothing, currentTpTxMsg.networkID, Nothing)
+                                If currentTpTxMsg.state = StateEnum.COMPLETE Then RaiseEvent TPSessionComplete(currentTpTxMsg, currentTpTxMsg.ID, TPSessionStatus.SUCCESSFUL)
                             ElseIf currentTpTxMsg.type = TypeEnum.CMDT Then
                                 If currentTpTxMsg.handshakeRecd Then
                                     Dim tmpMsg As LongCanMsg
