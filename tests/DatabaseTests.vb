@@ -2,8 +2,11 @@
 Public Class DatabaseTests
     Private ReadOnly received As New Concurrent.ConcurrentQueue(Of LongCANMsg)
 
-    Friend Shared Function DataFile(ByVal name As String) As String
-        Return IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "data", name))
+    ' A file under tests/data; it must exist, since a failed open shows a message box.
+    Private Shared Function DataFile(ByVal name As String) As String
+        Dim path As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "data", name))
+        Assert.True(IO.File.Exists(path), path)
+        Return path
     End Function
 
     Private Sub OnRx(ByRef lMsg As LongCANMsg)
