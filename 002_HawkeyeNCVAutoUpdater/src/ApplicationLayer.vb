@@ -164,7 +164,7 @@ Public Class ApplicationLayer
             ' The CAN traffic log is written only when the logger has a directory and its level is
             ' numerically below LL_INFO. The directory string is joined to the file name without
             ' adding a separator.
-            If (Not IsNothing(debugLogger.GetLogginDirectory)) And (debugLogger.GetLogLevel < Logger.LogLevelEnum.LL_INFO) Then
+            If (Not IsNothing(debugLogger.GetLogginDirectory)) And (debugLogger.GetLogLevel < Logger.LogLevelEnum.LL_WARNING) Then
                 Dim logFile As String = debugLogger.GetLogginDirectory + "CANLog_" + Date.Now.ToString("MM_dd_yyyy_HH_mm_ss") + ".txt"
                 StartCANLogging(logFile)
             End If
@@ -252,7 +252,7 @@ Public Class ApplicationLayer
 
         ' Guarded by the state so status reports arriving outside a programming run do not start
         ' validation. ProgrammingStatus is a shared event, so it is received for any ECU.
-        If ((stateEnum = ECUProgrammingClass.BLState.STOP_COMMUNICATION) And (updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING)) Then
+        If ((stateEnum = ECUProgrammingClass.BLState.COMPLETE) And (updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING)) Then
             updaterState = UpdaterStateEnum.US_TARGET_ECU_SFT_VALIDATION
         End If
 
@@ -264,7 +264,7 @@ Public Class ApplicationLayer
         programmedLines = completeLines
         programmingState = stateEnum
 
-        If ((stateEnum = PropProgClass.ProgrammingState.CLOSE_COMM) And (updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING)) Then
+        If ((stateEnum = PropProgClass.ProgrammingState.programmingComplete) And (updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING)) Then
             updaterState = UpdaterStateEnum.US_TARGET_ECU_SFT_VALIDATION
         End If
 
@@ -784,8 +784,8 @@ Public Class ApplicationLayer
         WriteToDebugFile("connecting to probe " + probeHandle, Logger.LogLevelEnum.LL_VERBOSE)
         If canConnectionState <> CanConnectionStateEnum.HW_CH_CONNECTED Then
             ' J1939 networks run at 250 kbit/s.
-            If CType(CANHardware.ConnectToCANProbe(probeHandle, Nothing, CANInterfaceClass.BaudRateEnum.BR_250K),
-                     Integer) = CType(CANInterfaceClass.ChannelConnectionStatusEnum.CS_OK, Integer) Then
+            If CType(CANHardware.ConnectToCANProbe(probeHandle, Nothing, CANInterfaceClass.BaudRateEnum._250kbps),
+                     Integer) = CType(CANInterfaceClass.ChannelConnectionStatusEnum.CH_CONNECTED, Integer) Then
                 canConnectionState = CanConnectionStateEnum.HW_CH_CONNECTED
                 myNetwork = CType(NetworkMgt.CreateNetwork(probeHandle, Nothing, Nothing), Network)
 
@@ -794,7 +794,7 @@ Public Class ApplicationLayer
                 NetworkMgt.DisplaySuccessMsgBox = False
                 NetworkMgt.DisplayFailureMsgBox = False
                 If Not IsNothing(myNetwork) Then
-                    myNetwork.SetMyName()                   'Master Data Logger
+                    myNetwork.LoadMyNAME()                   'Master Data Logger
                     ' Handlers are attached before StartAddressClaim below, so traffic it causes
                     ' is already seen by J1939StackAddressTableUpdate.
                     AddHandler NetworkMgt.CanMsgRxEvent, AddressOf J1939StackRxMsg
@@ -867,7 +867,7 @@ Public Class ApplicationLayer
 
         ' Any status other than a successful open or close marks hardware available. The table is
         ' stored on every call and is what FindCanProbe searches.
-        If (status <> CANInterfaceClass.HWConnectionStatusEnum.HWSTAT_USB_INTERFACE_OPEN_SUCCESS) And (status <> CANInterfaceClass.HWConnectionStatusEnum.HWSTAT_USB_INTERFACE_CLOSE_SUCCESS) Then
+        If (status <> CANInterfaceClass.HWConnectionStatusEnum.HW_CONNECTED) And (status <> CANInterfaceClass.HWConnectionStatusEnum.HW_DISCONNECTED) Then
             For Each entry In probeTable
                 statusInfo = CType(entry.Value, CANInterfaceClass.InterfaceInfoStruct)
                 If (statusInfo.isPhysicalHardware = True) Then
