@@ -468,7 +468,7 @@ Public Class ApplicationLayer
                     RaiseEvent UpdateGUI()
 
                 Case UpdaterStateEnum.US_DEVICE_SCAN_COMPLETE
-                    If autoAdvance = True Then
+                    If autoAdvance = True And devicesNeedingProgramCount > 0 Then
                         updaterState = UpdaterStateEnum.US_FINDING_TARGET_ECUS
                         RaiseEvent UpdateGUI()
                     End If

@@ -239,7 +239,7 @@ Public Class HawkeyeNCVAutoUpdater
             ' Only one file can be chosen per session.
             btnSelectFile.Enabled = False
             ' Logs go to a Logs folder beside the firmware file; C:\fw\ncv.hex gives C:\fw\Logs\.
-            Dim logPath As String = ofd.FileName.Substring(0, ofd.FileName.LastIndexOf("\") + 1)
+            Dim logPath As String = ofd.FileName.Substring(0, ofd.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1)
             logPath += "Logs\"
             app = New ApplicationLayer(ofd.FileName, False, logPath, Logger.LogLevelEnum.LL_VERBOSE, False)    'init new app object with new NCV file
 
