@@ -81,6 +81,8 @@ Public Class CANInterfaceTests
     <InlineData(InterfaceType.SYSWORXX_CAN_PROBE)>
     <InlineData(InterfaceType.VECTOR_CAN_PROBE)>
     <InlineData(InterfaceType.IXXAT_CAN_PROBE)>
+    <InlineData(InterfaceType.DPA5_RP1210_CAN_INTERFACE)>
+    <InlineData(InterfaceType.STLINK_VSET_CAN_INTERFACE)>
     <InlineData(InterfaceType.UDP_CAN_INTERFACE)>
     <InlineData(InterfaceType.TCP_CAN_INTERFACE)>
     Public Sub Probe_FindsConnects_CarriesFramesBothWays(ByVal type As InterfaceType)
@@ -134,6 +136,20 @@ Public Class CANInterfaceTests
             End Using
         Finally
             bus.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>With no STLINK bridge plugged in, a scan lets its driver go and a rescan still runs.</summary>
+    <Fact>
+    Public Sub STLINK_NoBridge_RescanStillFindsTheOthers()
+        Environment.SetEnvironmentVariable("SIMBUS_STLINK_DEVICES", "0")
+        Try
+            Using probe As New Probe(InterfaceType.TCP_CAN_INTERFACE)
+                probe.Can.CheckForCANProbes()
+                Assert.DoesNotContain(probe.Table.Keys.Cast(Of String), Function(k) k.StartsWith(CInt(InterfaceType.STLINK_VSET_CAN_INTERFACE) & ":"))
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("SIMBUS_STLINK_DEVICES", Nothing)
         End Try
     End Sub
 

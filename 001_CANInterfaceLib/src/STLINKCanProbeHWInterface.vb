@@ -52,6 +52,7 @@ Public Class STLINKCanProbeHWInterface
     Private m_interfaceId As Integer = 3
 
     Private m_bApiDllLoaded As Boolean = False
+    Private mCanIntObj As CANInterfaceClass
 
 
     ''' <summary>
@@ -391,6 +392,7 @@ Public Class STLINKCanProbeHWInterface
     Public Sub New(ByRef msgRxColl As BlockingCollection(Of LongCanMsgLib.LongCANMsg), ByRef canIntClass As CANInterfaceClass,
                    Optional ByRef stColl As BlockingCollection(Of StatusClass) = Nothing)
         AddHandler RegisterCANProbes, AddressOf canIntClass.RegisterCANProbes
+        mCanIntObj = canIntClass
         m_bApiDllLoaded = LoadDLLAndFunctions("STLinkUSBDriver.dll")
         probeTable = New Hashtable
         ' A Nothing argument leaves the field unset. The receive thread then exits on its first
@@ -434,7 +436,7 @@ Public Class STLINKCanProbeHWInterface
 
 #Region "Setup library functions"
 #Region "DLL Functions"
-    Public Declare Function LoadLibrary Lib "kernel32.dll" Alias "LoadLibrary" (ByVal DllPath As String) As IntPtr
+    Public Declare Function LoadLibrary Lib "kernel32.dll" Alias "LoadLibraryA" (ByVal DllPath As String) As IntPtr
     Public Declare Function FreeLibrary Lib "kernel32.dll" Alias "FreeLibrary" (ByVal Handle As IntPtr) As Integer
 
     Public Declare Function GetProcAddress Lib "kernel32.dll" Alias "GetProcAddress" (ByVal hModule As IntPtr, ByVal lpProcName As String) As IntPtr
@@ -607,13 +609,14 @@ Public Class STLINKCanProbeHWInterface
     End Function
 
     ''' <summary>
-    ''' After this call the delegates are Nothing, so any STLink call throws. m_bApiDllLoaded is not
-    ''' changed here, and CloseAll clears it itself.
+    ''' After this call the delegates are Nothing, so any STLink call throws; m_bApiDllLoaded is
+    ''' cleared with them, so a later scan does not call them.
     ''' </summary>
     Public Function FreeLibraryAndFunctions() As Boolean
 
         FreeLibrary(pDLL)
         pDLL = IntPtr.Zero
+        m_bApiDllLoaded = False
 
         pSTLink_Reenumerate = Nothing
         pSTLink_GetNbDevices = Nothing
@@ -2507,6 +2510,7 @@ Public Class STLINKCanProbeHWInterface
 
     Public Overrides Function _disconnectProbe() As Boolean
         CloseAll()
+        RemoveHandler RegisterCANProbes, AddressOf mCanIntObj.RegisterCANProbes
 
         Return True
     End Function
