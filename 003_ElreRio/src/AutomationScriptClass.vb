@@ -638,8 +638,8 @@ exit_error:
 
     Private Function ExtractAndCreateMAReadRequest(ByVal address As Integer, ByVal length As Integer) As MemAccess.MARequestStruct
         Dim newMARQ As New MemAccess.MARequestStruct
-        newMARQ.command = MemAccess.MACommandByteEnum.JENRF_ME_READ
-        newMARQ.pointerType = TelneNix.MemAccess.MAPointerType.MASGNF_FLASH
+        newMARQ.command = MemAccess.MACommandByteEnum.MA_COMM_READ
+        newMARQ.pointerType = TelneNix.MemAccess.MAPointerType.MA_DIRECT_ACCESS
         newMARQ.pointer = address
         ' The top address byte goes into pointerExtension and the low 24 bits into pointer. For
         ' example, 0x01234567 gives extension 0x01 and pointer 0x234567.
@@ -714,17 +714,15 @@ exit_error:
             Dim eof As Boolean = False
 
             ' On completion the handler is detached and eof is passed to the writer with this last
-            ' block. Listeners get the completion event before this block is written. mECUPartner
+            ' block. Listeners get the completion event after this block is written. mECUPartner
             ' is then cleared, so later commands report a missing ECU until
             ' ProcessAutomationScript supplies one again.
-            If status = MemAccess.MAOpStatus.MA_OP_COMPLETE Then
+            If status = MemAccess.MAOpStatus.SESSION_SUCCESS Then
                 Console.WriteLine("End of File")
                 RemoveHandler mECUPartner.ma.MemAccessOPComplete, AddressOf MemAccessOpCompleteWindow
                 eof = True
-                RaiseEvent AutomationScriptComplete(scriptName, True, mECUPartner)
-                mECUPartner = Nothing
 
-            ElseIf status = MemAccess.MAOpStatus.MA_OP_FAILED Then
+            ElseIf status = MemAccess.MAOpStatus.TIMEOUT Or status = MemAccess.MAOpStatus.BUSY_PARTNER Then
                 ' A failed read still writes its block below, with eof False.
                 RaiseEvent AutomationScriptComplete(scriptName, False, mECUPartner)
                 mECUPartner = Nothing
@@ -732,8 +730,8 @@ exit_error:
                 RaiseEvent AutomationScriptProgressUpdate(scriptName, mECUPartner.ma.GetMultiSessionCompletePercent, mECUPartner)
             End If
 
-            Dim newLine As LoadHexFile.ProgramLineData = New LoadHexFile.ProgramLineData
-            Dim progDataList As New List(Of LoadHexFile.ProgramLineData)
+            Dim newLine As HexFileInfoClass.ProgramLineData = New HexFileInfoClass.ProgramLineData
+            Dim progDataList As New List(Of HexFileInfoClass.ProgramLineData)
 
             ' Reverses ExtractAndCreateMAReadRequest: extension 0x01 and pointer 0x234567 give
             ' address 0x01234567.
@@ -749,6 +747,11 @@ exit_error:
                 LoadHexFile.Make_IntelRecord_File(mFileToWrite, LoadHexFile.Reformat_Record_Data(progDataList, 16), True, eof)
             End If
             progDataList.Clear()
+            ' Completion is raised once the last block and the end-of-file record are written.
+            If eof Then
+                RaiseEvent AutomationScriptComplete(scriptName, True, mECUPartner)
+                mECUPartner = Nothing
+            End If
         End If
     End Sub
 End Class

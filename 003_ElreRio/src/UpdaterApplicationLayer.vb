@@ -155,7 +155,7 @@ Public Class UpdaterApplicationLayer
         programmingState = stateEnum
         ' Success only counts while programming, so a late status event cannot move the updater
         ' out of any other state.
-        If stateEnum = ECUProgrammingClass.BLState.BL_SUCCESS And updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING Then
+        If stateEnum = ECUProgrammingClass.BLState.COMPLETE And updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING Then
             updaterState = UpdaterStateEnum.US_TARGET_ECU_UPDATE_COMPLETE
         End If
 
@@ -168,7 +168,7 @@ Public Class UpdaterApplicationLayer
         programmedLines = completeLines
         mProgress = (programmedLines * 100.0F) / (totalProgrammingLines)
         programmingState = stateEnum
-        If stateEnum = PropProgClass.ProgrammingState.PP_SUCCESS And updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING Then
+        If stateEnum = PropProgClass.ProgrammingState.programmingComplete And updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING Then
             updaterState = UpdaterStateEnum.US_TARGET_ECU_UPDATE_COMPLETE
         End If
 
@@ -179,7 +179,7 @@ Public Class UpdaterApplicationLayer
     Private Sub ProgrammingFailure(stateEnum As ECUProgrammingClass.BLState)
         ' The proprietary fallback runs at most once, and only for an initialization failure on an
         ' ECU that claimed its address; every other failure shuts down.
-        If myTargetECU.addressClaimed = True And stateEnum = ECUProgrammingClass.BLState.BL_INITIALIZATION_FAILURE And retryWithPropProg = False Then
+        If myTargetECU.addressClaimed = True And stateEnum = ECUProgrammingClass.BLState.STARTING_BL And retryWithPropProg = False Then
             retryWithPropProg = True
             RavenProprietaryProgramming(myTargetECU)
         Else
@@ -401,9 +401,9 @@ Public Class UpdaterApplicationLayer
         If canConnectionState <> CanConnectionStateEnum.HW_CH_CONNECTED Then
 
             ' J1939 networks run at 250 kbit/s.
-            If CANHardware.ConnectToCANProbe(probeHandle, Nothing, CANInterfaceClass.BaudRateEnum.BAUD_250) = CANInterfaceClass.ChannelConnectionStatusEnum.ERR_NOERROR Then
+            If CANHardware.ConnectToCANProbe(probeHandle, Nothing, CANInterfaceClass.BaudRateEnum._250kbps) = CANInterfaceClass.ChannelConnectionStatusEnum.CH_CONNECTED Then
                 canConnectionState = CanConnectionStateEnum.HW_CH_CONNECTED
-                myNetwork = NetworkMgt.CreateNetwork(probeHandle, New CANDef.NetworkDBDef, NetworkMgt.NetworkMgtResponseEnum.ERR_NOERROR)
+                myNetwork = NetworkMgt.CreateNetwork(probeHandle, New CANDef.NetworkDBDef, NetworkMgt.NetworkMgtResponseEnum.OK)
 
                 If IsNothing(myNetwork) = False Then
                     myNetwork.SetMyName(1, 151, 129, 0, 0, 0, 0, 0, True, 249, 128, 132)
@@ -472,7 +472,7 @@ Public Class UpdaterApplicationLayer
         Dim tempProbeInfo As CANInterfaceClass.InterfaceInfoStruct
 
         ' Only statuses other than connected and disconnected carry a probe table to search.
-        If status <> CANInterfaceClass.HWConnectionStatusEnum.ERR_CONNECTED And status <> CANInterfaceClass.HWConnectionStatusEnum.ERR_DISCONNECTED Then
+        If status <> CANInterfaceClass.HWConnectionStatusEnum.HW_CONNECTED And status <> CANInterfaceClass.HWConnectionStatusEnum.HW_DISCONNECTED Then
             For Each probe As DictionaryEntry In probeTable
                 tempProbeInfo = probe.Value
 

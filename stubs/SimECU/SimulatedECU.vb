@@ -239,7 +239,7 @@ Public Class SimulatedECU
                 If Not r.Bam Then SendCts(r, 1)
             Case &H11 ' CTS: send the packets asked for
                 If tx Is Nothing OrElse sa <> tx.Peer OrElse pgn <> tx.Pgn Then Return
-                For p As Integer = d(2) To Math.Min(d(2) + d(1) - 1, tx.Packets)
+                For p As Integer = d(2) To Math.Min(CInt(d(2)) + d(1) - 1, tx.Packets)
                     SendPacket(tx, p)
                 Next
                 txDeadline = Date.Now.AddMilliseconds(1250)
