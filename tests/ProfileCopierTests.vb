@@ -16,6 +16,8 @@ Public Class ProfileCopierTests
 
     Public Sub New()
         Environment.SetEnvironmentVariable("SIMBUS_PROBE_PORT", CStr(ProbePort))
+        ' The programs run with the ID requests on; other test classes turn them off.
+        NetworkMgt.SendECUInfoRequests = True
         AddHandler bus.FrameOnBus, Sub(f As LongCANMsg, o As Object) framesOnBus.Add(f)
         bus.Start()
     End Sub
@@ -41,6 +43,10 @@ Public Class ProfileCopierTests
         Try
             Assert.True(finished.Wait(60000))
         Finally
+            ' A run that failed waits in its error message box: closing it lets the run end.
+            For Each box As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                box.BeginInvoke(Sub() box.Close())
+            Next
             closeObj()
         End Try
         Assert.True(succeeded)
