@@ -1,4 +1,3 @@
-Imports System.IO
 ''' <summary>
 ''' Reads an Intel HEX file (record types 00-05) into a HexFileInfoClass, and writes memory
 ''' blocks back out as Intel HEX. 002 and 003 both compile this one file against their own

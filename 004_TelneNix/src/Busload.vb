@@ -1,4 +1,3 @@
-Imports LongCanMsgLib
 ''' <summary>
 ''' Bus utilisation of one network: the bits its frames occupied on the wire during the last
 ''' window, against what the bit rate carries in that time. Frames are placed in time by their

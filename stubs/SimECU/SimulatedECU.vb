@@ -1,5 +1,3 @@
-Imports System.Threading
-
 ''' <summary>
 ''' Stand-in for a device, not the project's code: one simulated J1939 ECU (an NCV or a profile
 ''' ECU) on the simulated CAN bus, written from ../shared/BENCH.md. It claims an address, answers
