@@ -147,6 +147,8 @@ Public Class CANInterfaceTests
             Using probe As New Probe(InterfaceType.TCP_CAN_INTERFACE)
                 probe.Can.CheckForCANProbes()
                 Assert.DoesNotContain(probe.Table.Keys.Cast(Of String), Function(k) k.StartsWith(CInt(InterfaceType.STLINK_VSET_CAN_INTERFACE) & ":"))
+                ' SysWORXX, Vector, IXXAT, DPA5, UDP and TCP.
+                Assert.Equal({"0:0.0", "1:0.0", "3:1.0", "4:1.1", "6:0.0", "7:0.0"}, probe.Table.Keys.Cast(Of String).OrderBy(Function(k) k))
             End Using
         Finally
             Environment.SetEnvironmentVariable("SIMBUS_STLINK_DEVICES", Nothing)

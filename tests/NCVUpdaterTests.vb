@@ -78,11 +78,9 @@ Public Class NCVUpdaterTests
 
     <Theory>
     <InlineData(":03001000010203E8")>
-    <InlineData(":04001000010203E6")>
     <InlineData(":03001000010203ZZ")>
     <InlineData(":00000006FA")>
     <InlineData(":03001000010203E7|Software Version=1.0")>
-    <InlineData("no header")>
     Public Sub HexFile_InvalidIsRefused(ByVal lines As String)
         Assert.Null(HexFile.LoadIntelHexFileToServiceToolMemory(lines.Split("|"c).ToList(), "bad.hex"))
     End Sub

@@ -96,17 +96,22 @@ Public Class ProfileCopierTests
 
     ''' <summary>
     ''' Ranges split at ";", addresses and lengths in hex (0x) or decimal, and the other name tags:
-    ''' the file holds exactly the two ranges.
+    ''' the file holds exactly the two ranges; Log SaveAs Prompt and Log Start write the traffic.
     ''' </summary>
     <Fact>
-    Public Sub GetProfile_ReadsEachRangeOfTheScriptAndFillsTheNameTags()
+    Public Sub GetProfile_ReadsEachRangeOfTheScriptFillsTheNameTagsAndLogsTheTraffic()
         Dim ecu = AttachECU("profile.txt")
-        GetProfile("<RunScript>" & vbLf & "<Version> 1.0.0.0" & vbLf &
+        Dim log As String = IO.Path.Combine(folder, "logs", "traffic.txt")
+        GetProfile("<RunScript>" & vbLf & "<Version> 1.0.0.0" & vbLf & "<Log SaveAs Prompt> " & log & vbLf & "<Log Start>" & vbLf &
                    "<MemDirectReadRequest> "":TAG_ISO_NAME:_:TAG_ID_NUM_FULL:.hex"" {0x0, 4; 4112, 0x0B}")
 
         Dim memory = ReadHex(IO.Path.Combine(folder, "8000820008A02001_8193.hex"))
         Assert.Equal({0UI, 1UI, 2UI, 3UI}.Concat(Enumerable.Range(&H1010, 11).Select(Function(a) CUInt(a))), memory.Keys)
         Assert.Equal(ecu.ReadMemory(0, 4).Concat(ecu.ReadMemory(&H1010, 11)), memory.Values)
+        ' The script's log, in a folder the run creates: the DM14 read request sent and the DM16 data received.
+        Dim logLines As String() = IO.File.ReadAllLines(log)
+        Assert.Contains(logLines, Function(l) l.StartsWith("t xtd 1 18D921F9 8 04 03 00 00"))
+        Assert.Contains(logLines, Function(l) l.StartsWith("r xtd 1 18D7F921 8 04 " & BitConverter.ToString(ecu.ReadMemory(0, 4)).Replace("-", " ")))
     End Sub
 
     ''' <summary>

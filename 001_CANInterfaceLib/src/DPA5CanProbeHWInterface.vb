@@ -93,15 +93,16 @@ Public Class DPA5CanProbeHWInterface
         ch.clientID = client
         ch.appHandle = lAppHandle
         ch.reading = True
-        ch.reader = New Thread(Sub() ReadMessages(ch))
+        ch.reader = New Thread(AddressOf ReadMessages)
         ch.reader.Name = CStr(myHandle)
         ch.reader.IsBackground = True
-        ch.reader.Start()
+        ch.reader.Start(ch)
         Return ChannelConnectionStatusEnum.CH_CONNECTED
     End Function
 
     ''' <summary>Reads the channel's messages into the RX queue until the channel is disconnected.</summary>
-    Private Sub ReadMessages(ByVal ch As Channel)
+    Private Sub ReadMessages(ByVal channelObject As Object)
+        Dim ch As Channel = channelObject
         Dim message(16) As Byte
         Dim length, idLength As Integer
         Dim lMsg As LongCANMsg
@@ -113,8 +114,13 @@ Public Class DPA5CanProbeHWInterface
                 Continue Do
             End If
 
-            idLength = If(message(4) = 1, 4, 2)
-            lMsg = New LongCANMsg(length - 5 - idLength, Nothing, If(idLength = 4, LongCANMsg.IDTypeEnum.Extended, LongCANMsg.IDTypeEnum.Standard))
+            If message(4) = 1 Then
+                idLength = 4
+                lMsg = New LongCANMsg(length - 5 - idLength, Nothing, LongCANMsg.IDTypeEnum.Extended)
+            Else
+                idLength = 2
+                lMsg = New LongCANMsg(length - 5 - idLength, Nothing, LongCANMsg.IDTypeEnum.Standard)
+            End If
             For i As Integer = 0 To idLength - 1
                 lMsg.m_dwID = (lMsg.m_dwID << 8) Or message(5 + i)
             Next
@@ -133,16 +139,18 @@ Public Class DPA5CanProbeHWInterface
         Dim ch As Channel = probeTable(probeKey)
         If ch Is Nothing OrElse ch.clientID < 0 Then Return "FAIL: DPA5 channel not connected"
 
-        Dim idLength As Integer = If(lMsg.m_idType = LongCANMsg.IDTypeEnum.Extended, 4, 2)
+        Dim idLength As Integer = 2
+        If lMsg.m_idType = LongCANMsg.IDTypeEnum.Extended Then idLength = 4
         Dim message(idLength + lMsg.m_bDLC) As Byte
-        message(0) = If(idLength = 4, 1, 0)
+        If idLength = 4 Then message(0) = 1
         For i As Integer = 1 To idLength
             message(i) = (lMsg.m_dwID >> (8 * (idLength - i))) And &HFF
         Next
         Array.Copy(lMsg.m_bData, 0, message, idLength + 1, lMsg.m_bDLC)
 
         Dim result As Short = RP1210_SendMessage(ch.clientID, message, CShort(message.Length), 0, 0)
-        Return If(result = 0, "", "FAIL: DPA5 RP1210_SendMessage error " & result)
+        If result <> 0 Then Return "FAIL: DPA5 RP1210_SendMessage error " & result
+        Return ""
     End Function
 
     Public Overrides Function _disconnectFromCANProbe(ByVal myHandle As Object, ByVal lAppHandle As Object) As ChannelConnectionStatusEnum

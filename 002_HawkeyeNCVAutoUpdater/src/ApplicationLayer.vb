@@ -162,8 +162,8 @@ Public Class ApplicationLayer
 
         If Not IsNothing(debugLogger) Then
             ' The CAN traffic log is written only when the logger has a directory and its level is
-            ' numerically below LL_INFO. The directory string is joined to the file name without
-            ' adding a separator.
+            ' numerically below LL_WARNING (LL_VERBOSE or LL_DEBUG). The directory string is joined to
+            ' the file name without adding a separator.
             If (Not IsNothing(debugLogger.GetLogginDirectory)) And (debugLogger.GetLogLevel < Logger.LogLevelEnum.LL_WARNING) Then
                 Dim logFile As String = debugLogger.GetLogginDirectory + "CANLog_" + Date.Now.ToString("MM_dd_yyyy_HH_mm_ss") + ".txt"
                 StartCANLogging(logFile)

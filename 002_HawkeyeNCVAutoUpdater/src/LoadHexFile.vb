@@ -10,7 +10,11 @@ Public Module LoadHexFile
     Public Const BOOT_LOAD_KEY As String = "Boot Load"
 
     Public Sub ReadFileIntoList(ByVal path As String, ByVal lines As List(Of String))
-        If File.Exists(path) Then lines.AddRange(File.ReadAllLines(path).Where(Function(l) l.Trim() <> ""))
+        If File.Exists(path) Then
+            For Each line As String In File.ReadAllLines(path)
+                If line.Trim() <> "" Then lines.Add(line)
+            Next
+        End If
     End Sub
 
     ''' <summary>Parses the lines of a file; Nothing when a record is malformed or fails its checksum.</summary>
@@ -37,14 +41,19 @@ Public Module LoadHexFile
                 info.configStringToDataTable(pair(0).Trim()) = pair(1).Trim()
                 Continue For
             End If
-            Dim record As Byte()
+            Dim record((line.Length - 1) \ 2 - 1) As Byte
+            Dim recordSum As Integer = 0
             Try
-                record = Enumerable.Range(0, (line.Length - 1) \ 2).Select(Function(i) Convert.ToByte(line.Substring(1 + 2 * i, 2), 16)).ToArray()
+                For i As Integer = 0 To record.Length - 1
+                    record(i) = Convert.ToByte(line.Substring(1 + 2 * i, 2), 16)
+                    recordSum += record(i)
+                Next
             Catch ex As FormatException
                 Return Nothing
             End Try
-            If record.Length < 5 OrElse record.Length <> record(0) + 5 OrElse (record.Sum(Function(b) CInt(b)) And &HFF) <> 0 Then Return Nothing
-            Dim data As Byte() = record.Skip(4).Take(record(0)).ToArray()
+            If record.Length < 5 OrElse record.Length <> record(0) + 5 OrElse (recordSum And &HFF) <> 0 Then Return Nothing
+            Dim data(record(0) - 1) As Byte
+            Array.Copy(record, 4, data, 0, data.Length)
             Select Case record(3)
                 Case 0
                     Dim lineData As New HexFileInfoClass.ProgramLineData
@@ -53,7 +62,9 @@ Public Module LoadHexFile
                     lineData.data = data
                     info.ProgrammingData.Add(lineData)
                     info.totalByteCount += data.Length
-                    info.dataChecksum = (info.dataChecksum + CULng(data.Sum(Function(b) CLng(b)))) And &HFFFFFFFFUL
+                    For Each b As Byte In data
+                        info.dataChecksum = (info.dataChecksum + b) And &HFFFFFFFFUL
+                    Next
                     For i As Integer = 0 To flash.numOfRegions - 1
                         If lineData.address <= CUInt(regions(i, 1)) AndAlso lineData.address + lineData.length - 1 >= CUInt(regions(i, 0)) Then flash.banksToErase(i) = 1
                     Next
@@ -82,8 +93,9 @@ Public Module LoadHexFile
             For offset As Integer = 0 To CInt(block.length) - 1 Step recordSize
                 Dim record As New HexFileInfoClass.ProgramLineData
                 record.address = block.address + CUInt(offset)
-                record.data = block.data.Skip(offset).Take(Math.Min(recordSize, CInt(block.length) - offset)).ToArray()
-                record.length = CUInt(record.data.Length)
+                record.length = CUInt(Math.Min(recordSize, CInt(block.length) - offset))
+                ReDim record.data(CInt(record.length) - 1)
+                Array.Copy(block.data, offset, record.data, 0, record.data.Length)
                 records.Add(record)
             Next
         Next
@@ -109,8 +121,17 @@ Public Module LoadHexFile
     End Sub
 
     Private Function FormatRecord(ByVal address As Integer, ByVal recordType As Byte, ByVal data As Byte()) As String
-        Dim bytes As Byte() = {CByte(data.Length), CByte(address >> 8), CByte(address And &HFF), recordType}.Concat(data).ToArray()
-        Dim checksum As Byte = CByte((256 - (bytes.Sum(Function(b) CInt(b)) And &HFF)) And &HFF)
-        Return ":" & String.Concat(bytes.Concat({checksum}).Select(Function(b) b.ToString("X2")))
+        Dim bytes As Byte() = {CByte(data.Length), CByte(address >> 8), CByte(address And &HFF), recordType}
+        Dim line As String = ":"
+        Dim sum As Integer = 0
+        For Each b As Byte In bytes
+            line = line + b.ToString("X2")
+            sum += b
+        Next
+        For Each b As Byte In data
+            line = line + b.ToString("X2")
+            sum += b
+        Next
+        Return line + CByte((256 - (sum And &HFF)) And &HFF).ToString("X2")
     End Function
 End Module

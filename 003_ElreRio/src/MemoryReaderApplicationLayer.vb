@@ -29,6 +29,9 @@ Public Class MemoryReaderApplicationLayer
     Private myTargetECU As ECUPartner = Nothing
     Private mTargetHWD_Handle
     Private mProgress As Single
+    Private writeFileMutex As New Threading.Mutex
+    Private f1Writer As StreamWriter
+    Private loggingActive As Boolean
 
     Public ReadOnly Property Progress() As Single
         Get
@@ -89,6 +92,8 @@ Public Class MemoryReaderApplicationLayer
             ReaderThread.Join()
             ReaderThread = Nothing
         End If
+
+        StopLogging()
     End Sub
 
     Private Sub MemoryReaderThread()
@@ -207,6 +212,7 @@ Public Class MemoryReaderApplicationLayer
 
     Private Sub CanHwdTxMsgEvent(ByVal canMsg As LongCANMsg, ByVal key As Object)
         canMsg.m_Network = key
+        WriteCANMsgToFile(canMsg)
         CANHardware.AddTxMsgToHwdQueue(canMsg)
     End Sub
 
@@ -222,9 +228,90 @@ Public Class MemoryReaderApplicationLayer
         RaiseEvent UpdateGUI()
     End Sub
 
-    ''' <summary>The script's OnRxMsg triggers see every frame the stack receives.</summary>
+    ''' <summary>
+    ''' The script's OnRxMsg triggers see every frame the stack receives; the traffic log takes those
+    ''' not sent by this program, which CanHwdTxMsgEvent logs whether or not the probe echoes them.
+    ''' </summary>
     Private Sub J1939StackRxMsg(ByRef lMsg As LongCANMsg)
+        If Not lMsg.m_TxMsg Then WriteCANMsgToFile(lMsg)
         If Not IsNothing(automationScript) Then automationScript.RxMsgHandler(lMsg)
+    End Sub
+
+    ''' <summary>
+    ''' The script's Log Start: the traffic from now on goes to the file named, its folder created
+    ''' when missing. A file that cannot be created leaves logging off.
+    ''' </summary>
+    Private Sub StartLogging(ByVal fileName As String) Handles automationScript.RequestStartLogging
+        StopLogging()
+        Try
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(fileName.Replace("\", "/")))
+            f1Writer = File.CreateText(fileName)
+            loggingActive = True
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+    Private Sub StopLogging() Handles automationScript.RequestStopLogging
+        ' Cleared before closing so writers stop appending; the lock keeps a frame's line whole.
+        writeFileMutex.WaitOne()
+        loggingActive = False
+        If Not IsNothing(f1Writer) Then
+            f1Writer.Close()
+            f1Writer = Nothing
+        End If
+        writeFileMutex.ReleaseMutex()
+    End Sub
+
+    ''' <summary>
+    ''' One line a frame of up to 8 data bytes, as 002's CAN log writes it: t/r, xtd/std, channel,
+    ''' ID, DLC, data, then the time in microseconds.
+    ''' </summary>
+    Private Sub WriteCANMsgToFile(ByVal lMsg As LongCANMsg)
+        Dim writeToFileLine As String
+
+        If writeFileMutex.WaitOne(10) Then
+            Try
+                If loggingActive And lMsg.m_bDLC <= 8 Then
+                    If lMsg.m_TxMsg = True Then
+                        writeToFileLine = "t "
+                    Else
+                        writeToFileLine = "r "
+                    End If
+
+                    If lMsg.m_idType = LongCANMsg.IDTypeEnum.Extended Then
+                        writeToFileLine = writeToFileLine + "xtd "
+                    Else
+                        writeToFileLine = writeToFileLine + "std "
+                    End If
+
+                    If (IsNumeric(lMsg.m_Network)) Then
+                        writeToFileLine = writeToFileLine + (CInt(lMsg.m_Network) + 1).ToString + " "
+                    Else
+                        writeToFileLine = writeToFileLine + (CInt(Text.RegularExpressions.Regex.Replace(CStr(lMsg.m_Network), "[^0-9]", "")) + 1).ToString + " "
+                    End If
+
+                    If lMsg.m_idType = LongCANMsg.IDTypeEnum.Extended Then
+                        writeToFileLine = writeToFileLine + lMsg.m_dwID.ToString("X8")
+                    Else
+                        writeToFileLine = writeToFileLine + "     " + lMsg.m_dwID.ToString("X3")
+                    End If
+
+                    writeToFileLine = writeToFileLine + " " + lMsg.m_bDLC.ToString() + " "
+
+                    Dim myStr As String = ""
+                    For ii As Integer = 0 To lMsg.m_bDLC - 1
+                        myStr = myStr + Hex(lMsg.m_bData(ii)).PadLeft(2, "0"c) + " "
+                    Next
+                    writeToFileLine = writeToFileLine + Trim(myStr).PadRight(24) + "0   0 "
+                    writeToFileLine = writeToFileLine + CLng(lMsg.m_dblTime * 1000000).ToString().PadLeft(10, "0"c) + "    //... "
+                    f1Writer.WriteLine(writeToFileLine)
+                End If
+            Catch ex As Exception
+
+            End Try
+            writeFileMutex.ReleaseMutex()
+        End If
     End Sub
 
     ''' <summary>The first ECU other than this program that has claimed its address is read.</summary>

@@ -1174,8 +1174,8 @@ startLookHere:
 
                                 tempDouble = rawSigVal
 
-                                ' maxVal is 2^(n-1), and raw values above it fold into negatives:
-                                ' 8 bits with raw 200 gives 200 - 256 = -56. With numBits outside
+                                ' maxVal is 2^(n-1), and raw values from it up fold into negatives:
+                                ' 8 bits with raw 128 gives -128, raw 200 gives 200 - 256 = -56. With numBits outside
                                 ' 1 to 64, maxVal stays 0 and subtracting 0 changes nothing.
                                 If (numBits <= 64) And (numBits > 0) Then
                                     maxVal = (2 ^ (numBits - 1))

@@ -16,7 +16,9 @@ Module Program
         bus.Start()
         For Each settingsFile In args
             Dim bench As SimECU.Bench = Nothing
-            bench = SimECU.Bench.Attach(Sub(frame) bus.Put(frame, bench), settingsFile)
+            ' The bench marks its frames as its own (Parent) before they reach the bus, also those its
+            ' ECUs send while it starts.
+            bench = SimECU.Bench.Attach(Sub(frame) bus.Put(frame, frame.Parent), settingsFile)
             AddHandler bus.FrameOnBus, Sub(frame As LongCANMsg, origin As Object) bench.OnFrame(frame)
         Next
         Console.WriteLine("SimBus: UDP in {0}, out {1}; TCP 127.0.0.1:{2}; probes UDP {3}. Ctrl+C stops.",

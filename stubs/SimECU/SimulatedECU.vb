@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Stand-in for a device, not the project's code: one simulated J1939 ECU (an NCV or a profile
-''' ECU) on the simulated CAN bus, written from ../shared/BENCH.md. It claims an address, answers
-''' the software and ECU ID requests by transport protocol, serves DM14/DM15/DM16 memory access,
+''' ECU) on the simulated CAN bus, described in the README section "Simulated ECUs". It claims an
+''' address, answers the software and ECU ID requests by transport protocol, serves DM14/DM15/DM16 memory access,
 ''' the proprietary bootloader on F1 and the global update on PGN FFAF from its own memory, and
 ''' prints its state changes. Frames come in through OnFrame and go out through Send; one
 ''' background thread handles them in order.
