@@ -121,14 +121,15 @@ Public Module LoadHexFile
     End Sub
 
     Private Function FormatRecord(ByVal address As Integer, ByVal recordType As Byte, ByVal data As Byte()) As String
-        Dim bytes As Byte() = {CByte(data.Length), CByte(address >> 8), CByte(address And &HFF), recordType}
+        Dim bytes(3 + data.Length) As Byte
+        bytes(0) = CByte(data.Length)
+        bytes(1) = CByte(address >> 8)
+        bytes(2) = CByte(address And &HFF)
+        bytes(3) = recordType
+        data.CopyTo(bytes, 4)
         Dim line As String = ":"
         Dim sum As Integer = 0
         For Each b As Byte In bytes
-            line = line + b.ToString("X2")
-            sum += b
-        Next
-        For Each b As Byte In data
             line = line + b.ToString("X2")
             sum += b
         Next

@@ -19,8 +19,9 @@ Public Class Busload
     End Sub
 
     Public Sub ProcessMsg(ByVal lMsg As LongCANMsg)
-        Dim bits As Integer = EXTENDED_FRAME_BITS + 8 * lMsg.m_bDLC
-        If lMsg.m_idType = LongCANMsg.IDTypeEnum.Standard Then bits = STANDARD_FRAME_BITS + 8 * lMsg.m_bDLC
+        Dim bits As Integer = EXTENDED_FRAME_BITS
+        If lMsg.m_idType = LongCANMsg.IDTypeEnum.Standard Then bits = STANDARD_FRAME_BITS
+        bits += 8 * lMsg.m_bDLC
         SyncLock lockObj
             frames.Enqueue(New KeyValuePair(Of Double, Integer)(lMsg.m_dblTime, bits))
             bitsInWindow += bits
