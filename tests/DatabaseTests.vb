@@ -74,5 +74,26 @@ Public Class DatabaseTests
         Assert.Equal(25.0, signals("WheelSpeed").value)
         Assert.Equal("km/h", signals("WheelSpeed").units)
         Assert.Equal("CCVS", CANDef.msgDef.GetPGNNameFromDB(msg))
+        ' A BO_ line may start with spaces.
+        msg.m_dwID = &H18FEF200
+        Assert.Equal(12.5, Decode(msg)("Fuel").value)
+    End Sub
+
+    <Fact>
+    Public Sub CsvVersion21_LegacyRowsAfterTheHeader_AndAFileWithoutOne()
+        Dim file As String = DataFile("telnenix-2.1.csv")
+        Assert.Equal(file, CANDef.LoadDatabaseFile(file))
+        Dim msg As New LongCANMsg(8) With {.m_dwID = &H18FEF300}
+        msg.m_bData = New Byte() {1, 50, 0, 0, 0, 0, 0, 0}
+        Assert.Equal("Drive", Decode(msg)("Gear").valueEnum)
+        ' The size after a quoted value list is read.
+        Assert.Equal(7, CANDef.msgDef.GetSignalInputIDField("Gear"))
+        ' A blank line drops none of the rows after it.
+        msg.m_dwID = &H18FEF400
+        Assert.Equal(50.0, Decode(msg)("Fuel").value)
+
+        file = DataFile("telnenix-2.1-nopgn.csv")
+        Assert.Equal(file, CANDef.LoadDatabaseFile(file))
+        Assert.Equal("Oil pressure low", CANDef.msgDef.dtcDescriptionTable("ENG.100.3"))
     End Sub
 End Class

@@ -35,11 +35,14 @@ Public Class GlobalUpdateTests
         NetworkMgt.DisplaySuccessMsgBox = False
         NetworkMgt.DisplayFailureMsgBox = False
         AddHandler GlobalECUProgramming.ProgrammingStatus, AddressOf OnStatus
+        ' A debug file name without a backslash.
+        Dim debugFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "global-update-debug.txt")
         Try
+            GlobalECUProgramming.EnableDebugLogFile(debugFile)
             Using bus As New J1939TestBus("GLOBAL")
                 bus.ClaimOwnAddress()
                 Dim hex As New HexFileInfoClass With {.softwareVersion = "2.0.1", .totalByteCount = 25, .dataChecksum = &H1234ABCDUL,
-                    .configStringToDataTable = New Hashtable From {{"MN", "151"}, {"ECU P/N", "P100"}, {"ECU Ver", "B"}}}
+                    .configStringToDataTable = New Hashtable From {{"MN", "151"}, {"Prod Fam", "3"}, {"ECU P/N", "P100"}, {"ECU Ver", "B"}}}
                 Dim flash = hex.Flash
                 flash.numOfRegions = 2
                 flash.banksToErase = New Byte() {0, 1}
@@ -53,12 +56,12 @@ Public Class GlobalUpdateTests
                 ' The thread would otherwise keep Mono alive on a dialog if this test fails midway.
                 CType(GetType(GlobalECUProgramming).GetField("J1939LoadHexFileThread", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(programmer), Threading.Thread).IsBackground = True
 
-                ' 1. Which ECUs and which version: "<sw>*<P/N>*<Ver>*", NAME (manufacturer 151), field mask.
+                ' 1. Which ECUs and which version: "<sw>*<P/N>*<Ver>*", NAME (manufacturer 151, product family 3 above the ID), field mask.
                 Dim info As Byte() = ReadBAM(bus, &HFFAF)
                 Dim expected As New List(Of Byte) From {1, 4}
                 expected.AddRange(Text.Encoding.ASCII.GetBytes("2.0.1*P100*B*"))
-                expected.AddRange(BitConverter.GetBytes(151UL << 21))
-                expected.AddRange({2, 0})
+                expected.AddRange(BitConverter.GetBytes((151UL << 21) Or (3UL << 16)))
+                expected.AddRange({2, 2})
                 Assert.Equal(expected.ToArray(), info)
 
                 ' 2. Only once its own BAM is complete does it wait for an ECU that needs the update.
@@ -74,8 +77,12 @@ Public Class GlobalUpdateTests
                 ' 5. The file's checksum, LSB first.
                 Assert.Equal(New Byte() {6, &HCD, &HAB, &H34, &H12}, NextCommand(bus, 6))
                 Assert.True(J1939TestBus.WaitUntil(Function() states.Contains(GlobalECUProgramming.BLState.COMPLETE)))
+                GlobalECUProgramming.EnableDebugLogFile(Nothing)
+                Assert.Contains("Sending Program Info", IO.File.ReadAllText(debugFile))
             End Using
         Finally
+            GlobalECUProgramming.EnableDebugLogFile(Nothing)
+            IO.File.Delete(debugFile)
             RemoveHandler GlobalECUProgramming.ProgrammingStatus, AddressOf OnStatus
             NetworkMgt.DisplaySuccessMsgBox = True
             NetworkMgt.DisplayFailureMsgBox = True

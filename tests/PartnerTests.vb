@@ -73,6 +73,23 @@ Public Class PartnerTests
     End Sub
 
     <Fact>
+    Public Sub Reprogram_AStartThatFails_LeavesThePartnerFreeToRetry()
+        NetworkMgt.SendECUInfoRequests = False
+        Using bus As New J1939TestBus("PROG")
+            bus.Receive(&H18FEF230, 1, 2, 3, 4, 5, 6, 7, 8)
+            Dim engine As ECUPartner = Partner(bus, &H30)
+            ' A file without flash regions is refused with a message box, which the test closes.
+            Dim start = Task.Run(Function() engine.ReprogramECU(New HexFileInfoClass))
+            Assert.True(J1939TestBus.WaitUntil(Function() Application.OpenForms.Count > 0))
+            For Each box As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                box.BeginInvoke(Sub() box.Close())
+            Next
+            Assert.False(start.Result)
+            Assert.False(engine.Programming)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MessageStatistics_TimingAndCountsPerPartner()
         NetworkMgt.SendECUInfoRequests = False
         Using bus As New J1939TestBus("STAT")

@@ -259,15 +259,15 @@ Public Module CANDef
                         ElseIf lineEntry.Contains("DTC_DEF") Then
                             msgDef.AddDTCDefinition(lineEntry)
                         End If
-                    Loop Until lineEntry.Contains("PGN") Or (lineEntry Is Nothing)
+                    Loop Until streamReader.EndOfStream Or lineEntry.Contains("PGN")
                     If lineEntry.Contains("PGN") Then
                         ' After the line containing "PGN", every remaining line up to end of file
-                        ' goes to the legacy parser.
+                        ' goes to the legacy parser, blank lines skipped.
                         lineEntry = streamReader.ReadLine
 
                         'Read until end of file, run legacy AddMsgTableEntry
-                        While lineEntry <> Nothing
-                            msgDef.AddMsgTableEntryLegacy(lineEntry)
+                        While lineEntry IsNot Nothing
+                            If lineEntry <> "" Then msgDef.AddMsgTableEntryLegacy(lineEntry)
                             lineEntry = streamReader.ReadLine
                         End While
                     End If

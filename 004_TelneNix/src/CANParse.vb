@@ -700,7 +700,7 @@ Public Class CANParse
             valEnumString = valEnumString.Remove(0, 1)
 
             msgParameters = valEnumString.Split(","c)
-            If (index < msgParameters.Length) Then
+            If (1 < msgParameters.Length) Then
 
                 If (Not (msgParameters(1) Is Nothing)) Then
                     size = Val(msgParameters(1))
@@ -1448,6 +1448,7 @@ startLookHere:
         Dim splitLine() As String = lineEntry.Split(" "c)
         ' BO_ lines may have leading spaces. SG_ lines must begin with exactly one space.
         If (lineEntry.TrimStart(" "c).StartsWith("BO_ ")) Then   'BO_ starts a new message definition.
+            splitLine = lineEntry.TrimStart(" "c).Split(" "c)
             Dim tempMsg As UInt32 = splitLine(1)
             Dim newPGNStruct As New PGNStruct
             newPGNStruct.name = splitLine(2).TrimEnd(":"c)

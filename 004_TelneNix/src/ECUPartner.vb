@@ -304,8 +304,8 @@ Public Class ECUPartner
 
     ''' <summary>
     ''' Starts only from ONLINE or INACTIVE when no programming is already running.
-    ''' UpdateECUStatus is raised whether or not the start succeeds. Only the status is rolled
-    ''' back on failure.
+    ''' UpdateECUStatus is raised whether or not the start succeeds. The status and the
+    ''' Programming flag are rolled back on failure.
     ''' </summary>
     Public Function ReprogramECU(ByRef data As HexFileInfoClass) As Boolean
         Dim startCmdSuccess As Boolean = False
@@ -324,6 +324,7 @@ Public Class ECUPartner
 
             If (Not startCmdSuccess) Then
                 MyStatus = prevStatus
+                Programming = False
             End If
 
             RaiseEvent UpdateECUStatus()

@@ -64,8 +64,8 @@ Public Class ECUProgrammingClass
        Protected Overridable Sub Dispose(ByVal disposing As Boolean)
            If Not Me.disposedValue Then
                If disposing Then
-                   If Not IsNothing(loadHexFileWaitHandle) Then loadHexFileWaitHandle.Dispose()
                    J1939Update_Close()
+                   If Not IsNothing(loadHexFileWaitHandle) Then loadHexFileWaitHandle.Dispose()
                End If
            End If
            Me.disposedValue = True

@@ -82,7 +82,7 @@ Public Class ECUSim
         ElseIf PGN = 59904 Then
             Dim pgnRequested As Integer
             ' The requested PGN is 3 bytes, low byte first; e.g. 00 EE 00 gives 0xEE00 = 60928.
-            pgnRequested = lMsg.m_bData(0) + (CInt(lMsg.m_bData(1)) << 8) + (lMsg.m_bData(2) << 16)
+            pgnRequested = lMsg.m_bData(0) + (CInt(lMsg.m_bData(1)) << 8) + (CInt(lMsg.m_bData(2)) << 16)
             If pgnRequested = 60928 Then
                 ' A request that arrives before startup skips the start delay and our own request,
                 ' and goes straight to address selection.
@@ -94,6 +94,7 @@ Public Class ECUSim
                     ' THIS SEEMS KINDA RUDE THOUGH. THE OTHER NODE IS KNOCKING ON OUR DOOR.
 
 
+                    myAddress = myPreferredAddress
                     addrClaimState = AddressClaimStateEnum.ADDR_CLAIM_SELECTING_ADDRESS
                 ElseIf (addrClaimState = AddressClaimStateEnum.ADDR_CLAIM_SENT) Or _
                        (addrClaimState = AddressClaimStateEnum.ADDR_CLAIM_COMPLETE) Then
@@ -162,8 +163,8 @@ Public Class ECUSim
                 Case AddressClaimStateEnum.ADDR_CLAIM_SELECTING_ADDRESS
                     If (Environment.TickCount And Integer.MaxValue) > addrClaimRunAgainTicks Then
                         ' Relies on myAddress already holding the preferred address, set in
-                        ' NOT_STARTED. The deadline has already passed, so WAITING_TO_SEND sends
-                        ' the claim in this same call.
+                        ' NOT_STARTED or by a request that came before it. The deadline has
+                        ' already passed, so WAITING_TO_SEND sends the claim in this same call.
                         myAddress = GetAvailableSourceAddress(False)
                         addrClaimState = AddressClaimStateEnum.ADDR_CLAIM_WAITING_TO_SEND
                     End If

@@ -92,13 +92,17 @@ Public Class GlobalECUProgramming
             ' Asking again for the file already open keeps the writer that is there.
             If debugFilename = fileName Then Exit Sub
 
-            path = fileName.Remove(fileName.LastIndexOf("\"))
+            path = fileName.Remove(Math.Max(fileName.LastIndexOf("\"), 0))
 
             ' Logging stays off until the file is created, so a failure here leaves it disabled.
             writeToDebugFile = False
             Try
-                If Not System.IO.Directory.Exists(path) Then
+                If path <> "" AndAlso Not System.IO.Directory.Exists(path) Then
                     System.IO.Directory.CreateDirectory(path)
+                End If
+                If Not IsNothing(fWriter) Then
+                    fWriter.Close()
+                    fWriter = Nothing
                 End If
                 fWriter = IO.File.CreateText(fileName)
                 fWriter.WriteLine("// date " + Date.Now.ToString("ddd MMM dd,yyyy  hh:mm:ss tt"))
@@ -590,7 +594,7 @@ Public Class GlobalECUProgramming
             tempKey = "Prod Fam"
             If programData.configStringToDataTable.ContainsKey(tempKey) AndAlso
                 Not IsNothing(programData.configStringToDataTable(tempKey)) Then
-                Network.jSetSerialNo(lNAME, CInt(programData.configStringToDataTable(tempKey)))
+                Network.jSetSerialNo(lNAME, CInt(programData.configStringToDataTable(tempKey)) << 16)
                 lMask += PROD_FAM_MASK
             End If
         End If
