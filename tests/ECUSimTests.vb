@@ -30,7 +30,7 @@ Public Class ECUSimTests
             Assert.Equal(name, BitConverter.ToUInt64(claim.m_bData, 0))
             Assert.Equal(CByte(&H30), sim.address)
 
-            ' A request for the claim that reaches a simulation before its first update: it claims its preferred address.
+            ' A request for the claim that comes before a simulation's first update: it still claims its preferred address.
             Dim early As New ECUSim(name + 1UL, &H32, bus.Net, , , 100) With {.mActive = True}
             early.ProcessRxMsg(New LongCANMsg(3) With {.m_dwID = &H18EAFFF9, .m_bData = New Byte() {0, &HEE, 0}})
             Assert.True(bus.Net.AddSimulatedECU(early))
