@@ -22,11 +22,34 @@ Public Class NetworkTests
             Assert.Equal(&H12345UL, partner.name)
             Assert.True(partner.addressClaimed)
 
+            ' A higher NAME claiming F9 loses to ours; its claim again (as on a request) is handled too.
+            AddHandler NetworkMgt.CanMsgRxEvent, AddressOf CountHigherClaims
+            Try
+                bus.Claim(&HF9, UInt64.MaxValue)
+                bus.Claim(&HF9, UInt64.MaxValue)
+                Assert.True(J1939TestBus.WaitUntil(Function() higherClaims = 2))
+            Finally
+                RemoveHandler NetworkMgt.CanMsgRxEvent, AddressOf CountHigherClaims
+            End Try
+
             ' A lower NAME claiming F9 wins it: the network moves to the first free arbitrary address.
             bus.Claim(&HF9, 1UL)
             Assert.NotNull(bus.WaitForID(&H18EEFF80))
             Assert.Equal(CByte(&H80), bus.Net.MyAddress)
+
+            ' With 81-84 held by lower NAMEs too, losing 80 leaves no address: the network is no longer claimed.
+            For a As Integer = &H81 To &H84
+                bus.Claim(CByte(a), CULng(a))
+            Next
+            bus.Claim(&H80, 2UL)
+            Assert.True(J1939TestBus.WaitUntil(Function() bus.Net.MyAddress = 0 AndAlso Not bus.Net.MyAddressClaimed))
         End Using
+    End Sub
+
+    Private Shared higherClaims As Integer
+
+    Private Shared Sub CountHigherClaims(ByRef lMsg As LongCANMsg)
+        If lMsg.m_dwID = &H18EEFFF9 AndAlso BitConverter.ToUInt64(lMsg.m_bData, 0) = UInt64.MaxValue Then Threading.Interlocked.Increment(higherClaims)
     End Sub
 
     <Fact>
@@ -80,7 +103,97 @@ Public Class NetworkTests
             bus.Receive(&H18ECF930, &H11, 3, 1, &HFF, &HFF, 0, &HEF, 0)
             Assert.Equal(payload, ReadDataPackets(bus, &H18EB30F9, 3, payload.Length))
             bus.Receive(&H18ECF930, &H13, 20, 0, 3, &HFF, 0, &HEF, 0)
+            Assert.True(J1939TestBus.WaitUntil(Function() Not bus.Net.tp.TxInSession))
+
+            ' 30 sends to us and skips a sequence number: we abort to 30.
+            bus.Receive(&H18ECF930, &H10, 20, 0, 3, &HFF, 0, &HEF, 0)
+            Assert.Equal(&H11, bus.WaitForID(&H18EC30F9).m_bData(0))
+            bus.Receive(&H18EBF930, 1, 1, 2, 3, 4, 5, 6, 7)
+            bus.Receive(&H18EBF930, 3, 15, 16, 17, 18, 19, 20, &HFF)
+            Assert.Equal(&HFF, bus.WaitForID(&H18EC30F9).m_bData(0))
+            ' No data after our CTS: after 1.25 s we abort to 30 with reason timeout.
+            bus.Receive(&H18ECF930, &H10, 20, 0, 3, &HFF, 0, &HEF, 0)
+            Assert.Equal(&H11, bus.WaitForID(&H18EC30F9).m_bData(0))
+            Assert.Equal(New Byte() {&HFF, 3}, bus.WaitForID(&H18EC30F9).m_bData.Take(2).ToArray())
+
+            ' 30 aborts and at once starts again: the aborted session's timer does not end the new one.
+            bus.Receive(&H18ECF930, &H10, 20, 0, 3, &HFF, 0, &HEF, 0)
+            Assert.Equal(&H11, bus.WaitForID(&H18EC30F9).m_bData(0))
+            bus.Receive(&H18ECF930, &HFF, &HFF, &HFF, &HFF, &HFF, 0, &HEF, 0)
+            bus.Receive(&H18ECF930, &H10, 20, 0, 3, &HFF, 0, &HEF, 0)
+            Assert.Equal(&H11, bus.WaitForID(&H18EC30F9).m_bData(0))
+            Threading.Thread.Sleep(600)
+            bus.Receive(&H18EBF930, 1, 1, 2, 3, 4, 5, 6, 7)
+            Threading.Thread.Sleep(900)
+            bus.Receive(&H18EBF930, 2, 8, 9, 10, 11, 12, 13, 14)
+            bus.Receive(&H18EBF930, 3, 15, 16, 17, 18, 19, 20, &HFF)
+            Assert.Equal(&H13, bus.WaitForID(&H18EC30F9).m_bData(0))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub PropProgramming_RetriesTheBootloaderStart_WhenTheDeviceMissesIt()
+        NetworkMgt.SendECUInfoRequests = False
+        Using bus As New J1939TestBus("PP")
+            bus.Net.propProgramming.InitiatePropProgramming(&HF1, New List(Of String) From {":00000001FF"})
+            Dim start As Func(Of LongCANMsg, Boolean) = Function(m) m.m_dwID = &H18EFF110 AndAlso m.m_bData(0) = &H3C AndAlso m.m_bData(1) = &H53
+            Assert.NotNull(bus.WaitFor(start))
+            ' No reply: the start goes out again a second later.
+            Assert.NotNull(bus.WaitFor(start, 3000))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MemAccess_SendsTheCallersKeyForASeed_AbortsOnlyARunningRequest_KeepsSharedTables()
+        NetworkMgt.SendECUInfoRequests = False
+        Using bus As New J1939TestBus("MA")
+            bus.ClaimOwnAddress()
+            bus.Claim(&H30, &H12345UL)
+            bus.Claim(&H31, &H12346UL)
+            Assert.True(J1939TestBus.WaitUntil(Function() bus.Net.MyAddressToECUPartnerTable.ContainsKey(CByte(&H31))))
+            Dim partner As ECUPartner = bus.Net.MyAddressToECUPartnerTable.Item(CByte(&H30))
+            ' Nothing is running, so an abort does nothing.
+            partner.ma.AbortTPMASession(1)
+
+            ' A read with key 1234 that 30 answers PROCEED with seed ABCD: the key goes back.
+            Dim req As New MemAccess.MARequestStruct With {.command = MemAccess.MACommandByteEnum.MA_COMM_READ, .lengthRequested = 4, .pointer = &H1000, .keyOrUserLevel = &H1234US}
+            partner.ma.InitializeMAReqSession(req)
+            Assert.NotNull(bus.WaitForID(&H18D930F9))
+            bus.Receive(&H18D8F930, 4, 1, &HFF, &HFF, &HFF, &HFF, &HCD, &HAB)
+            Assert.Equal(New Byte() {&H34, &H12}, bus.WaitForID(&H18D930F9).m_bData.Skip(6).Take(2).ToArray())
+
+            ' One partner's memory access disposed: the shared descriptions stay for the others.
+            bus.Net.MyAddressToECUPartnerTable.Item(CByte(&H31)).ma.Dispose()
+            Assert.Equal("Security Error - Invalid Password", MemAccess.GetEDCParamString(&H1001))
+        End Using
+    End Sub
+
+    Private Shared ReadOnly handledInOrder As New Concurrent.ConcurrentQueue(Of Byte)
+
+    Private Shared Sub SlowOnFirst(ByRef lMsg As LongCANMsg)
+        If lMsg.m_dwID <> &H18FF5A30 Then Return
+        If lMsg.m_bData(0) = 1 Then Threading.Thread.Sleep(1000)
+        handledInOrder.Enqueue(lMsg.m_bData(0))
+    End Sub
+
+    <Fact>
+    Public Sub CloseObj_WhileAFrameIsHandled_TheNextNetworkHandlesFramesInOrder()
+        NetworkMgt.SendECUInfoRequests = False
+        AddHandler NetworkMgt.CanMsgRxEvent, AddressOf SlowOnFirst
+        Try
+            Using first As New J1939TestBus("C1")
+                first.Receive(&H18FF5A30, 1)
+                Threading.Thread.Sleep(100)
+            End Using
+            Using bus As New J1939TestBus("C2")
+                bus.Receive(&H18FF5A30, 1)
+                bus.Receive(&H18FF5A30, 2)
+                Assert.True(J1939TestBus.WaitUntil(Function() handledInOrder.Count = 3))
+                Assert.Equal(New Byte() {1, 1, 2}, handledInOrder.ToArray())
+            End Using
+        Finally
+            RemoveHandler NetworkMgt.CanMsgRxEvent, AddressOf SlowOnFirst
+        End Try
     End Sub
 
     <Fact>

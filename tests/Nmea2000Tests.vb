@@ -6,12 +6,12 @@ Public Class Nmea2000Tests
         If lMsg.m_bDLC > 8 Then reassembled.Enqueue(lMsg)
     End Sub
 
-    ''' <summary>GNSS Position Data, 47 bytes: sequence 5, day 19000 at 12:00, 45.5 N, 93.25 W, 250.5 m.</summary>
+    ''' <summary>GNSS Position Data, 47 bytes: sequence 5, day 19000 at 12:00:00.75, 45.5 N, 93.25 W, 250.5 m.</summary>
     Private Shared Function PositionData() As Byte()
         Dim p(46) As Byte
         p(0) = 5
         BitConverter.GetBytes(CUShort(19000)).CopyTo(p, 1)
-        BitConverter.GetBytes(432000000UI).CopyTo(p, 3)
+        BitConverter.GetBytes(432007500UI).CopyTo(p, 3)
         BitConverter.GetBytes(455000000000000000L).CopyTo(p, 7)
         BitConverter.GetBytes(-932500000000000000L).CopyTo(p, 15)
         BitConverter.GetBytes(250500000L).CopyTo(p, 23)
@@ -54,7 +54,7 @@ Public Class Nmea2000Tests
                 Assert.Equal(1.5708 * 180 / Math.PI, gps.cog, 6)
                 Assert.Equal(12.34, gps.sog, 6)
                 Assert.Equal(GPSSolution.GNSS_METHOD_ENUM.RTK_FIXED, gps.method)
-                Assert.Equal(New Date(1970, 1, 1).AddDays(19000).AddHours(12).AddMilliseconds(500), gps.time)
+                Assert.Equal(New Date(1970, 1, 1).AddDays(19000).AddHours(12).AddMilliseconds(750 + 500), gps.time)
 
                 ' The reassembled message is also offered for display.
                 Dim whole As LongCANMsg = reassembled.Single()
@@ -64,6 +64,13 @@ Public Class Nmea2000Tests
                 Assert.Equal(45.5, signals.First(Function(s) s.signalName = "Latitude").value, 9)
                 Assert.Equal(&H125, signals.First(Function(s) s.signalName = "Reference Station ID").value)
                 Assert.Equal("GNSS Position Data", Nmea2000Class.GetPGNName(129029))
+
+                ' 129027's deltas are shown in arc seconds: raw 360000 is 3.6.
+                Dim delta As New LongCANMsg(8) With {.m_dwID = &H9F80310}
+                Array.Copy(New Byte() {5, 200, 0, 0, &H80, &H40, &H7E, 5}, delta.m_bData, 8)
+                signals.Clear()
+                Assert.True(Nmea2000Class.GetParsedDataFromPGN(signals, delta))
+                Assert.Equal(3.6, signals.First(Function(s) s.signalName = "Delta Longitude").value, 9)
             End Using
         Finally
             RemoveHandler NetworkMgt.CanMsgRxEvent, AddressOf OnRx

@@ -103,6 +103,7 @@ Public Class FastPacketProtocol
             Try
                 If p <> "" AndAlso Directory.Exists(p) = False Then Directory.CreateDirectory(p)
 
+                If IsNothing(fWriter) = False Then fWriter.Close()
                 fWriter = File.CreateText(fileName)
 
                 fWriter.WriteLine("// date " & DateTime.Now().ToString("ddd MMM dd,yyyy  hh:mm:ss tt"))
@@ -216,6 +217,7 @@ Public Class FastPacketProtocol
                 fWriter.Flush()
                 fWriter.Close()
                 fWriter = Nothing
+                debugFilename = Nothing
             Catch
                 MsgBox("Failed to flush fWriter in Fast-Packet Protocol in CloseObj()", , "File IO Error!")
             End Try

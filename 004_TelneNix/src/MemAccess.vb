@@ -213,7 +213,6 @@ Public Class MemAccess
                                             'This device requires a key. Next state must be to respond with the key.
                                             MATmr.Interval = 250
                                             currentMA.stateTimeStampMs = 0
-                                            currentMA.maRequestMsg.keyOrUserLevel = key
                                             currentMA.currentState = MemAccess.MAStateEnum.MA_PROCEED_WITH_KEY
                                         End If
                                         txThreadWaitHandle.Set()
@@ -454,10 +453,12 @@ Public Class MemAccess
 
     Private Sub MA_AbortTimer_Event(ByVal source As Object, ByVal e As System.Timers.ElapsedEventArgs)
         MATmr.Enabled = False
-        If Not IsNothing(currentMA) Then
+        maMutex.WaitOne()
+        If Not IsNothing(currentMA) AndAlso currentMA.currentState <> MemAccess.MAStateEnum.MA_FINISHED Then
             RaiseEvent MemAccessOPComplete(currentMA.maRequestMsg, currentMA.txBuffer, currentMA.ID, MemAccess.MAOpStatus.TIMEOUT)
             currentMA.currentState = MemAccess.MAStateEnum.MA_ABORT
         End If
+        maMutex.ReleaseMutex()
     End Sub
 
     'with this function, the main systems have no need to access the thread and interfere with the processing
@@ -590,7 +591,8 @@ Public Class MemAccess
     Public Sub AbortTPMASession(ByVal ID As Integer)
 
         'Is this the currently executing session?
-        If currentMA.ID = ID Then
+        maMutex.WaitOne()
+        If Not IsNothing(currentMA) AndAlso currentMA.ID = ID Then
             For Each tMa As MAClass In currentQueue
                 tMa.currentState = MAStateEnum.MA_ABORT
             Next
@@ -598,6 +600,7 @@ Public Class MemAccess
         Else
             'Queued sessions that are not yet executing are left as they are
         End If
+        maMutex.ReleaseMutex()
     End Sub
 
     Private Function GetMAPartnerAddress(ByRef maRequestMsg As MARequestStruct) As Byte
@@ -759,16 +762,7 @@ Public Class MemAccess
                 If Not IsNothing(MATmr) Then MATmr.Dispose()
                 If Not IsNothing(maQueue) Then maQueue = Nothing
             End If
-
-            If Not IsNothing(EDCParamDefTable) Then
-                EDCParamDefTable.Clear()
-                EDCParamDefTable = Nothing
-            End If
-
-            If Not IsNothing(DM15StatusDefTable) Then
-                DM15StatusDefTable.Clear()
-                DM15StatusDefTable = Nothing
-            End If
+            ' EDCParamDefTable and DM15StatusDefTable are shared with the other instances, so they stay.
 
         End If
         Me.disposedValue = True

@@ -363,11 +363,13 @@ Public Class Network
                     'change addresses and try again
                     mySourceAddress = GetAvailableAddress()
                     ' A claim for our address with a lower name beats ours, so we move.
-                    ' GetAvailableAddress returns 0 when nothing fits. Then no claim is sent and
-                    ' our address is left at 0.
+                    ' GetAvailableAddress returns 0 when nothing fits. Then no claim is sent, our
+                    ' address is left at 0 and no longer counts as claimed.
                     If mySourceAddress <> 0 Then
                         addressClaimed = True
                         SendMyAddressClaim()
+                    Else
+                        addressClaimed = False
                     End If
 
                 Else 'let the ecu sending this claim have the current unclaimed address
@@ -386,8 +388,8 @@ Public Class Network
                         newECU.ECUSimReference = simECUTable.Item(name)
                     End If
 
-                    ' Hashtable.Add throws if this name is already a key.
-                    nameToECUPartnerTable.Add(name, newECU)
+                    ' The same claimant may claim again (e.g. on a request), so its entry is replaced.
+                    nameToECUPartnerTable.Item(name) = newECU
                     RaiseEvent AddressTableUpdate()
                 End If
 
@@ -1149,9 +1151,9 @@ Public Class Network
                     ver = 0 'end of file reached and <Version> tag not found
                     Exit Do
                 End If
-                ' The tag must start the line: "<Version>1" gives 1. CInt throws if the text after
-                ' the tag is not a number.
-                ver = CInt(fileData.Remove(0, srch.Length)) 'extract the version from the data
+                ' The tag must start the line: "<Version>1" gives 1. Text after the tag that is not
+                ' a number gives 0, and the settings are ignored.
+                ver = CInt(Val(fileData.Remove(0, srch.Length))) 'extract the version from the data
 
                 Exit Do
 
@@ -1531,6 +1533,7 @@ Public Class Network
         If Not Me.disposedValue Then
             If disposing Then
                 DisposeAllECUsInTable()
+                RemoveHandler CANDef.NewDBLoaded, AddressOf NewDatabaseLoadedEvent
 
                 tp.Dispose()
                 nmea2000.CloseObj()

@@ -141,11 +141,12 @@ Public Module NetworkMgt
 
     ''' <summary>
     ''' Safe to call repeatedly. CreateNetwork calls it on every success, so the first network
-    ''' created starts the receive thread.
+    ''' created starts the receive thread, once the thread stopped by CloseObj has ended.
     ''' </summary>
     Public Sub Initialize()
         If initialized Then Return
         initialized = True
+        If Not IsNothing(RxConsumingThread) Then RxConsumingThread.Join()
         canRxMsgs = New BlockingCollection(Of LongCANMsg) 'initialize concurrent queue
         RxConsumingThreadStop = False
         RxConsumingThread = New Threading.Thread(AddressOf CanRxMsgConsumingThread)

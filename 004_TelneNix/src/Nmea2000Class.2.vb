@@ -172,7 +172,7 @@ Partial Public Class Nmea2000Class
     ''' <summary>
     ''' Adds whole days and then seconds to the 1970 epoch. Values are the parameters as received.
     ''' </summary>
-    Private Shared Function GetDateFromPositionDate_Time(ByVal daysSinceJan1_1970 As Integer, ByVal timeOfDay As Integer) As Date
+    Private Shared Function GetDateFromPositionDate_Time(ByVal daysSinceJan1_1970 As Integer, ByVal timeOfDay As Double) As Date
         Dim myDate As Date = New DateTime(621355968000000000) 'jan 1, 1970
         myDate = myDate.AddDays(daysSinceJan1_1970)
         myDate = myDate.AddSeconds(timeOfDay)
@@ -256,7 +256,7 @@ Partial Public Class Nmea2000Class
                     ' The low byte is zero, so the division is exact and restores the 24-bit
                     ' magnitude with its sign. Bytes FF FF FF give -256 / 256 = -1.
                     temp = temp / CType(256, Int32)
-                    locParsedSignalStruct.value = CType(temp * 1.0E-6, Double)
+                    locParsedSignalStruct.value = CType(temp * 1.0E-5, Double)
                     locParsedSignalStruct.units = "sec"
                     parsedDataList.Add(locParsedSignalStruct)
 
@@ -267,7 +267,7 @@ Partial Public Class Nmea2000Class
                     temp = temp Or (CType(lMsg.m_bData(6), Int32) << 16)
                     temp = temp Or (CType(lMsg.m_bData(5), Int32) << 8)
                     temp = temp / 256
-                    locParsedSignalStruct.value = CType(temp * 1.0E-6, Double)
+                    locParsedSignalStruct.value = CType(temp * 1.0E-5, Double)
                     parsedDataList.Add(locParsedSignalStruct)
                 Case NMEA_2000_PGN_ENUM.ALTITUDE_DELTA_HP_RAPID_UPDATE_PGN
                     Dim locParsedSignalStruct As New CANParse.ParsedSignalStruct

@@ -96,6 +96,7 @@ Public Class Nmea2000Class
                     Directory.CreateDirectory(dir)
                 End If
 
+                If Not IsNothing(fWriter) Then fWriter.Close()
                 fWriter = File.CreateText(fileName)
                 fWriter.WriteLine("// date " & Date.Now.ToString("ddd MMM dd,yyyy  hh:mm:ss tt"))
                 fWriter.WriteLine("Nmea2000 Debug")
@@ -195,6 +196,7 @@ Public Class Nmea2000Class
                 fWriter.Flush()
                 fWriter.Close()
                 fWriter = Nothing
+                debugFilename = Nothing
             Catch
                 MsgBox("Failed to flush fWriter in Nmea2000Class in CloseObj()", MsgBoxStyle.OkOnly, "File IO Error!")
             End Try

@@ -239,8 +239,10 @@ Public Class PropProgClass
         End If
 
         ' The state is already waitingForBootLoadEntry, so a &HD0 or &HD1 reply drives the next
-        ' step.
+        ' step; without one the timer retries the start after 1 s.
         SendStartBootloaderMsg()
+        PPTmr.Interval = 1000
+        PPTmr.Enabled = True
 
     End Sub
 

@@ -203,6 +203,7 @@ Public Class TransportProtocol
             If lMsg.m_bData(0) = CommandByteEnum.ABORT Then
                 If tpHash.ContainsKey(key) Then
                     Dim tmpTP As tpMsg = CType(tpHash(key), tpMsg)
+                    tmpTP.TPRxTmr.Enabled = False
                     tpHash.Remove(key)
                     tmpTP = Nothing
                 End If
@@ -329,7 +330,7 @@ Public Class TransportProtocol
                     tmpTP.TPRxTmr.Enabled = False
                     tmpTP.abortReason = TransportProtocol.AbortTableKeys.UNEXPECTED_SEQUENCE_NUMBER
                     If tmpTP.type = TypeEnum.CMDT And GetDestAddress(lMsg) = Parent.MyAddress Then
-                        SendTPAbortUnexpectedSequence(tmpTP.pgn, tmpTP.sourceAddr, tmpTP.destAddr)
+                        SendTPAbortUnexpectedSequence(tmpTP.pgn, tmpTP.destAddr, tmpTP.sourceAddr)
                     End If
                     lMsg.MyEString = AbortDescriptionTable.Item(TransportProtocol.AbortTableKeys.UNEXPECTED_SEQUENCE_NUMBER) + "at packet " + CStr(curIndex)
                     tpHash.Remove(key)
@@ -576,9 +577,7 @@ Public Class TransportProtocol
         tmpMsg.m_bData(6) = (pgn >> 8) And &HFF
         tmpMsg.m_bData(7) = (pgn >> 16) And &HFF
 
-        If Not IsNothing(currentTpTxMsg) Then
-            NetworkMgt.TxMsgHandler(tmpMsg, Nothing, currentTpTxMsg.networkID, Nothing)
-        End If
+        NetworkMgt.TxMsgHandler(tmpMsg, Nothing, Parent, Nothing)
     End Sub
 
     Private Sub SendTPAbortTimeout(ByVal pgn As Integer, ByVal sa As Byte, ByVal da As Byte)
@@ -597,9 +596,7 @@ Public Class TransportProtocol
         tmpMsg.m_bData(6) = (pgn >> 8) And &HFF
         tmpMsg.m_bData(7) = (pgn >> 16) And &HFF
 
-        If Not IsNothing(currentTpTxMsg) Then
-            NetworkMgt.TxMsgHandler(tmpMsg, Nothing, currentTpTxMsg.networkID, Nothing)
-        End If
+        NetworkMgt.TxMsgHandler(tmpMsg, Nothing, Parent, Nothing)
     End Sub
 
     Dim tpIndex As Integer = 0
