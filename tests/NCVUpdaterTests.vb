@@ -76,6 +76,18 @@ Public Class NCVUpdaterTests
         Assert.Equal(17, info.Flash.numOfRegions)
     End Sub
 
+    ''' <summary>An NCV's message intervals of 1 s and 2 s have a standard deviation of 0.707 s.</summary>
+    <Fact>
+    Public Sub NCV_IntervalSpreadIsTheStandardDeviation()
+        Dim ncv As New HawkeyeNCVAutoUpdater.NCV(Nothing)
+        For Each t As Double In {1.0, 2.0, 4.0}
+            Dim msg As New LongCANMsg(8)
+            msg.m_dblTime = t
+            ncv.AddCanMsg(msg)
+        Next
+        Assert.Equal(Math.Sqrt(0.5), ncv.mStdDev.GetStandardDeviation(), 9)
+    End Sub
+
     <Theory>
     <InlineData(":03001000010203E8")>
     <InlineData(":03001000010203ZZ")>

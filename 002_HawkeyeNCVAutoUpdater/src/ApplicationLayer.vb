@@ -441,7 +441,7 @@ Public Class ApplicationLayer
                             End If
                         End If
                     End If
-                    If count >= 300 Then
+                    If count >= 300 And updaterState = UpdaterStateEnum.US_WAITING_FOR_DEVICES Then
                         WriteToDebugFile("Software ID or ECU ID has not been completely recieved. Shutting down", Logger.LogLevelEnum.LL_DEBUG)
                         Dim index As Integer = 1
                         For Each ncvItem As NCV In ncvObjects.Values
@@ -549,8 +549,8 @@ Public Class ApplicationLayer
                             deviceProgrammingAttempts += 1
                             WriteToDebugFile("Another programming attempt for ECU @ Address: " + Hex(deviceUnderProgram.ECU.address), Logger.LogLevelEnum.LL_VERBOSE)
                             WriteToDebugFile("  ECU @ Address: " + Hex(deviceUnderProgram.ECU.address) + " with SN: " + deviceUnderProgram.ECU.GetECUSN() + " could not validate software version on attempt " + CStr(deviceProgrammingAttempts), Logger.LogLevelEnum.LL_DEBUG)
-                            deviceUnderProgram.ECU.ReprogramECU(selectedHexFileInfo)
                             updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING
+                            deviceUnderProgram.ECU.ReprogramECU(selectedHexFileInfo)
                         End If
                     End If
 
@@ -576,8 +576,8 @@ Public Class ApplicationLayer
                         deviceProgrammingAttempts += 1
                         WriteToDebugFile("Another programming attempt for ECU @ Address: " + Hex(deviceUnderProgram.ECU.address), Logger.LogLevelEnum.LL_VERBOSE)
                         WriteToDebugFile("  ECU @ Address: " + Hex(deviceUnderProgram.ECU.address) + " with SN: " + deviceUnderProgram.ECU.GetECUSN() + " could not update device on attempt " + CStr(deviceProgrammingAttempts), Logger.LogLevelEnum.LL_DEBUG)
-                        deviceUnderProgram.ECU.ReprogramECU(selectedHexFileInfo)
                         updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING
+                        deviceUnderProgram.ECU.ReprogramECU(selectedHexFileInfo)
                     End If
 
                 Case UpdaterStateEnum.US_TARGET_ECU_UPDATE_COMPLETE

@@ -241,6 +241,12 @@ Public Class HawkeyeNCVAutoUpdater
             ' Logs go to a Logs folder beside the firmware file; C:\fw\ncv.hex gives C:\fw\Logs\.
             Dim logPath As String = ofd.FileName.Substring(0, ofd.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1)
             logPath += "Logs\"
+            ' An updater started from the command line is closed as FormClosing closes it.
+            If Not IsNothing(app) Then
+                RemoveHandler app.UpdateGUI, AddressOf UpdateUI
+                RemoveHandler app.ShutDownOnError, AddressOf Shutdown
+                app.CloseObj()
+            End If
             app = New ApplicationLayer(ofd.FileName, False, logPath, Logger.LogLevelEnum.LL_VERBOSE, False)    'init new app object with new NCV file
 
             If Not IsNothing(app) Then

@@ -13,8 +13,8 @@ Public Class RollingVariance
         MyBase.AddDataPoint(data)
         mS += (data - mPreviousAvg) * (data - mAvg)
         If mCount > 1 Then
-            ' Sample variance mS/(n-1) needs two points, so it stays 0 until then.
-            mStdDev = mS / (mCount - 1)
+            ' The sample variance mS/(n-1) needs two points, so the deviation stays 0 until then.
+            mStdDev = Math.Sqrt(mS / (mCount - 1))
         End If
     End Sub
 
