@@ -104,9 +104,9 @@ Public Class AutomationScriptClass
 
             Select Case (lineTag) 'what do we have to do?
                 Case "RunScript"
-                    ' Only takes effect from AS_SCRIPT_NOT_STARTED. It clears triggers left from
-                    ' an earlier script before the version line is read.
-                    If (automationState = AUTOMATION_STATE_ENUM.AS_SCRIPT_NOT_STARTED) Then
+                    ' Only takes effect from AS_SCRIPT_NOT_STARTED or AS_SCRIPT_FINISHED. It clears
+                    ' triggers left from an earlier script before the version line is read.
+                    If (automationState = AUTOMATION_STATE_ENUM.AS_SCRIPT_NOT_STARTED) Or (automationState = AUTOMATION_STATE_ENUM.AS_SCRIPT_FINISHED) Then
                         onEventList.Clear()
                         automationState = AUTOMATION_STATE_ENUM.AS_WAITING_FOR_VERSION
                     End If
@@ -182,9 +182,8 @@ Public Class AutomationScriptClass
                             msg.m_bData(i) = CByte("&h" & dataSplit(3 + i))
                         Else
                             MsgBox("Error processing message data in automation script.")
-                            ' This Exit For ends only the byte loop, and the message is still sent
-                            ' below.
-                            Exit For
+                            ' The message is not sent; the script goes on with its next line.
+                            GoTo exit_error
                         End If
                     Next
 
@@ -311,7 +310,7 @@ Public Class AutomationScriptClass
                                 msg.m_bData(i) = CByte("&h" & dataSplit(3 + i))
                             Else
                                 MsgBox("Error processing message data in automation script.")
-                                Exit For
+                                GoTo exit_error
                             End If
                         Next
                         Dim currentAction As New EventActionStruct
@@ -328,10 +327,9 @@ Public Class AutomationScriptClass
                     If (automationState = AUTOMATION_STATE_ENUM.AS_ON_EVENT) Then
                         automationState = AUTOMATION_STATE_ENUM.AS_IDLE
 
-                        ' EventTriggerStruct is a Structure, so IsNothing is always False here and
-                        ' the trigger is always added. A trigger only becomes active once it is in
-                        ' onEventList.
-                        If Not IsNothing(currentOnEventTrigger) Then
+                        ' A block whose OnRxMsg line could not be read has no filter and is not
+                        ' added. A trigger only becomes active once it is in onEventList.
+                        If Not IsNothing(currentOnEventTrigger.eventTrigger) Then
                             onEventList.Add(currentOnEventTrigger)
                         End If
 
@@ -342,7 +340,7 @@ Public Class AutomationScriptClass
                     ' Unlike EvActTx, this read starts immediately during parsing and is not
                     ' stored as an action of the open trigger.
                     If (automationState = AUTOMATION_STATE_ENUM.AS_ON_EVENT) Then
-                        If Not IsNothing(mECUPartner) Then
+                        If Not IsNothing(mECUPartner) And mMAActiveID = 0 Then
 
 
                             ' Path and range parsing work the same way as in MemDirectReadRequest
@@ -368,10 +366,12 @@ Public Class AutomationScriptClass
                                     End If
                                 End If
 
-                                savePath = savePath.Remove(savePath.LastIndexOf("\"))
+                                If savePath.Contains("\") Then
+                                    savePath = savePath.Remove(savePath.LastIndexOf("\"))
 
-                                If Not IO.Directory.Exists(savePath) Then
-                                    IO.Directory.CreateDirectory(savePath)
+                                    If Not IO.Directory.Exists(savePath) Then
+                                        IO.Directory.CreateDirectory(savePath)
+                                    End If
                                 End If
 
                             Else 'no filename to write to so create new generic filename
@@ -430,7 +430,8 @@ Public Class AutomationScriptClass
                     End If
                 Case "MemDirectReadRequest"
 
-                    If Not IsNothing(mECUPartner) Then
+                    ' A line met while an earlier line's read runs is refused, as one met after it is.
+                    If Not IsNothing(mECUPartner) And mMAActiveID = 0 Then
 
 
                         ' The payload is an optional quoted file path followed by
@@ -463,10 +464,12 @@ Public Class AutomationScriptClass
                                 End If
                             End If
 
-                            savePath = savePath.Remove(savePath.LastIndexOf("\"))
+                            If savePath.Contains("\") Then
+                                savePath = savePath.Remove(savePath.LastIndexOf("\"))
 
-                            If Not IO.Directory.Exists(savePath) Then
-                                IO.Directory.CreateDirectory(savePath)
+                                If Not IO.Directory.Exists(savePath) Then
+                                    IO.Directory.CreateDirectory(savePath)
+                                End If
                             End If
 
                         Else 'no filename to write to so create new generic filename
@@ -724,8 +727,10 @@ exit_error:
 
             ElseIf status = MemAccess.MAOpStatus.TIMEOUT Or status = MemAccess.MAOpStatus.BUSY_PARTNER Then
                 ' A failed read still writes its block below, with eof False.
+                RemoveHandler mECUPartner.ma.MemAccessOPComplete, AddressOf MemAccessOpCompleteWindow
                 RaiseEvent AutomationScriptComplete(scriptName, False, mECUPartner)
                 mECUPartner = Nothing
+                mMAActiveID = 0
             Else
                 RaiseEvent AutomationScriptProgressUpdate(scriptName, mECUPartner.ma.GetMultiSessionCompletePercent, mECUPartner)
             End If
@@ -751,6 +756,7 @@ exit_error:
             If eof Then
                 RaiseEvent AutomationScriptComplete(scriptName, True, mECUPartner)
                 mECUPartner = Nothing
+                mMAActiveID = 0
             End If
         End If
     End Sub

@@ -364,9 +364,8 @@ Public Class UpdaterApplicationLayer
                 ecuFilter = New ECUProgrammingFilterClass(targInfoStructure)
             End If
 
-            ' This is true even when no file info was parsed, and in that case ecuFilter stays
-            ' Nothing.
-            retVal = True
+            ' False when no file info was parsed, as ecuFilter then stays Nothing.
+            retVal = Not IsNothing(hexFileInfo)
 
         Else
             MsgBox("File not selected or content may be invalid", Title:="File specification warning")
@@ -387,7 +386,7 @@ Public Class UpdaterApplicationLayer
             ' 10.
             If "&H" & my_HexFile(hexline).Substring(7, 2) > 5 Then
                 MsgBox("This type of file cannot be loaded using this method!", MsgBoxStyle.Exclamation, "Error!")
-
+                RaiseEvent ShutDownOnError()
                 Exit Sub
             End If
         Next

@@ -111,6 +111,10 @@ Public Class frmMain
             mMemReader.CloseObj()
             mMemReader = Nothing
         End If
+        If Not IsNothing(mMemWriter) Then
+            mMemWriter.CloseObj()
+            mMemWriter = Nothing
+        End If
     End Sub
 
     Private Sub mrObjectShutdown_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles mrObjectShutdown.Tick
