@@ -118,6 +118,69 @@ Public Class CANInterfaceTests
         End Try
     End Sub
 
+    ''' <summary>An 11-bit frame keeps its ID type on the way out and on the way in.</summary>
+    <Theory>
+    <InlineData(InterfaceType.VECTOR_CAN_PROBE)>
+    <InlineData(InterfaceType.IXXAT_CAN_PROBE)>
+    Public Sub Probe_StandardFrames_KeepTheirIdType(ByVal type As InterfaceType)
+        Dim onBus As New BlockingCollection(Of LongCANMsg)
+        Dim bus As SimBus.Bus = StartBus(onBus)
+        Try
+            Using probe As New Probe(type)
+                Assert.Equal(Status.CH_CONNECTED, probe.Connect())
+                Dim sent As New LongCANMsg(1, Nothing, LongCANMsg.IDTypeEnum.Standard)
+                sent.m_dwID = &H321
+                sent.m_Network = probe.Key
+                Assert.True(probe.Can.AddTxMsgToHwdQueue(sent))
+                Assert.Equal(LongCANMsg.IDTypeEnum.Standard, WaitFor(onBus, &H321).m_idType)
+
+                Dim put As New LongCANMsg(1, Nothing, LongCANMsg.IDTypeEnum.Standard)
+                put.m_dwID = &H123
+                bus.Put(put, Me)
+                Assert.Equal(LongCANMsg.IDTypeEnum.Standard, WaitFor(probe.Received, &H123).m_idType)
+            End Using
+        Finally
+            bus.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>A probe disconnected and connected again still connects and receives.</summary>
+    <Theory>
+    <InlineData(InterfaceType.SYSWORXX_CAN_PROBE)>
+    <InlineData(InterfaceType.IXXAT_CAN_PROBE)>
+    Public Sub Probe_Reconnected_ReceivesFrames(ByVal type As InterfaceType)
+        Dim onBus As New BlockingCollection(Of LongCANMsg)
+        Dim bus As SimBus.Bus = StartBus(onBus)
+        Try
+            Using probe As New Probe(type)
+                Assert.Equal(Status.CH_CONNECTED, probe.Connect())
+                probe.Can.DisconnectFromCANProbe(probe.Key)
+                Assert.Equal(Status.CH_CONNECTED, probe.Connect())
+                ' Once its first frame is on the bus, the bus has the probe attached again.
+                probe.Send(&H18FEF1F9, 1)
+                Assert.NotNull(WaitFor(onBus, &H18FEF1F9))
+                Dim put As New LongCANMsg(1)
+                put.m_dwID = &H18FEF100
+                bus.Put(put, Me)
+                Assert.NotNull(WaitFor(probe.Received, &H18FEF100))
+            End Using
+        Finally
+            bus.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>When the first hardware probe tried cannot connect, the next one is tried.</summary>
+    <Fact>
+    Public Sub FirstAvailable_FirstFails_NextConnects()
+        Using probe As New Probe(InterfaceType.TCP_CAN_INTERFACE)
+            Dim key As Object = Nothing
+            Assert.Equal(Status.CH_CONNECTED, probe.Can.ConnectToFirstAvailableHardwareProbe(key))
+            ' The Vector probe, first in the table's order, connects again only after a rescan.
+            probe.Can.DisconnectFromCANProbe(key)
+            Assert.Equal(Status.CH_CONNECTED, probe.Can.ConnectToFirstAvailableHardwareProbe(key))
+        End Using
+    End Sub
+
     ''' <summary>
     ''' A rescan's registration of a known probe leaves its entry, connected state included; an
     ''' unknown key cannot connect.

@@ -444,7 +444,7 @@ Public Class CANInterfaceClass
         ' the table below.
         probe.appHandle = lAppHandle
         probe.connected = result
-        probeTable.Item(key) = probe
+        If probeTable.ContainsKey(key) Then probeTable.Item(key) = probe
 
         ' all registered clients who want status change results...
         RaiseEvent CANConnectionStatusChange(probeTable, HWConnectionStatusEnum.HW_STATUS_UPDATE)
@@ -457,7 +457,8 @@ Public Class CANInterfaceClass
         Dim probe As InterfaceInfoStruct
 
         Dim result As ChannelConnectionStatusEnum = ChannelConnectionStatusEnum.CH_NOT_CONNECTED
-        For Each item In probeTable
+        ' ConnectToCANProbe writes each tried entry back into probeTable, so a copy is walked.
+        For Each item In CType(probeTable.Clone(), Hashtable)
             probe = item.Value
             If (probe.isPhysicalHardware = True) Then
                 ' Only channel 0 of each physical device is tried. Hashtable order is unspecified,
@@ -522,7 +523,7 @@ Public Class CANInterfaceClass
         probe = probeTable.Item(key)
         ' appHandle is not updated here, unlike in ConnectToCANProbe.
         probe.connected = result
-        probeTable.Item(key) = probe
+        If probeTable.ContainsKey(key) Then probeTable.Item(key) = probe
 
         RaiseEvent CANConnectionStatusChange(probeTable, HWConnectionStatusEnum.HW_STATUS_UPDATE)
 
@@ -567,7 +568,7 @@ Public Class CANInterfaceClass
 
     Public Function DisconnectFromCANProbe(ByRef key As Object, Optional ByVal lAppHandle As Object = Nothing) As ChannelConnectionStatusEnum
         Dim result As ChannelConnectionStatusEnum = ChannelConnectionStatusEnum.CH_NOT_CONNECTED
-        ' Read before the Try. A key missing from the table gives a default struct, which is
+        ' Read before the Try. A key missing from the table gives a default struct, which is not
         ' written back below.
         Dim probe As InterfaceInfoStruct = probeTable.Item(key)
         Dim type As InterfaceTypeEnum
@@ -597,7 +598,7 @@ Public Class CANInterfaceClass
         End Try
 
         probe.connected = result
-        probeTable.Item(key) = probe
+        If probeTable.ContainsKey(key) Then probeTable.Item(key) = probe
 
         RaiseEvent CANConnectionStatusChange(probeTable, HWConnectionStatusEnum.HW_STATUS_UPDATE)
 

@@ -189,7 +189,7 @@ Public Class IXXATCanProbeHWInterface
                             serText = hwUID.ToString
                         End If
 
-                        DriverOpenResult = InitSocket(0)
+                        DriverOpenResult = InitSocket(0, baud)
 
                         If DriverOpenResult.Contains("SUCCESS") Then
                             ' ProbeTableValue is a structure, so tmpPtv is a copy; the new
@@ -197,16 +197,16 @@ Public Class IXXATCanProbeHWInterface
                             ' only when InitSocket succeeds.
                             probeTable(myHandle) = tmpPtv
                             tmpCANStatus = CANInterfaceClass.ChannelConnectionStatusEnum.CH_CONNECTED
+
+                            rxThread = New Threading.Thread(AddressOf ReceiveThreadFunc)
+                            ' ReceiveThreadFunc uses this name as its probeTable key, so it must match
+                            ' the handle built during the scan ("type:objectId.channel") or the thread
+                            ' never finds its entry and queues nothing.
+                            rxThread.Name = 3 & ":" & tmpDevIdx & ".0"
+
+
+                            rxThread.Start()
                         End If
-
-                        rxThread = New Threading.Thread(AddressOf ReceiveThreadFunc)
-                        ' ReceiveThreadFunc uses this name as its probeTable key, so it must match
-                        ' the handle built during the scan ("type:objectId.channel") or the thread
-                        ' never finds its entry and queues nothing.
-                        rxThread.Name = 3 & ":" & tmpDevIdx & ".0"
-
-
-                        rxThread.Start()
 
                     End If
                 Loop
@@ -220,7 +220,7 @@ Public Class IXXATCanProbeHWInterface
 
     End Function
 
-    Private Function InitSocket(ByVal canNo As Byte) As String
+    Private Function InitSocket(ByVal canNo As Byte, ByVal baud As CANInterfaceClass.BaudRateEnum) As String
 
         ' prepare a CAN channel
         Dim mBalObj As IBalObject
@@ -255,9 +255,8 @@ Public Class IXXATCanProbeHWInterface
 
             ' initialize controller
             Dim canOp As Byte = &H3
-            ' The line always runs at 250 kbit/s, whatever baud value was passed to
-            ' _connectToCANprobe.
-            Dim CanBaud = CanBitrate.Cia250KBit
+            ' The line runs at the baud value passed to _connectToCANprobe.
+            Dim CanBaud As CanBitrate = Choose(baud + 1, CanBitrate.Cia125KBit, CanBitrate.Cia250KBit, CanBitrate.Cia500KBit, CanBitrate.Cia1000KBit)
 
             mCanCtl.InitLine(canOp, CanBaud)
             Dim accCode As UInt32 = 0
@@ -330,11 +329,6 @@ Public Class IXXATCanProbeHWInterface
 
         CloseVciObjects(True)
 
-        ' Only the constructor sets these collections, so after a close no frames are queued and
-        ' no status is reported.
-        msgRxCollection = Nothing
-        msgStatusCollection = Nothing
-
     End Sub
 
     Private Sub CloseVciObjects(ByVal closeVciObject As Boolean)
@@ -393,8 +387,7 @@ Public Class IXXATCanProbeHWInterface
                         While mReader.ReadMessage(tmpMsg)
 
                             Dim tmpObj As Object = Nothing
-                            ' Received frames are always tagged EXTENDED, matching TransmitMsg,
-                            ' which always sends extended frames.
+                            ' Frames start as EXTENDED; ConvertToLongCanMsg tags 11-bit ones Standard.
                             tmpMsgStr = New LongCANMsg(tmpMsg.DataLength, tmpObj, LongCanMsgLib.LongCANMsg.IDTypeEnum.EXTENDED)
                             ConvertToLongCanMsg(tmpMsgStr, tmpMsg)
                             tmpMsgStr.m_Network = tmpProbeTableValue.appHandle
@@ -442,7 +435,7 @@ Public Class IXXATCanProbeHWInterface
             vciMsg.DataLength = lMsg.m_bDLC
             vciMsg.SelfReceptionRequest = False
 
-            vciMsg.ExtendedFrameFormat = True
+            vciMsg.ExtendedFrameFormat = (lMsg.m_idType = LongCANMsg.IDTypeEnum.Extended)
             Console.WriteLine("Sending IXXAT CAN Msg: 0x" & Hex(vciMsg.Identifier))
 
             Dim i As Integer
@@ -455,9 +448,8 @@ Public Class IXXATCanProbeHWInterface
             Dim success As Boolean
             If mWriter.Capacity > 0 Then
                 success = mWriter.SendMessage(vciMsg)
-                ' The text starts with "SUCCESS" even when SendMessage returns False; the result
-                ' is only in the suffix.
-                outMsg = "SUCCESS: " & success
+                ' The text starts with "SUCCESS" only when SendMessage returns True.
+                outMsg = If(success, "SUCCESS: ", "FAIL: ") & success
             Else
                 outMsg = "FAIL: IXXATT transmit capacity is 0"
             End If
@@ -480,6 +472,7 @@ Public Class IXXATCanProbeHWInterface
         lMsg.m_dwID = CANMsg.Identifier
         ' A TimeStamp of 2500 becomes 2.5.
         lMsg.m_dblTime = CANMsg.TimeStamp / 1000
+        If Not CANMsg.ExtendedFrameFormat Then lMsg.m_idType = LongCANMsg.IDTypeEnum.Standard
 
         For i = 0 To CANMsg.DataLength - 1
             lMsg.m_bData(i) = CANMsg.Data(i)
@@ -495,6 +488,11 @@ Public Class IXXATCanProbeHWInterface
 
         RemoveHandler RegisterCANProbes, AddressOf mCanIntObj.RegisterCANProbes
         CloseAll()
+
+        ' Only the constructor sets these collections, so after this no frames are queued and
+        ' no status is reported.
+        msgRxCollection = Nothing
+        msgStatusCollection = Nothing
 
         Return True
 

@@ -250,8 +250,9 @@ Public Class SysWORXXModuleClass
       End If
 
       ' sUSBcan(0) is set only by a probe scan, so _checkForCANProbes must run before any
-      ' connect.
-      tResult = sUSBcan(0).InitHardware(devID)
+      ' connect. The device is initialized once for both channels; tResult stays 0 (successful)
+      ' while it already is.
+      If Not sUSBcan(0).IsHardwareInitialized() Then tResult = sUSBcan(0).InitHardware(devID)
 
 
       If tResult = USBcanServer.ReturnCode.USBCAN_SUCCESSFUL Then
@@ -347,6 +348,7 @@ Public Class SysWORXXModuleClass
         Try
           tResult = canValue.usbCANInstance.ReadCanMsg(channel, usbCanMsg, msgCount)
         Catch ex As Exception
+          tResult = USBcanServer.ReturnCode.USBCAN_ERR_DRIVER
         End Try
 
         If tResult = USBcanServer.ReturnCode.USBCAN_SUCCESSFUL Then
@@ -467,7 +469,7 @@ Public Class SysWORXXModuleClass
 
           '
           'initiate bus reset
-          m_USBCan.ResetCan(0, CType(USBcanServer.eUcanResetFlags.USBCAN_RESET_ALL, UShort))
+          m_USBCan.ResetCan(channel, CType(USBcanServer.eUcanResetFlags.USBCAN_RESET_ALL, UShort))
 
         End If
 

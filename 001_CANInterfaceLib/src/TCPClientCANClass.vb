@@ -110,8 +110,8 @@ Public Class TCPClientCANClass
 
         If tempStr.Length = 0 Then Return CANInterfaceClass.ChannelConnectionStatusEnum.CH_NOT_CONNECTED
 
-        If Not IsNumeric(tempStr) Then
-            MsgBox("Port number must be a numeric value!", MsgBoxStyle.Critical, "Port Error!")
+        If Not IsNumeric(tempStr) OrElse Val(tempStr) < IPEndPoint.MinPort OrElse Val(tempStr) > IPEndPoint.MaxPort Then
+            MsgBox("Port number must be a numeric value from 0 to 65535!", MsgBoxStyle.Critical, "Port Error!")
             ipConnectionError = True
         End If
 
@@ -157,7 +157,7 @@ Public Class TCPClientCANClass
 
         Catch ex As Exception
 
-            MsgBox(ex)
+            MsgBox(ex.Message)
 
             Return CANInterfaceClass.ChannelConnectionStatusEnum.CH_NOT_CONNECTED
 

@@ -137,7 +137,9 @@ Public Class UDPClientCANClass
                 appHandle = lAppHandle
                 Return CANInterfaceClass.ChannelConnectionStatusEnum.CH_CONNECTED
             Catch ex As Exception
-                MsgBox(ex)
+                MsgBox(ex.Message)
+                ' Releases whichever socket was already created.
+                Disconnect(myHandle, lAppHandle)
                 Return CANInterfaceClass.ChannelConnectionStatusEnum.CH_NOT_CONNECTED
             End Try
 

@@ -203,9 +203,9 @@ Public Class VectorXLModuleClass
 
             Dim theClass As ProbeTableValue = probeTable.Item(myHandle)
 
-            ' The bitrate is fixed at 250000 bit/s whatever baud holds. Any non-zero status
-            ' returns CH_NOT_CONNECTED before the channel is activated.
-            Dim xx2 As XLDefine.XL_Status = m_USBCan.XL_CanSetChannelBitrate(portHandle, m_xlChannelMask(0), 250000)
+            ' The bitrate in bit/s is the one baud names. Any non-zero status returns
+            ' CH_NOT_CONNECTED before the channel is activated.
+            Dim xx2 As XLDefine.XL_Status = m_USBCan.XL_CanSetChannelBitrate(portHandle, m_xlChannelMask(0), Choose(baud + 1, 125000, 250000, 500000, 1000000))
 
             If xx2 Then
                 Return connectStatus
@@ -264,8 +264,8 @@ Loop1:
                 'Receive any CAN messages present
                 r = XLDefine.XL_Status.XL_SUCCESS
                 ' r is reset to success first so the queue is drained until the driver reports
-                ' it empty, not just once per wake-up.
-                While (r <> XLDefine.XL_Status.XL_ERR_QUEUE_IS_EMPTY)
+                ' it empty or fails, not just once per wake-up.
+                While (r = XLDefine.XL_Status.XL_SUCCESS)
                     r = theClass.usbCANInstance.XL_Receive(portHandle, canMsg)
                     If r = XLDefine.XL_Status.XL_SUCCESS Then
                         If canMsg.tag = XLDefine.XL_EventTags.XL_RECEIVE_MSG Then
@@ -327,9 +327,10 @@ Loop1:
     Private Function ConvertToLongCanMsg(ByRef lMsg As LongCANMsg, ByRef CANMsg As XLClass.xl_event) As Integer
         With lMsg
             .m_bDLC = CANMsg.tagData.can_Msg.dlc
-            ' Bit 31 is a flag bit in the driver's ID field. Masking it off leaves the bare
-            ' identifier in m_dwID.
+            ' Bit 31 is the 29-bit flag in the driver's ID field. Masking it off leaves the bare
+            ' identifier in m_dwID; without it the frame is an 11-bit one.
             .m_dwID = CANMsg.tagData.can_Msg.id And &H7FFFFFFF
+            If (CANMsg.tagData.can_Msg.id And &H80000000UI) = 0 Then .m_idType = IDTypeEnum.Standard
             .m_dblTime = CANMsg.timeStamp / 1000.0
         End With
 

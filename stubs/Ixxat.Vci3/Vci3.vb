@@ -106,7 +106,10 @@ Namespace Bal.Can
     End Enum
 
     Public Enum CanBitrate
+        Cia125KBit = 125
         Cia250KBit = 250
+        Cia500KBit = 500
+        Cia1000KBit = 1000
     End Enum
 
     Public Enum CanFilter As Byte

@@ -79,11 +79,16 @@ Public Class USBcanServer
     Private ReadOnly received As New ConcurrentQueue(Of tCanMsgStruct)
     Private ReadOnly clock As New Stopwatch
 
+    ''' <summary>Refuses a device this instance has already initialized, as the driver does.</summary>
     Public Function InitHardware(ByVal deviceNr As Byte) As Byte
-        If deviceNr <> DeviceIndex Then Return ErrNoHardware
+        If deviceNr <> DeviceIndex OrElse hardwareOpen Then Return ErrNoHardware
         hardwareOpen = True
         clock.Restart()
         Return ReturnCode.USBCAN_SUCCESSFUL
+    End Function
+
+    Public Function IsHardwareInitialized() As Boolean
+        Return hardwareOpen
     End Function
 
     Public Function GetHardwareInfo(ByRef hwInfo As tUcanHardwareInfoEx, ByRef channel0 As tUcanChannelInfo, ByRef channel1 As tUcanChannelInfo) As Byte
