@@ -182,6 +182,27 @@ Public Class CANInterfaceTests
     End Sub
 
     ''' <summary>
+    ''' A disconnected TCP probe sends no more frames; a UDP key does not connect through the TCP
+    ''' class.
+    ''' </summary>
+    <Fact>
+    Public Sub Virtual_Disconnected_SendsNothing_UdpKeyNotByTcp()
+        Dim onBus As New BlockingCollection(Of LongCANMsg)
+        Dim bus As SimBus.Bus = StartBus(onBus)
+        Try
+            Using probe As New Probe(InterfaceType.TCP_CAN_INTERFACE)
+                Assert.Equal(Status.CH_NOT_CONNECTED, probe.Can.ConnectToVirtualProbe("6:0.0", Nothing, IPAddress.Loopback, 34200))
+                Assert.Equal(Status.CH_CONNECTED, probe.Can.ConnectToVirtualProbe(probe.Key, Nothing, IPAddress.Loopback, 34200))
+                probe.Can.DisconnectFromCANProbe(probe.Key)
+                probe.Send(&H18FEF1F9, 1)
+                Assert.Null(WaitFor(onBus, &H18FEF1F9))
+            End Using
+        Finally
+            bus.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A rescan's registration of a known probe leaves its entry, connected state included; an
     ''' unknown key cannot connect.
     ''' </summary>

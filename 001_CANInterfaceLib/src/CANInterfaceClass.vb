@@ -502,10 +502,10 @@ Public Class CANInterfaceClass
 
                     probeLocalToAppTable(key) = lAppHandle
 
-                    ' Every interface class is asked, regardless of type. The result is the value
-                    ' returned by the last class in canProbe.
+                    ' Every interface class of the key's type is asked. The result is the value
+                    ' returned by the last of them in canProbe.
                     For Each virt As HDInterfaceClass In canProbe
-                        result = virt.CreateIPConnection(key, lAppHandle, ipAddr, port)
+                        If type = virt.InterfaceType Then result = virt.CreateIPConnection(key, lAppHandle, ipAddr, port)
                     Next
                 End If
             End If

@@ -166,6 +166,10 @@ Public Class TCPClientCANClass
     End Function    'CreateIPConnection
 
 
+    Public Overrides Function _disconnectFromCANProbe(ByVal myHandle As Object, ByVal lAppHandle As Object) As CANInterfaceClass.ChannelConnectionStatusEnum
+        Return Disconnect(myHandle, lAppHandle)
+    End Function
+
     Friend Function Disconnect(ByVal myHandle As Object, ByVal lAppHandle As Object) As CANInterfaceClass.ChannelConnectionStatusEnum
 
         If Not IsNothing(tcpClient) Then tcpClient.Dispose()

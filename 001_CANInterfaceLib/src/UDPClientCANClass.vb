@@ -148,6 +148,10 @@ Public Class UDPClientCANClass
         End If
     End Function
 
+    Public Overrides Function _disconnectFromCANProbe(ByVal myHandle As Object, ByVal lAppHandle As Object) As CANInterfaceClass.ChannelConnectionStatusEnum
+        Return Disconnect(myHandle, lAppHandle)
+    End Function
+
     Friend Function Disconnect(ByVal myHandle As Object, ByVal lAppHandle As Object) As CANInterfaceClass.ChannelConnectionStatusEnum
         ' The flag is set before the sockets are closed so the receive thread leaves its loop on
         ' the exception the close causes.
