@@ -137,13 +137,19 @@ Public Class UDPClientCANClass
                 appHandle = lAppHandle
                 Return CANInterfaceClass.ChannelConnectionStatusEnum.CH_CONNECTED
             Catch ex As Exception
-                MsgBox(ex)
+                MsgBox(ex.Message)
+                ' Releases whichever socket was already created.
+                Disconnect(myHandle, lAppHandle)
                 Return CANInterfaceClass.ChannelConnectionStatusEnum.CH_NOT_CONNECTED
             End Try
 
         Else
             Return CANInterfaceClass.ChannelConnectionStatusEnum.CH_NOT_CONNECTED
         End If
+    End Function
+
+    Public Overrides Function _disconnectFromCANProbe(ByVal myHandle As Object, ByVal lAppHandle As Object) As CANInterfaceClass.ChannelConnectionStatusEnum
+        Return Disconnect(myHandle, lAppHandle)
     End Function
 
     Friend Function Disconnect(ByVal myHandle As Object, ByVal lAppHandle As Object) As CANInterfaceClass.ChannelConnectionStatusEnum
