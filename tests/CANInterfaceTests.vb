@@ -155,6 +155,60 @@ Public Class CANInterfaceTests
         End Try
     End Sub
 
+    Private Shared Function Stlink(ByVal can As CANInterfaceClass) As STLINKCanProbeHWInterface
+        Return CType(GetType(CANInterfaceClass).GetProperty("canProbe", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(can), List(Of HDInterfaceClass)).OfType(Of STLINKCanProbeHWInterface)().Single()
+    End Function
+
+    ''' <summary>
+    ''' On a bus at 125 kbit/s a frame the bridge sends at 250 kbit/s is reported as not sent; after a
+    ''' disconnect in mid-poll, a connect at 125 kbit/s carries frames both ways.
+    ''' </summary>
+    <Fact>
+    Public Sub STLINK_BitRateAskedFor_WriteFailureReported_Reconnects()
+        Environment.SetEnvironmentVariable("SIMBUS_STLINK_BITRATE", "125000")
+        Dim onBus As New BlockingCollection(Of LongCANMsg)
+        Dim bus As SimBus.Bus = StartBus(onBus)
+        Try
+            Using probe As New Probe(InterfaceType.STLINK_VSET_CAN_INTERFACE)
+                Assert.Equal(Status.CH_CONNECTED, probe.Connect())
+                Dim msg As New LongCANMsg(1)
+                msg.m_dwID = &H18FEF1F9
+                Assert.StartsWith("FAIL", Stlink(probe.Can).TransmitMsg(msg, probe.Key))
+                Thread.Sleep(200)
+                probe.Can.DisconnectFromCANProbe(probe.Key)
+                Assert.Equal(Status.CH_CONNECTED, probe.Can.ConnectToCANProbe(probe.Key, Nothing, CANInterfaceClass.BaudRateEnum._125kbps))
+                probe.Send(&H18FEF1F9, 1, 2, 3)
+                Assert.NotNull(WaitFor(onBus, &H18FEF1F9))
+                Dim put As New LongCANMsg(2)
+                put.m_dwID = &H18EAF900
+                bus.Put(put, Me)
+                Assert.NotNull(WaitFor(probe.Received, &H18EAF900))
+            End Using
+        Finally
+            bus.Stop()
+            Environment.SetEnvironmentVariable("SIMBUS_STLINK_BITRATE", Nothing)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A CAN init the bridge refuses is reported; 500 kbit/s, which the bridge's 36 MHz clock cannot
+    ''' make exactly with its bit timing, does not connect.
+    ''' </summary>
+    <Fact>
+    Public Sub STLINK_CanInitFailure_Reported_NotConnected()
+        Using probe As New Probe(InterfaceType.STLINK_VSET_CAN_INTERFACE)
+            Assert.Equal(Status.CH_CONNECTED, probe.Connect())
+            Environment.SetEnvironmentVariable("SIMBUS_STLINK_CAN_ERROR", "1")
+            Try
+                Assert.Equal(STLINKCanProbeHWInterface.Brg_StatusT.BRG_CAN_ERR, Stlink(probe.Can).InitializeBridgeCANBaud(0, 250000))
+            Finally
+                Environment.SetEnvironmentVariable("SIMBUS_STLINK_CAN_ERROR", Nothing)
+            End Try
+            probe.Can.DisconnectFromCANProbe(probe.Key)
+            Assert.Equal(Status.CH_NOT_CONNECTED, probe.Can.ConnectToCANProbe(probe.Key, Nothing, CANInterfaceClass.BaudRateEnum._500kbps))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Dispose_StopsQueueThreads()
         Dim probe As New Probe(InterfaceType.UDP_CAN_INTERFACE)

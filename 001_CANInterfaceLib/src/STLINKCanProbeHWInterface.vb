@@ -777,8 +777,8 @@ Public Class STLINKCanProbeHWInterface
                     If (nRet = SS_OK) Then
                         m_bStlinkConnected = True
 
-                        ' The bitrate is always 250000 here. The baud argument is not read.
-                        calStatus = InitializeBridgeCANBaud(nClientIDJ1939, 250000)
+                        ' The baud argument gives the bitrate; 1 Mbit/s has no bit timing here and fails.
+                        calStatus = InitializeBridgeCANBaud(nClientIDJ1939, {125000, 250000, 500000, 1000000}(baud))
 
                         pt.appHandle = lAppHandle
                         probeTable.Item(myHandle) = pt
@@ -786,7 +786,9 @@ Public Class STLINKCanProbeHWInterface
                                           Hex(nClientIDJ1939))
 
                         '// ----
-                        calStatus = StartMsgReceptionCAN()
+                        If (calStatus = Brg_StatusT.BRG_NO_ERR) Then
+                            calStatus = StartMsgReceptionCAN()
+                        End If
                         If (calStatus <> 0) Then
                             Console.WriteLine("STLINK VSET CAN StartMsgReceptionCAN failed.")
                         End If
@@ -1037,7 +1039,9 @@ Public Class STLINKCanProbeHWInterface
         devRequest.SenseLength = DEFAULT_SENSE_LEN   ' sense size of DFU request (0 or 14)
         calStatus = SendRequestAndAnalyzeStatus(devRequest, rp, 100)
         rp = Runtime.InteropServices.Marshal.ReadByte(devRequest.Buffer, 0)   ' copy to managed mem. from unmanaged DLL
-        AnalyzeStatus(rp)
+        If (calStatus = Brg_StatusT.BRG_NO_ERR) Then
+            calStatus = AnalyzeStatus(rp)
+        End If
         Marshal.FreeHGlobal(devRequest.Buffer)     ' free unmanaged memory
         Return (calStatus)
     End Function
@@ -1325,7 +1329,8 @@ Public Class STLINKCanProbeHWInterface
             If (prescal < 1 Or prescal > 1024) Then
                 calStatus = Brg_StatusT.BRG_COM_FREQ_NOT_SUPPORTED
             End If
-        Else    ' Error
+        End If
+        If (calStatus = Brg_StatusT.BRG_NO_ERR) Then
             If (ReqBaudrate <> pFinalBaudrate) Then
                 calStatus = Brg_StatusT.BRG_COM_FREQ_MODIFIED
             End If
@@ -1647,12 +1652,15 @@ Public Class STLINKCanProbeHWInterface
             pt = x
         End If
 
+        ' The mutex is taken first, so the receive thread is not aborted while it holds it.
+        sendMutex.WaitOne()
         StopMsgReceptionCAN()
         If (rxThread IsNot Nothing) Then
             rxThread.Abort()
             rxThread.Join()
             rxThread = Nothing
         End If
+        sendMutex.ReleaseMutex()
 
         If (interfaceChangeThread IsNot Nothing) Then
             interfaceChangeThread.Abort()
@@ -1795,8 +1803,11 @@ Public Class STLINKCanProbeHWInterface
                                 lMsg = New LongCanMsg(sLen, Nothing, LongCanMsg.IDTypeEnum.Extended)
                                 ConvertToLongCanMsg(lMsg, canRxMsg(msgIdx), indx, ucTxRxMessage)
                                 ' Data for successive frames is packed back to back in
-                                ' ucTxRxMessage, so the offset advances by each frame's DLC.
-                                indx = indx + canRxMsg(msgIdx).DLC
+                                ' ucTxRxMessage, so the offset advances by each data frame's DLC
+                                ' (GetRxMsgCAN packs none for a remote frame).
+                                If (canRxMsg(msgIdx).RTR = Brg_CanMsgRtrT.CAN_DATA_FRAME) Then
+                                    indx = indx + canRxMsg(msgIdx).DLC
+                                End If
                                 lMsg.m_Network = pt.appHandle
                                 If Not IsNothing(msgRxCollection) Then
                                     If Not msgRxCollection.IsAddingCompleted Then
@@ -2256,6 +2267,9 @@ Public Class STLINKCanProbeHWInterface
         Next
 
         Console.WriteLine(statusString)
+        If (calStatus = Brg_StatusT.BRG_NO_ERR) Then
+            calStatus = AnalyzeStatus(inputData(0))
+        End If
 
         Marshal.FreeHGlobal(devRequest.Buffer)   ' free unmanaged memory
 

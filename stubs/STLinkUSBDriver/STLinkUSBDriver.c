@@ -4,7 +4,9 @@
  * CAN commands it sends (clock, init, filter, start/stop reception, write, write status, count and
  * read of received frames), in the block and reply layouts the class reads. The bridge's CAN port
  * is on the simulated bus (stubs/SimBus) through stubs/ProbeLink.h. SIMBUS_STLINK_DEVICES sets
- * how many bridges are plugged in (default 1; only the first is wired to the bus). */
+ * how many bridges are plugged in (default 1; only the first is wired to the bus).
+ * SIMBUS_STLINK_BITRATE is the bus's bit rate (default 250000): a bridge whose CAN runs at another
+ * takes no frames and its writes fail. SIMBUS_STLINK_CAN_ERROR makes the bridge refuse the CAN init. */
 #include "../ProbeLink.h"
 #include <stdio.h>
 
@@ -16,6 +18,7 @@
 #define STLINK_BRIDGE 3
 
 #define BRIDGE_OK 0x80
+#define BRIDGE_CAN_ERROR 0x04
 #define BRIDGE_INIT_NOT_DONE 0x07
 #define BRIDGE_UNKNOWN_CMD 0x08
 #define BRIDGE_BAD_PARAM 0x09
@@ -48,6 +51,7 @@ typedef struct {
 
 static struct {
     int open, can_ready, receiving;
+    unsigned rate;
     probe_link link;
     filter_bank banks[14];
     uint16_t rw_bytes;
@@ -58,6 +62,12 @@ static uint32_t devices(void)
 {
     const char *n = getenv("SIMBUS_STLINK_DEVICES");
     return n && *n ? (uint32_t)atoi(n) : 1;
+}
+
+static unsigned bus_rate(void)
+{
+    const char *r = getenv("SIMBUS_STLINK_BITRATE");
+    return r && *r ? (unsigned)atoi(r) : 250000;
 }
 
 /* A frame's ID, IDE and RTR in the class's 32-bit filter layout. */
@@ -83,7 +93,7 @@ static int accepts(probe_link *link, const bus_frame *f)
     static const uint8_t all[4] = {0xFF, 0xFF, 0xFF, 0xFF};
     uint8_t w[4];
     (void)link;
-    if (!bridge.receiving)
+    if (!bridge.receiving || bridge.rate != bus_rate())
         return 0;
     filter_word(f, w);
     for (int b = 0; b < 14; b++) {
@@ -149,7 +159,7 @@ static void write_frame(const uint8_t *cdb, const STLink_DeviceRequestT *req)
     f.dlc = cdb[7];
     bridge.rw_bytes = 0;
     bridge.rw_error = 0;
-    if (!bridge.can_ready || f.dlc > 8 || (f.dlc > 4 && req->BufferLength < (uint32_t)f.dlc - 4)) {
+    if (!bridge.can_ready || bridge.rate != bus_rate() || f.dlc > 8 || (f.dlc > 4 && req->BufferLength < (uint32_t)f.dlc - 4)) {
         bridge.rw_error = 1;
         return;
     }
@@ -166,11 +176,14 @@ static uint8_t init_can(const uint8_t *cdb)
     unsigned prescaler = cdb[6] | (cdb[7] << 8);
     if (prescaler < 1 || prescaler > 1024 || cdb[2] > 3)
         return BRIDGE_BAD_PARAM;
+    if (getenv("SIMBUS_STLINK_CAN_ERROR"))
+        return BRIDGE_CAN_ERROR;
     if (!bridge.can_ready && link_open(&bridge.link) != 0)
         return BRIDGE_BAD_PARAM;
     bridge.link.accepts = accepts;
     bridge.can_ready = 1;
-    fprintf(stderr, "[STLINK bridge] CAN at %u bit/s\n", CAN_CLOCK_KHZ * 1000u / (quanta * prescaler));
+    bridge.rate = CAN_CLOCK_KHZ * 1000u / (quanta * prescaler);
+    fprintf(stderr, "[STLINK bridge] CAN at %u bit/s\n", bridge.rate);
     return BRIDGE_OK;
 }
 
@@ -217,7 +230,9 @@ uint32_t STLink_SendCommand(int handle, STLink_DeviceRequestT *req, int timeoutM
     if (out)
         memset(out, 0, length);
     switch (cdb[1]) {
-    case 0x02: /* GET_RWCMD_STATUS */
+    case 0x02: /* GET_RWCMD_STATUS: the status of the last write */
+        if (bridge.rw_error)
+            status = BRIDGE_CAN_ERROR;
         if (length >= 8) {
             memcpy(out + 2, &bridge.rw_bytes, 2);
             memcpy(out + 4, &bridge.rw_error, 4);
