@@ -192,7 +192,7 @@ Public Class CANInterfaceTests
 
     ''' <summary>
     ''' A CAN init the bridge refuses is reported; 500 kbit/s, which the bridge's 36 MHz clock cannot
-    ''' make exactly with its bit timing, does not connect.
+    ''' make exactly with its bit timing, does not connect, and 250 kbit/s then does.
     ''' </summary>
     <Fact>
     Public Sub STLINK_CanInitFailure_Reported_NotConnected()
@@ -206,6 +206,19 @@ Public Class CANInterfaceTests
             End Try
             probe.Can.DisconnectFromCANProbe(probe.Key)
             Assert.Equal(Status.CH_NOT_CONNECTED, probe.Can.ConnectToCANProbe(probe.Key, Nothing, CANInterfaceClass.BaudRateEnum._500kbps))
+            Assert.Equal(Status.CH_CONNECTED, probe.Connect())
+        End Using
+    End Sub
+
+    ''' <summary>A reconnect refused while another program holds the bridge fails, also when tried again, and the probe still closes.</summary>
+    <Fact>
+    Public Sub STLINK_ReopenRefused_NotConnected_Closes()
+        Using other As New Probe(InterfaceType.STLINK_VSET_CAN_INTERFACE), probe As New Probe(InterfaceType.STLINK_VSET_CAN_INTERFACE)
+            Assert.Equal(Status.CH_CONNECTED, probe.Connect())
+            probe.Can.DisconnectFromCANProbe(probe.Key)
+            Assert.Equal(Status.CH_CONNECTED, other.Connect())
+            Assert.Equal(Status.CH_NOT_CONNECTED, probe.Connect())
+            Assert.Equal(Status.CH_NOT_CONNECTED, probe.Connect())
         End Using
     End Sub
 

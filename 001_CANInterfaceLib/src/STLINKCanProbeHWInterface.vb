@@ -830,7 +830,7 @@ Public Class STLINKCanProbeHWInterface
                         Next
                         ' The filter is only sent if reception started, and the receive thread
                         ' only starts once the filter is accepted. On any failure the result stays
-                        ' CH_NOT_CONNECTED.
+                        ' CH_NOT_CONNECTED and the device is closed again.
                         If (calStatus = Brg_StatusT.BRG_NO_ERR) Then
                             '// ----
                             calStatus = InitFilterCAN(ifConf)
@@ -850,6 +850,11 @@ Public Class STLINKCanProbeHWInterface
                                 rxThread.Name = ((InterfaceTypeEnum.STLINK_VSET_CAN_INTERFACE) & ":" & (myInterface) & "." & (myChannel))
                                 rxThread.Start()
                             End If
+                        End If
+                        If (result <> ChannelConnectionStatusEnum.CH_CONNECTED) Then
+                            pSTLink_CloseDevice(nClientIDJ1939)
+                            nClientIDJ1939 = NOT_CONNECTED
+                            m_bStlinkConnected = False
                         End If
                     Else
 
@@ -1669,6 +1674,7 @@ Public Class STLINKCanProbeHWInterface
         End If
 
         pSTLink_CloseDevice(nClientIDJ1939)
+        nClientIDJ1939 = NOT_CONNECTED
         m_bStlinkConnected = False
 
         Return (ChannelConnectionStatusEnum.CH_NOT_CONNECTED)
