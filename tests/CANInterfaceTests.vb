@@ -210,7 +210,7 @@ Public Class CANInterfaceTests
         End Using
     End Sub
 
-    ''' <summary>A reconnect refused while another program holds the bridge fails, also when tried again, and the probe still closes.</summary>
+    ''' <summary>A reconnect refused while another CANInterfaceClass holds the bridge fails, also when tried again, and the probe still closes.</summary>
     <Fact>
     Public Sub STLINK_ReopenRefused_NotConnected_Closes()
         Using other As New Probe(InterfaceType.STLINK_VSET_CAN_INTERFACE), probe As New Probe(InterfaceType.STLINK_VSET_CAN_INTERFACE)
