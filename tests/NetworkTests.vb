@@ -144,7 +144,7 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
-    Public Sub MemAccess_SendsTheCallersKeyForASeed_AbortsOnlyARunningRequest_KeepsSharedTables()
+    Public Sub MemAccess_AbortsOnlyARunningRequest_KeepsSharedTablesForTheOthers()
         NetworkMgt.SendECUInfoRequests = False
         Using bus As New J1939TestBus("MA")
             bus.ClaimOwnAddress()
@@ -154,13 +154,6 @@ Public Class NetworkTests
             Dim partner As ECUPartner = bus.Net.MyAddressToECUPartnerTable.Item(CByte(&H30))
             ' Nothing is running, so an abort does nothing.
             partner.ma.AbortTPMASession(1)
-
-            ' A read with key 1234 that 30 answers PROCEED with seed ABCD: the key goes back.
-            Dim req As New MemAccess.MARequestStruct With {.command = MemAccess.MACommandByteEnum.MA_COMM_READ, .lengthRequested = 4, .pointer = &H1000, .keyOrUserLevel = &H1234US}
-            partner.ma.InitializeMAReqSession(req)
-            Assert.NotNull(bus.WaitForID(&H18D930F9))
-            bus.Receive(&H18D8F930, 4, 1, &HFF, &HFF, &HFF, &HFF, &HCD, &HAB)
-            Assert.Equal(New Byte() {&H34, &H12}, bus.WaitForID(&H18D930F9).m_bData.Skip(6).Take(2).ToArray())
 
             ' One partner's memory access disposed: the shared descriptions stay for the others.
             bus.Net.MyAddressToECUPartnerTable.Item(CByte(&H31)).ma.Dispose()

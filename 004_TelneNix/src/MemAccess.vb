@@ -88,6 +88,7 @@ Public Class MemAccess
     Private l_memaccess_instance_name As String
     Private Shared EDCParamDefTable As Hashtable
     Private Shared DM15StatusDefTable As Hashtable
+    Private Shared instanceCount As Integer
     Private txThreadWaitHandle As EventWaitHandle
 
     Private Class MAClass
@@ -123,6 +124,7 @@ Public Class MemAccess
 
     Public Sub New(ByRef parent As ECUPartner)
         myParent = parent
+        Threading.Interlocked.Increment(instanceCount)
         threadRunning = False
         maMutex = New Mutex
         MATmr = New Timers.Timer
@@ -213,6 +215,7 @@ Public Class MemAccess
                                             'This device requires a key. Next state must be to respond with the key.
                                             MATmr.Interval = 250
                                             currentMA.stateTimeStampMs = 0
+                                            currentMA.maRequestMsg.keyOrUserLevel = key
                                             currentMA.currentState = MemAccess.MAStateEnum.MA_PROCEED_WITH_KEY
                                         End If
                                         txThreadWaitHandle.Set()
@@ -762,7 +765,19 @@ Public Class MemAccess
                 If Not IsNothing(MATmr) Then MATmr.Dispose()
                 If Not IsNothing(maQueue) Then maQueue = Nothing
             End If
-            ' EDCParamDefTable and DM15StatusDefTable are shared with the other instances, so they stay.
+
+            ' The tables are shared: the last instance disposed clears them.
+            If Threading.Interlocked.Decrement(instanceCount) = 0 Then
+                If Not IsNothing(EDCParamDefTable) Then
+                    EDCParamDefTable.Clear()
+                    EDCParamDefTable = Nothing
+                End If
+
+                If Not IsNothing(DM15StatusDefTable) Then
+                    DM15StatusDefTable.Clear()
+                    DM15StatusDefTable = Nothing
+                End If
+            End If
 
         End If
         Me.disposedValue = True
