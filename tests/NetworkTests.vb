@@ -138,8 +138,10 @@ Public Class NetworkTests
             bus.Net.propProgramming.InitiatePropProgramming(&HF1, New List(Of String) From {":00000001FF"})
             Dim start As Func(Of LongCANMsg, Boolean) = Function(m) m.m_dwID = &H18EFF110 AndAlso m.m_bData(0) = &H3C AndAlso m.m_bData(1) = &H53
             Assert.NotNull(bus.WaitFor(start))
-            ' No reply: the start goes out again a second later.
+            ' No reply: the start goes out again a second later, then the erase; 20 s later the session ends.
             Assert.NotNull(bus.WaitFor(start, 3000))
+            Assert.NotNull(bus.WaitFor(Function(m) m.m_dwID = &H18EFF110 AndAlso m.m_bData(1) = &H45, 3000))
+            Assert.True(J1939TestBus.WaitUntil(Function() Not bus.Net.propProgramming.IsProgramming, 25000))
         End Using
     End Sub
 

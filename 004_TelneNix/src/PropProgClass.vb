@@ -53,7 +53,8 @@ Public Class PropProgClass
 
     ''' <summary>
     ''' Only the two early states are retried. retryAttempts only grows on the bootloader-entry
-    ''' path, and a retry is allowed while it is below 2.
+    ''' path, and a retry is allowed while it is below 2. A timeout that is not retried, the
+    ''' erase retry's included, aborts the session.
     ''' </summary>
     Private Sub PropProg_AbortTimer_Event(source As Object, e As System.Timers.ElapsedEventArgs)
 
@@ -78,8 +79,9 @@ Public Class PropProgClass
             PPTmr.Enabled = True
             retryAttempts = retryAttempts + 1
 
-        ElseIf Me.programmingActivity.state = ProgrammingState.waitingForStartResponse Or Me.programmingActivity.state = ProgrammingState.waitingForBootLoadEntry Then
+        ElseIf Me.programmingActivity.state = ProgrammingState.waitingForStartResponse Or Me.programmingActivity.state = ProgrammingState.waitingForBootLoadEntry Or Me.programmingActivity.state = ProgrammingState.waitingForEraseResponse Then
             ' Counts of 0 and 0 mark the abort report.
+            Me.programmingActivity.running = False
             RaiseEvent ProgrammingStatus("Programming Unsuccessful...Aborting!", 0, 0, Me.programmingActivity.state)
         End If
     End Sub
@@ -103,6 +105,7 @@ Public Class PropProgClass
                         ElseIf myMsg.m_bData(0) = &HD1 Then 'Receive bootloader started msg
 
                             RaiseEvent ProgrammingStatus("Bootloader started", Me.programmingActivity.lineIndex, Me.hexFileToSend.Count, Me.programmingActivity.state)
+                            PPTmr.Enabled = False
 
                             'Move to waitingForEraseResponse state and send the erase msg
                             SendEraseApplicationMsg()
@@ -114,7 +117,6 @@ Public Class PropProgClass
                     Case ProgrammingState.waitingForStartResponse
 
                         If myMsg.m_bData(0) = &HD1 Then 'Receive bootloader started msg
-                            ' The timer is stopped only on this path.
                             PPTmr.Enabled = False
 
                             'Move to waitingForEraseResponse state and send the erase msg
