@@ -49,7 +49,7 @@ Public Class STLINKCanProbeHWInterface
     ''' Set to the value of STLink_EnumStlinkInterfaceT.STLINK_BRIDGE. SendCommand refuses any other
     ''' value.
     ''' </summary>
-    Private m_interfaceId As Integer = 3
+    Private m_interfaceId As Integer = STLink_EnumStlinkInterfaceT.STLINK_BRIDGE
 
     Private m_bApiDllLoaded As Boolean = False
     Private mCanIntObj As CANInterfaceClass
@@ -1146,7 +1146,7 @@ Public Class STLINKCanProbeHWInterface
             Return (Brg_StatusT.BRG_PARAM_ERR)
         End If
         '// ----
-        If (pInitParams.FilterBankNb > STLINK_BRIDGE_CMD_BUSY) Then
+        If (pInitParams.FilterBankNb > 13) Then
             Return (Brg_StatusT.BRG_PARAM_ERR)
         End If
         If (pInitParams.FilterMode = Brg_CanFilterModeT.CAN_FILTER_ID_LIST) Then
@@ -1293,9 +1293,7 @@ Public Class STLINKCanProbeHWInterface
         Dim prescal As Integer = 0
 
         If Not m_bStlinkConnected Then
-            ' STLINK_BRIDGE_ABORT_TRANS is 11, which is the value of BRG_NO_STLINK in Brg_StatusT,
-            ' so callers see "no STLink" when nothing is connected.
-            Return STLINK_BRIDGE_ABORT_TRANS
+            Return Brg_StatusT.BRG_NO_STLINK
 
         End If
         If IsNothing(bitTimeConf) Then
@@ -1467,9 +1465,7 @@ Public Class STLINKCanProbeHWInterface
                 End If
                 stat = pSTLink_SendCommand(pHandle, pDevReq, timeout)
                 If (stat <> SS_OK) Then
-                    ' The constants used as indexes here are 10 to 14, so this prints CDB bytes 0
-                    ' to 15 in order.
-                    Console.WriteLine("{0} USB communication error (0x{1}) after target cmd {2} {3} {4} {5} {6} {7} {8} {9} {10} {11} {12} {13} {14} {15} {16} {17}", STLink_EnumStlinkInterfaceT.STLINK_BRIDGE, Hex(stat), Hex(pDevReq.CDBByte(0)), Hex(pDevReq.CDBByte(1)), Hex(pDevReq.CDBByte(2)), Hex(pDevReq.CDBByte(3)), Hex(pDevReq.CDBByte(4)), Hex(pDevReq.CDBByte(5)), Hex(pDevReq.CDBByte(6)), Hex(pDevReq.CDBByte(7)), Hex(pDevReq.CDBByte(8)), Hex(pDevReq.CDBByte(9)), Hex(pDevReq.CDBByte(STLINK_BRIDGE_TIMEOUT_ERR)), Hex(pDevReq.CDBByte(STLINK_BRIDGE_ABORT_TRANS)), Hex(pDevReq.CDBByte(STLINK_BRIDGE_INTERNAL_ERR)), Hex(pDevReq.CDBByte(STLINK_BRIDGE_CMD_BUSY)), Hex(pDevReq.CDBByte(STLINK_BRIDGE_CMD_BUSY + 1)), Hex(pDevReq.CDBByte(15)))
+                    Console.WriteLine("{0} USB communication error (0x{1}) after target cmd {2} {3} {4} {5} {6} {7} {8} {9} {10} {11} {12} {13} {14} {15} {16} {17}", STLink_EnumStlinkInterfaceT.STLINK_BRIDGE, Hex(stat), Hex(pDevReq.CDBByte(0)), Hex(pDevReq.CDBByte(1)), Hex(pDevReq.CDBByte(2)), Hex(pDevReq.CDBByte(3)), Hex(pDevReq.CDBByte(4)), Hex(pDevReq.CDBByte(5)), Hex(pDevReq.CDBByte(6)), Hex(pDevReq.CDBByte(7)), Hex(pDevReq.CDBByte(8)), Hex(pDevReq.CDBByte(9)), Hex(pDevReq.CDBByte(10)), Hex(pDevReq.CDBByte(11)), Hex(pDevReq.CDBByte(12)), Hex(pDevReq.CDBByte(13)), Hex(pDevReq.CDBByte(14)), Hex(pDevReq.CDBByte(15)))
                     calStatus = STLinkIf_StatusT.STLINKIF_USB_COMM_ERR
                 Else
 
@@ -1929,7 +1925,7 @@ Public Class STLINKCanProbeHWInterface
         ' CDBByte is Byte, so an MsgNb above 255 overflows on this assignment and throws.
         ' ReceiveThreadFunc passes at most 99.
         devRequest.CDBByte(2) = MsgNb
-        devRequest.CDBByte(3) = ((MsgNb >> 8) And COM_UNDEF_ALL)
+        devRequest.CDBByte(3) = ((MsgNb >> 8) And 255)
         devRequest.CDBLength = STLINK_CMD_SIZE_16  ' length of CDB command (10 bytes for DFU10 and 6 byte for DFU01)
         devRequest.InputRequest = 1              ' is request a data input (1) or a data output (0)
         devRequest.Buffer = Marshal.AllocHGlobal(MsgNb * 16)   ' Call to unmanaged DLL, need to use unmanaged memory
