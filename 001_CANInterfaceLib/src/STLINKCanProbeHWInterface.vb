@@ -704,7 +704,7 @@ Public Class STLINKCanProbeHWInterface
         End If
 
         ' Any non-zero status, including finding no adapter, unloads the library.
-        If (myStatus <> 0) Then
+        If (myStatus <> STLinkIf_StatusT.STLINKIF_NO_ERR) Then
             Console.WriteLine("FAILURE - STLink_Reenumerate (USB) to DeviceID [{0}]", nClientIDJ1939)
             FreeLibraryAndFunctions()
         End If
@@ -789,7 +789,7 @@ Public Class STLINKCanProbeHWInterface
                         If (calStatus = Brg_StatusT.BRG_NO_ERR) Then
                             calStatus = StartMsgReceptionCAN()
                         End If
-                        If (calStatus <> 0) Then
+                        If (calStatus <> Brg_StatusT.BRG_NO_ERR) Then
                             Console.WriteLine("STLINK VSET CAN StartMsgReceptionCAN failed.")
                         End If
                         '// ----
@@ -835,7 +835,7 @@ Public Class STLINKCanProbeHWInterface
                             '// ----
                             calStatus = InitFilterCAN(ifConf)
 
-                            If (calStatus <> 0) Then
+                            If (calStatus <> Brg_StatusT.BRG_NO_ERR) Then
                                 Console.WriteLine("FAIL: STLINK_VSET_CAN filter setup init failed.")
                             Else
                                 result = ChannelConnectionStatusEnum.CH_CONNECTED
@@ -1206,7 +1206,7 @@ Public Class STLINKCanProbeHWInterface
             End If
         End If
         ' No command is sent if any ID or mask failed its range check.
-        If (calStatus <> 0) Then
+        If (calStatus <> Brg_StatusT.BRG_NO_ERR) Then
             Return (calStatus)
         End If
 
@@ -1358,7 +1358,7 @@ Public Class STLINKCanProbeHWInterface
         Dim error1 As STLinkIf_StatusT
 
         error1 = SendRequest(pDevReq, UsbTimeoutMs)
-        If (error1 <> 0) Then
+        If (error1 <> STLinkIf_StatusT.STLINKIF_NO_ERR) Then
             Return Brg_StatusT.BRG_USB_COMM_ERR
         End If
         '// ------
@@ -1437,7 +1437,7 @@ Public Class STLINKCanProbeHWInterface
             Return (STLinkIf_StatusT.STLINKIF_NO_STLINK)
         End If
         calStatus = SendCommand(nClientIDJ1939, 0, pDevReq, UsbTimeoutMs)
-        If (calStatus <> 0) Then
+        If (calStatus <> STLinkIf_StatusT.STLINKIF_NO_ERR) Then
             calStatus = STLinkIf_StatusT.STLINKIF_USB_COMM_ERR
         Else
             calStatus = STLinkIf_StatusT.STLINKIF_NO_ERR
@@ -1596,7 +1596,7 @@ Public Class STLINKCanProbeHWInterface
             StopMsgReceptionCAN()
             calStatus = Brg_StatusT.BRG_PARAM_ERR
         End If
-        If (calStatus <> 0) Then
+        If (calStatus <> Brg_StatusT.BRG_NO_ERR) Then
             Console.WriteLine("STLINK VSET CAN Error ({0}) in StartMsgReceptionCAN (firmware msg format: {1}, host format: {2})",
                                calStatus, uiCanRxMsgHdrFormat(2),
                                 CAN_MSG_FORMAT_V1)
@@ -1827,7 +1827,7 @@ Public Class STLINKCanProbeHWInterface
 
                     End While
                     msgNB = 0
-                ElseIf (calStatus <> 0) Then
+                ElseIf (calStatus <> Brg_StatusT.BRG_NO_ERR) Then
                     Console.WriteLine("STLINK CAN Get Message Count error: {0} (Number of Rx msg available: {1})", calStatus, msgNB)
                 End If
             Else
@@ -2043,7 +2043,7 @@ Public Class STLINKCanProbeHWInterface
             pDataSizeInBytes = os
         End If
 
-        If (calStatus <> 0) Then
+        If (calStatus <> Brg_StatusT.BRG_NO_ERR) Then
             Console.WriteLine("CAN Error ({0}) in GetRxMsgCAN (max {1} bytes, {2} msg)", calStatus, BufSizeInBytes, MsgNb)
         End If
         Return calStatus
@@ -2103,7 +2103,7 @@ Public Class STLINKCanProbeHWInterface
         calStatus = WriteMsgCAN(txMsg, myData, mlen)
         sendMutex.ReleaseMutex()
 
-        If (calStatus <> 0) Then
+        If (calStatus <> Brg_StatusT.BRG_NO_ERR) Then
             tString = "FAIL: STLINK VSET BRIDGE message transmit 0x" & Hex(calStatus)
         Else
             tString = "SUCCESS: STLINK VSET BRIDGE message transmit 0x" & Hex(calStatus)
@@ -2219,7 +2219,7 @@ Public Class STLINKCanProbeHWInterface
             Dim errorInfo = 0
             calStatus = GetLastReadWriteStatus(bytesWithoutError, errorInfo)
         End If
-        If (calStatus <> 0) Then
+        If (calStatus <> Brg_StatusT.BRG_NO_ERR) Then
             Console.WriteLine("CAN Error ({0}) in WriteMsgCAN ({1} bytes)", calStatus, SizeInBytes)
         End If
 
@@ -2277,14 +2277,14 @@ Public Class STLINKCanProbeHWInterface
 
         '// ----
         If (pBytesWithoutError <> 0) Then
-            If (calStatus <> 0) Then
+            If (calStatus <> Brg_StatusT.BRG_NO_ERR) Then
                 pBytesWithoutError = (CInt(inputData(2)) Or (CInt(inputData(3)) << 8))
             End If
         End If
 
         '// ----
         If (pErrorInfo <> 0) Then
-            If (calStatus <> 0) Then
+            If (calStatus <> Brg_StatusT.BRG_NO_ERR) Then
                 pErrorInfo = (CInt(inputData(4)) Or (CInt(inputData(5)) << 8) Or (CInt(inputData(6)) << 16) Or (CInt(inputData(7)) << 24))
             End If
         End If
