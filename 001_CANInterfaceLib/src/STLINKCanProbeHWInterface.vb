@@ -733,7 +733,7 @@ Public Class STLINKCanProbeHWInterface
             End If
 
             ' The key splits on ":" and ".". For example, "N:1.0" gives instance 1 and channel 0.
-            Dim myInterface As Long = myHandle.Split(":")(1).Split(".")(0)
+            Dim myInstance As Long = myHandle.Split(":")(1).Split(".")(0)
             Dim myChannel As Byte = myHandle.Split(":")(1).Split(".")(1)
             tmpVal = ""
             Try
@@ -847,7 +847,7 @@ Public Class STLINKCanProbeHWInterface
                                 ' RegisterSTLINKCANProbes ("type:instance.channel"), because
                                 ' ReceiveThreadFunc looks up its own name in probeTable and exits
                                 ' at once if the key is not found.
-                                rxThread.Name = ((InterfaceTypeEnum.STLINK_VSET_CAN_INTERFACE) & ":" & (myInterface) & "." & (myChannel))
+                                rxThread.Name = ((InterfaceTypeEnum.STLINK_VSET_CAN_INTERFACE) & ":" & (myInstance) & "." & (myChannel))
                                 rxThread.Start()
                             End If
                         End If
@@ -1913,7 +1913,7 @@ Public Class STLINKCanProbeHWInterface
         End If
 
         pDataSizeInBytes = 0
-        Dim rpEnd As Integer = (MsgNb * 16)
+        Dim rpEnd As Integer = (MsgNb * CAN_READ_MSG_SIZE_V1)
         Dim calStatus As Brg_StatusT
 
         Dim devRequest As New STLink_DeviceRequestT
@@ -1928,7 +1928,7 @@ Public Class STLINKCanProbeHWInterface
         devRequest.CDBByte(3) = ((MsgNb >> 8) And 255)
         devRequest.CDBLength = STLINK_CMD_SIZE_16  ' length of CDB command (10 bytes for DFU10 and 6 byte for DFU01)
         devRequest.InputRequest = 1              ' is request a data input (1) or a data output (0)
-        devRequest.Buffer = Marshal.AllocHGlobal(MsgNb * 16)   ' Call to unmanaged DLL, need to use unmanaged memory
+        devRequest.Buffer = Marshal.AllocHGlobal(MsgNb * CAN_READ_MSG_SIZE_V1)   ' Call to unmanaged DLL, need to use unmanaged memory
         devRequest.BufferLength = MsgNb * CAN_READ_MSG_SIZE_V1      ' size of input/output buffer
         devRequest.SenseLength = DEFAULT_SENSE_LEN   ' sense size of DFU request (0 or 14)
         Dim rp As Integer
@@ -1980,9 +1980,8 @@ Public Class STLINKCanProbeHWInterface
                         ' status is not BRG_NO_ERR.
                         If (calStatus = Brg_StatusT.BRG_NO_ERR) Then
                             calStatus = Brg_StatusT.BRG_OVERRUN_ERR
-                            Dim msgIdx = il
                             Console.WriteLine("CAN Overrun Error in GetRxMsgCAN (first error {0} at {1}/{2} msg)",
-                            ((inputData(dp + 4) >> 3) And 3), msgIdx, MsgNb)
+                            ((inputData(dp + 4) >> 3) And 3), il, MsgNb)
 
                         End If
 
@@ -1990,10 +1989,9 @@ Public Class STLINKCanProbeHWInterface
                         pCanMsg(il).Overrun = Brg_CanRxOverrunT.CAN_RX_BUFF_OVERRUN
                         If (calStatus = Brg_StatusT.BRG_NO_ERR) Then
                             calStatus = Brg_StatusT.BRG_OVERRUN_ERR
-                            Dim msgIdx = il
                             Console.WriteLine("CAN Overrun Error in GetRxMsgCAN (first error {0} at {1}/{2} msg)",
                                 ((inputData(dp + 4) >> 3) And 3),
-                        msgIdx, MsgNb)
+                        il, MsgNb)
                         End If
 
                         Exit Select
@@ -2034,7 +2032,7 @@ Public Class STLINKCanProbeHWInterface
                 Next
                 ' Each frame occupies CAN_READ_MSG_SIZE_V1 (16) bytes in the reply, whatever its
                 ' DLC.
-                dp = (dp + 16)
+                dp = (dp + CAN_READ_MSG_SIZE_V1)
                 bufSz -= useDlc
                 os = os + useDlc
 
