@@ -82,11 +82,11 @@ Public Class VectorXLModuleClass
         Dim hwType As UInt32 = 0
         Dim hwIndex, hwChannel As UInt32
 
-        Dim xxx As XLDefine.XL_Status = classArray(0).XL_GetApplConfig(appName, 0, hwType, hwIndex, hwChannel, busTypeCAN)
+        Dim applConfigStatus As XLDefine.XL_Status = classArray(0).XL_GetApplConfig(appName, 0, hwType, hwIndex, hwChannel, busTypeCAN)
 
         ' A non-zero result means the application name is not yet in the hardware config, so
         ' CAN channels are assigned to it here.
-        If xxx Then
+        If applConfigStatus Then
             'This application is NOT yet defined in HWconfig
             For i = 0 To driverConfig.channelCount
 
@@ -205,15 +205,15 @@ Public Class VectorXLModuleClass
 
             ' The bitrate in bit/s is the one baud names. Any non-zero status returns
             ' CH_NOT_CONNECTED before the channel is activated.
-            Dim xx2 As XLDefine.XL_Status = m_USBCan.XL_CanSetChannelBitrate(portHandle, m_xlChannelMask(0), Choose(baud + 1, 125000, 250000, 500000, 1000000))
+            Dim bitrateStatus As XLDefine.XL_Status = m_USBCan.XL_CanSetChannelBitrate(portHandle, m_xlChannelMask(0), Choose(baud + 1, 125000, 250000, 500000, 1000000))
 
-            If xx2 Then
+            If bitrateStatus Then
                 Return connectStatus
             End If
 
-            Dim xx As XLDefine.XL_Status = m_USBCan.XL_ActivateChannel(portHandle, m_xlChannelMask(0), busTypeCAN, flags)
+            Dim activateStatus As XLDefine.XL_Status = m_USBCan.XL_ActivateChannel(portHandle, m_xlChannelMask(0), busTypeCAN, flags)
 
-            If xx Then
+            If activateStatus Then
                 Return connectStatus
             End If
 
