@@ -66,11 +66,11 @@ Public Class IXXATCanProbeHWInterface
     End Sub
 
     Public Overrides Sub _checkForCANProbes()
-        RegisterPrivateCANProbes(myDevices)
+        RegisterIXXATCANProbes(myDevices)
 
     End Sub
 
-    Private Function RegisterPrivateCANProbes(ByRef classArray() As IVciDevice) As Boolean
+    Private Function RegisterIXXATCANProbes(ByRef classArray() As IVciDevice) As Boolean
 
         Dim devIndex As Integer = 0
 
@@ -202,7 +202,7 @@ Public Class IXXATCanProbeHWInterface
                             ' ReceiveThreadFunc uses this name as its probeTable key, so it must match
                             ' the handle built during the scan ("type:objectId.channel") or the thread
                             ' never finds its entry and queues nothing.
-                            rxThread.Name = 3 & ":" & tmpDevIdx & ".0"
+                            rxThread.Name = CANInterfaceClass.InterfaceTypeEnum.IXXAT_CAN_PROBE & ":" & tmpDevIdx & ".0"
 
 
                             rxThread.Start()
@@ -386,9 +386,8 @@ Public Class IXXATCanProbeHWInterface
                         ' wake drains the reader until it is empty.
                         While mReader.ReadMessage(tmpMsg)
 
-                            Dim tmpObj As Object = Nothing
                             ' Frames start as EXTENDED; ConvertToLongCanMsg tags 11-bit ones Standard.
-                            tmpMsgStr = New LongCANMsg(tmpMsg.DataLength, tmpObj, LongCanMsgLib.LongCANMsg.IDTypeEnum.EXTENDED)
+                            tmpMsgStr = New LongCANMsg(tmpMsg.DataLength, Nothing, LongCanMsgLib.LongCANMsg.IDTypeEnum.EXTENDED)
                             ConvertToLongCanMsg(tmpMsgStr, tmpMsg)
                             tmpMsgStr.m_Network = tmpProbeTableValue.appHandle
                             tmpMsgStr.m_TxMsg = False
