@@ -325,7 +325,7 @@ Public Class SysWORXXModuleClass
 
     ' Received frames are read only for channels whose key, with a "0" type prefix, is in
     ' probeTable.
-    key = "0" + ":" + CType(deviceNumber, String) + "." + CStr(channel)
+    key = CType(InterfaceTypeEnum.SYSWORXX_CAN_PROBE, String) + ":" + CType(deviceNumber, String) + "." + CStr(channel)
 
     If probeTable.ContainsKey(key) AndAlso Not IsNothing(msgRxCollection) Then
 
@@ -352,16 +352,15 @@ Public Class SysWORXXModuleClass
         End Try
 
         If tResult = USBcanServer.ReturnCode.USBCAN_SUCCESSFUL Then
-          For iCount = 0 To CType(msgCount - 1, Integer)
+          For iCount = 0 To msgCount - 1
 
             'generate long can msg
             'sysworxx does not have any message counter
             Dim msgLen As Byte
-            Dim nullByte As Object = Nothing
 
             msgLen = usbCanMsg(iCount).m_bDLC
 
-            canLongMsg = New LongCanMsgLib.LongCANMsg(CInt(msgLen), nullByte, IDTypeEnum.Extended)
+            canLongMsg = New LongCanMsgLib.LongCANMsg(CInt(msgLen), Nothing, IDTypeEnum.Extended)
 
             'create long can message
             ConvertToLongCanMsg(canLongMsg, usbCanMsg(iCount))
@@ -389,9 +388,7 @@ Public Class SysWORXXModuleClass
               ' Waits up to 500 ms for room in the queue; if none frees up, the frame is lost
               ' and reported as a status item instead.
               If Not msgRxCollection.TryAdd(canLongMsg, 500) Then
-                Dim errormsg As String
-                errormsg = "RX Frame Dropped failed"
-                SignalCanError(errormsg, canValue)
+                SignalCanError("RX Frame Dropped failed", canValue)
               End If
             End If
 
@@ -406,7 +403,7 @@ Public Class SysWORXXModuleClass
 
   Private Sub USBCan_StatusEvent(deviceNumber As Byte, channel As Byte)
     Dim key As String
-    key = "0" + ":" + CType(deviceNumber, String) + "." + CStr(channel)
+    key = CType(InterfaceTypeEnum.SYSWORXX_CAN_PROBE, String) + ":" + CType(deviceNumber, String) + "." + CStr(channel)
 
     If probeTable.ContainsKey(key) AndAlso Not IsNothing(msgStatusCollection) Then
 
@@ -505,12 +502,12 @@ Public Class SysWORXXModuleClass
 
     ' Sized for the eight data bytes of a classic CAN frame (indices 0 to 7). A DLC above 8
     ' would overrun this array in the copy below.
-    ReDim CANMsg(0).m_bData(CType(7, Integer))
+    ReDim CANMsg(0).m_bData(7)
 
     '
     'populate CanMsg with expected param
     '
-    For i As Integer = 0 To CType(lMsg.m_bDLC - 1, Integer)
+    For i As Integer = 0 To lMsg.m_bDLC - 1
       CANMsg(0).m_bData(i) = lMsg.m_bData(i)
     Next
 
@@ -542,13 +539,11 @@ Public Class SysWORXXModuleClass
 
       ' Only a return code of 0 counts as a successful write; anything else goes to the status
       ' queue.
-      If errVal = 0 Then
+      If errVal = USBcanServer.ReturnCode.USBCAN_SUCCESSFUL Then
       Else
-        Dim errormsg As String
-        errormsg = "tx failed"
         Dim tempClass As Object = probeTable(probeKey)
         Dim canValue As ProbeTableValue = If(tempClass Is Nothing, New ProbeTableValue(), CType(tempClass, ProbeTableValue))
-        SignalCanError(errormsg, canValue)
+        SignalCanError("tx failed", canValue)
         ' Writes the struct copy back, keeping the table entry in step with canValue.
         probeTable(probeKey) = canValue
       End If
