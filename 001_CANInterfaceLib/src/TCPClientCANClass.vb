@@ -314,8 +314,7 @@ Public Class TCPClientCANClass
                 txBuffer(1) = 0
                 ' probeKey must be "handle.n" with n fitting a byte. Anything else throws, the
                 ' exception is caught below, and nothing is sent.
-                Dim tempProbeNo As Byte = Split(probeKey, ".")(1)
-                txBuffer(2) = tempProbeNo
+                txBuffer(2) = Split(probeKey, ".")(1)
                 Dim dlcByte As Byte = 0
                 If lMsg.m_idType = LongCANMsg.IDTypeEnum.Extended Then dlcByte = &H80
                 ' The extended-ID flag goes in bit 7, matching the 0x80 test in ReceiveComm.

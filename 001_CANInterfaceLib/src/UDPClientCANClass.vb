@@ -68,16 +68,14 @@ Public Class UDPClientCANClass
         Dim errorDetected As Boolean = False
         Dim lIPAddress As IPAddress = IPAddress.Loopback
         Dim strIPAddress As String
-        Dim strIPPort As String
         Dim rxPort As String
         Dim txPort As String
-        strIPPort = InputBox("Please enter the destination IP Address or leave blank to run in loopback mode", "Comm Partner IP", IPAddress.Loopback.ToString)
+        strIPAddress = InputBox("Please enter the destination IP Address or leave blank to run in loopback mode", "Comm Partner IP", IPAddress.Loopback.ToString)
         ' InputBox returns an empty string on Cancel. An empty entry is handled the same way.
-        If strIPPort.Length = 0 Then
+        If strIPAddress.Length = 0 Then
             'cancel was pressed
             Return CANInterfaceClass.ChannelConnectionStatusEnum.CH_NOT_CONNECTED
         End If
-        strIPAddress = strIPPort
         Try
             lIPAddress = IPAddress.Parse(strIPAddress)
         Catch ex As Exception
