@@ -323,15 +323,12 @@ Public Class CANInterfaceClass
     End Sub
 
     Public Function AddTxMsgToHwdQueue(ByRef lMsg As LongCANMsg) As Boolean
-        Dim loopMsg As New LongCANMsg(8, Nothing, LongCANMsg.IDTypeEnum.EXTENDED)
-        Dim localMsg As LongCANMsg
+        Dim localMsg As New LongCANMsg(8, Nothing, LongCANMsg.IDTypeEnum.EXTENDED)
         ' The queued message is a new object, so rewriting m_Network below leaves the caller's
         ' lMsg unchanged.
-        LongCANMsg.CopyMsg(loopMsg, lMsg)
+        LongCANMsg.CopyMsg(localMsg, lMsg)
 
         Try
-            localMsg = loopMsg
-
             ' An app handle that is not in probeLocalToAppTable becomes Nothing. The TX thread
             ' then fails the Hashtable lookup, logs the exception and drops the message.
             localMsg.m_Network = GetLocalHandleFromAppHandle(localMsg.m_Network)
@@ -376,7 +373,6 @@ Public Class CANInterfaceClass
             Next
         End If
 
-        probe = New InterfaceInfoStruct
         probe = newProbe
         Try
             probeTable.Add(key, probe)
