@@ -1,6 +1,6 @@
 ''*******************************************************************************************
 ''
-''	File:			clsSTLINKCanProbeHardware.vb
+''	File:			STLINKCanProbeHWInterface.vb
 '' 
 ''  The object file for STLINK_VSET CAN adapter
 ''*******************************************************************************************
@@ -1800,7 +1800,7 @@ Public Class STLINKCanProbeHWInterface
                             indx = 0
                             For msgIdx As Integer = 0 To (rdNb - 1)
                                 Dim sLen As Byte = canRxMsg(msgIdx).DLC
-                                ' Every received frame is created as EXTENDED_CAN_ID, whatever its
+                                ' Every received frame is created as Extended, whatever its
                                 ' IDE bit.
                                 lMsg = New LongCanMsg(sLen, Nothing, LongCanMsg.IDTypeEnum.Extended)
                                 ConvertToLongCanMsg(lMsg, canRxMsg(msgIdx), indx, ucTxRxMessage)

@@ -590,7 +590,7 @@ Public Class SysWORXXModuleClass
     End If
 
     ' Bit &H80 of m_bFF is the extended ID flag, the same bit TransmitMsg sets. Messages start
-    ' as Ext_29bit and drop to Std_11bit only when this bit is clear.
+    ' as Extended and drop to Standard only when this bit is clear.
     If (CANMsg.m_bFF And &H80) = 0 Then
       lMsg.m_idType = IDTypeEnum.Standard
     End If
