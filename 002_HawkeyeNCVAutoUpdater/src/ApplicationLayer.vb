@@ -164,8 +164,8 @@ Public Class ApplicationLayer
             ' The CAN traffic log is written only when the logger has a directory and its level is
             ' numerically below LL_WARNING (LL_VERBOSE or LL_DEBUG). The directory string is joined to
             ' the file name without adding a separator.
-            If (Not IsNothing(debugLogger.GetLogginDirectory)) And (debugLogger.GetLogLevel < Logger.LogLevelEnum.LL_WARNING) Then
-                Dim logFile As String = debugLogger.GetLogginDirectory + "CANLog_" + Date.Now.ToString("MM_dd_yyyy_HH_mm_ss") + ".txt"
+            If (Not IsNothing(debugLogger.GetLoggingDirectory)) And (debugLogger.GetLogLevel < Logger.LogLevelEnum.LL_WARNING) Then
+                Dim logFile As String = debugLogger.GetLoggingDirectory + "CANLog_" + Date.Now.ToString("MM_dd_yyyy_HH_mm_ss") + ".txt"
                 StartCANLogging(logFile)
             End If
         End If

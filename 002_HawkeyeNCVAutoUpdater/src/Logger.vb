@@ -13,7 +13,7 @@ Public Class Logger
         End Get
     End Property
     Private loggingDirectory As String
-    Public ReadOnly Property GetLogginDirectory() As String
+    Public ReadOnly Property GetLoggingDirectory() As String
         Get
             Return loggingDirectory
         End Get
