@@ -784,10 +784,9 @@ Public Class ApplicationLayer
         WriteToDebugFile("connecting to probe " + probeHandle, Logger.LogLevelEnum.LL_VERBOSE)
         If canConnectionState <> CanConnectionStateEnum.HW_CH_CONNECTED Then
             ' J1939 networks run at 250 kbit/s.
-            If CType(CANHardware.ConnectToCANProbe(probeHandle, Nothing, CANInterfaceClass.BaudRateEnum._250kbps),
-                     Integer) = CType(CANInterfaceClass.ChannelConnectionStatusEnum.CH_CONNECTED, Integer) Then
+            If CANHardware.ConnectToCANProbe(probeHandle, Nothing, CANInterfaceClass.BaudRateEnum._250kbps) = CANInterfaceClass.ChannelConnectionStatusEnum.CH_CONNECTED Then
                 canConnectionState = CanConnectionStateEnum.HW_CH_CONNECTED
-                myNetwork = CType(NetworkMgt.CreateNetwork(probeHandle, Nothing, Nothing), Network)
+                myNetwork = NetworkMgt.CreateNetwork(probeHandle, Nothing, Nothing)
 
                 NetworkMgt.SendECUInfoRequests = True
                 NetworkMgt.SendPropECUCalRequests = False
@@ -805,7 +804,7 @@ Public Class ApplicationLayer
                     AddHandler PropProgClass.ProgrammingStatus, AddressOf PropProgrammingStatusUpdate
                     updaterState = UpdaterStateEnum.US_CONNECTED_TO_HDW
                     ' CInt(updaterState) indexes UpdaterStateString.
-                    WriteToDebugFile("state is " + CStr(CInt(updaterState)) + " (" + CStr(UpdaterStateString.Item(CInt(updaterState))) + ")", Logger.LogLevelEnum.LL_VERBOSE)
+                    WriteToDebugFile("state is " + CStr(CInt(updaterState)) + " (" + UpdaterStateString.Item(CInt(updaterState)) + ")", Logger.LogLevelEnum.LL_VERBOSE)
                     retVal = True
                 End If
                 If Not IsNothing(myNetwork) Then
@@ -877,7 +876,7 @@ Public Class ApplicationLayer
                 End If
             Next
             canConnectionState = CanConnectionStateEnum.HW_AVAILABLE
-            WriteToDebugFile("State is now " + CStr(CInt(updaterState)) + " (" + CStr(UpdaterStateString.Item(CInt(updaterState))) + ")", Logger.LogLevelEnum.LL_VERBOSE)
+            WriteToDebugFile("State is now " + CStr(CInt(updaterState)) + " (" + UpdaterStateString.Item(CInt(updaterState)) + ")", Logger.LogLevelEnum.LL_VERBOSE)
         End If
 
         hardwareList = probeTable
@@ -1042,10 +1041,9 @@ Public Class ApplicationLayer
                         Else
                             channel = CType(lMsg.m_Network, String)
                             channel = Regex.Replace(channel, "[^0-9]", "")
-                            Dim lastItem As Integer = CInt(channel) + 1
-                            channel = CStr(lastItem)
+                            channel = CStr(CInt(channel) + 1)
                         End If
-                        writeToFileLine = writeToFileLine + " " + channel.ToString() + "  "
+                        writeToFileLine = writeToFileLine + " " + channel + "  "
 
                         Dim dwidStr As String = Hex(lMsg.m_dwID).PadLeft(8, "0"c) + "x"
                         writeToFileLine = writeToFileLine + dwidStr + "       "
@@ -1090,9 +1088,8 @@ Public Class ApplicationLayer
                                 ' becomes channel 1. A key without digits makes CInt throw, and
                                 ' the Catch below drops that line.
                                 Dim channel As String = Regex.Replace(CStr(lMsg.m_Network), "[^0-9]", "")
-                                Dim nChannel As Integer = CInt(channel) + 1
-                                channel = nChannel.ToString
-                                writeToFileLine = writeToFileLine + channel.ToString + " "
+                                channel = (CInt(channel) + 1).ToString
+                                writeToFileLine = writeToFileLine + channel + " "
                             End If
 
                             ' Standard IDs are indented by 5 spaces, so both ID forms take 8
