@@ -492,8 +492,7 @@ Public Class ApplicationLayer
                             ' this state.
                             updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING
                             WriteToDebugFile("Programming ECU @ Address: " + Hex(deviceUnderProgram.ECU.address) + " with SN: " + deviceUnderProgram.ECU.GetECUSN() + " from SFT Version: " + deviceUnderProgram.ECU.GetAppVersionFromSftID(), Logger.LogLevelEnum.LL_VERBOSE)
-                            ' Item 10 is the text shown for US_TARGET_ECU_PROGRAMMING.
-                            UpdaterStateString.Item(10) = "Programming NCV with SN: " + deviceUnderProgram.ECU.GetECUSN()
+                            UpdaterStateString.Item(UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING) = "Programming NCV with SN: " + deviceUnderProgram.ECU.GetECUSN()
                             RaiseEvent UpdateGUI()
                             ncvItem.ECU.ReprogramECU(selectedHexFileInfo)
                             Exit For
