@@ -290,8 +290,6 @@ Public Class ApplicationLayer
     End Sub
 
     Private Sub UpdaterThread()
-        Dim dlc As Integer = 8
-        Dim msg As New LongCANMsg(dlc)
         Dim count As Integer = 0
         Dim totalProgressPerDevice As Double = 0.0
         Dim selectedHexFileInfo As HexFileInfoClass
@@ -630,9 +628,9 @@ Public Class ApplicationLayer
     ''' it is closed; the shutdown follows only after that.
     ''' </summary>
     Private Sub TooManyFailedNCVs()
-        Dim result As MsgBoxResult = MsgBox("Three NCVs have failed programming, this is usually due to a system problem.  Please " +
-                                            "power down and verify all NCV connections, CAN termination, and power to the NCVs.  " +
-                                            "Then restart the programming process.", MsgBoxStyle.OkOnly, "WARNING")
+        MsgBox("Three NCVs have failed programming, this is usually due to a system problem.  Please " +
+               "power down and verify all NCV connections, CAN termination, and power to the NCVs.  " +
+               "Then restart the programming process.", MsgBoxStyle.OkOnly, "WARNING")
 
         killUpdateThread = True
         RaiseEvent ShutDownOnError()

@@ -175,15 +175,15 @@ Public Class HawkeyeNCVAutoUpdater
 
 
     Private Sub NoDevicesToUpdate()
-        Dim msg As MsgBoxResult = MsgBox("All NCVs are already using software version " + app.NewAppVersion + ". Updater will close automatically.", vbOKOnly, "SUCCESS")
+        MsgBox("All NCVs are already using software version " + app.NewAppVersion + ". Updater will close automatically.", vbOKOnly, "SUCCESS")
         ShutdownFunc()
     End Sub
 
     Private Sub ProgrammingComplete()
         If app.NCVUpdateFailures.Count > 0 Then
-            Dim msg As MsgBoxResult = MsgBox(app.NCVUpdateFailures.Count & " were not updated to " + app.NewAppVersion + ". Please run this application again. Updater will close automatically.", vbOKOnly, "WARNING")
+            MsgBox(app.NCVUpdateFailures.Count & " were not updated to " + app.NewAppVersion + ". Please run this application again. Updater will close automatically.", vbOKOnly, "WARNING")
         Else
-            Dim msg As MsgBoxResult = MsgBox("All NCVs have been updated to " + app.NewAppVersion + ". Updater will close automatically. Please cycle power to the system.", vbOKOnly, "SUCCESS")
+            MsgBox("All NCVs have been updated to " + app.NewAppVersion + ". Updater will close automatically. Please cycle power to the system.", vbOKOnly, "SUCCESS")
         End If
 
         ShutdownFunc()

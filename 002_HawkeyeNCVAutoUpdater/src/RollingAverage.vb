@@ -12,8 +12,7 @@ Public Class RollingAverage
             mCount += 1
         End If
 
-        Dim tempDbl As Double = (mAvg * (mCount - 1) + data) / mCount
-        mAvg = tempDbl
+        mAvg = (mAvg * (mCount - 1) + data) / mCount
     End Sub
     Public Function GetAverage() As Double
         Return mAvg
