@@ -53,7 +53,7 @@ Public Class NCV
         End If
         mLastTimeStamp = msg.m_dblTime
 
-        If msg.GetPGN = 61184 Then 'EC00
+        If msg.GetPGN = 61184 Then 'EF00
             'This is an NCV message. 
             If msg.m_bData(0) = &HA1 Then
                 'Test pulse response 
