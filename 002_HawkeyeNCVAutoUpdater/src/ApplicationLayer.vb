@@ -164,8 +164,8 @@ Public Class ApplicationLayer
             ' The CAN traffic log is written only when the logger has a directory and its level is
             ' numerically below LL_WARNING (LL_VERBOSE or LL_DEBUG). The directory string is joined to
             ' the file name without adding a separator.
-            If (Not IsNothing(debugLogger.GetLogginDirectory)) And (debugLogger.GetLogLevel < Logger.LogLevelEnum.LL_WARNING) Then
-                Dim logFile As String = debugLogger.GetLogginDirectory + "CANLog_" + Date.Now.ToString("MM_dd_yyyy_HH_mm_ss") + ".txt"
+            If (Not IsNothing(debugLogger.GetLoggingDirectory)) And (debugLogger.GetLogLevel < Logger.LogLevelEnum.LL_WARNING) Then
+                Dim logFile As String = debugLogger.GetLoggingDirectory + "CANLog_" + Date.Now.ToString("MM_dd_yyyy_HH_mm_ss") + ".txt"
                 StartCANLogging(logFile)
             End If
         End If
@@ -290,8 +290,6 @@ Public Class ApplicationLayer
     End Sub
 
     Private Sub UpdaterThread()
-        Dim dlc As Integer = 8
-        Dim msg As New LongCANMsg(dlc)
         Dim count As Integer = 0
         Dim totalProgressPerDevice As Double = 0.0
         Dim selectedHexFileInfo As HexFileInfoClass
@@ -492,8 +490,7 @@ Public Class ApplicationLayer
                             ' this state.
                             updaterState = UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING
                             WriteToDebugFile("Programming ECU @ Address: " + Hex(deviceUnderProgram.ECU.address) + " with SN: " + deviceUnderProgram.ECU.GetECUSN() + " from SFT Version: " + deviceUnderProgram.ECU.GetAppVersionFromSftID(), Logger.LogLevelEnum.LL_VERBOSE)
-                            ' Item 10 is the text shown for US_TARGET_ECU_PROGRAMMING.
-                            UpdaterStateString.Item(10) = "Programming NCV with SN: " + deviceUnderProgram.ECU.GetECUSN()
+                            UpdaterStateString.Item(UpdaterStateEnum.US_TARGET_ECU_PROGRAMMING) = "Programming NCV with SN: " + deviceUnderProgram.ECU.GetECUSN()
                             RaiseEvent UpdateGUI()
                             ncvItem.ECU.ReprogramECU(selectedHexFileInfo)
                             Exit For
@@ -631,9 +628,9 @@ Public Class ApplicationLayer
     ''' it is closed; the shutdown follows only after that.
     ''' </summary>
     Private Sub TooManyFailedNCVs()
-        Dim result As MsgBoxResult = MsgBox("Three NCVs have failed programming, this is usually due to a system problem.  Please " +
-                                            "power down and verify all NCV connections, CAN termination, and power to the NCVs.  " +
-                                            "Then restart the programming process.", MsgBoxStyle.OkOnly, "WARNING")
+        MsgBox("Three NCVs have failed programming, this is usually due to a system problem.  Please " +
+               "power down and verify all NCV connections, CAN termination, and power to the NCVs.  " +
+               "Then restart the programming process.", MsgBoxStyle.OkOnly, "WARNING")
 
         killUpdateThread = True
         RaiseEvent ShutDownOnError()
@@ -784,10 +781,9 @@ Public Class ApplicationLayer
         WriteToDebugFile("connecting to probe " + probeHandle, Logger.LogLevelEnum.LL_VERBOSE)
         If canConnectionState <> CanConnectionStateEnum.HW_CH_CONNECTED Then
             ' J1939 networks run at 250 kbit/s.
-            If CType(CANHardware.ConnectToCANProbe(probeHandle, Nothing, CANInterfaceClass.BaudRateEnum._250kbps),
-                     Integer) = CType(CANInterfaceClass.ChannelConnectionStatusEnum.CH_CONNECTED, Integer) Then
+            If CANHardware.ConnectToCANProbe(probeHandle, Nothing, CANInterfaceClass.BaudRateEnum._250kbps) = CANInterfaceClass.ChannelConnectionStatusEnum.CH_CONNECTED Then
                 canConnectionState = CanConnectionStateEnum.HW_CH_CONNECTED
-                myNetwork = CType(NetworkMgt.CreateNetwork(probeHandle, Nothing, Nothing), Network)
+                myNetwork = NetworkMgt.CreateNetwork(probeHandle, Nothing, Nothing)
 
                 NetworkMgt.SendECUInfoRequests = True
                 NetworkMgt.SendPropECUCalRequests = False
@@ -805,7 +801,7 @@ Public Class ApplicationLayer
                     AddHandler PropProgClass.ProgrammingStatus, AddressOf PropProgrammingStatusUpdate
                     updaterState = UpdaterStateEnum.US_CONNECTED_TO_HDW
                     ' CInt(updaterState) indexes UpdaterStateString.
-                    WriteToDebugFile("state is " + CStr(CInt(updaterState)) + " (" + CStr(UpdaterStateString.Item(CInt(updaterState))) + ")", Logger.LogLevelEnum.LL_VERBOSE)
+                    WriteToDebugFile("state is " + CStr(CInt(updaterState)) + " (" + UpdaterStateString.Item(CInt(updaterState)) + ")", Logger.LogLevelEnum.LL_VERBOSE)
                     retVal = True
                 End If
                 If Not IsNothing(myNetwork) Then
@@ -877,7 +873,7 @@ Public Class ApplicationLayer
                 End If
             Next
             canConnectionState = CanConnectionStateEnum.HW_AVAILABLE
-            WriteToDebugFile("State is now " + CStr(CInt(updaterState)) + " (" + CStr(UpdaterStateString.Item(CInt(updaterState))) + ")", Logger.LogLevelEnum.LL_VERBOSE)
+            WriteToDebugFile("State is now " + CStr(CInt(updaterState)) + " (" + UpdaterStateString.Item(CInt(updaterState)) + ")", Logger.LogLevelEnum.LL_VERBOSE)
         End If
 
         hardwareList = probeTable
@@ -1042,10 +1038,9 @@ Public Class ApplicationLayer
                         Else
                             channel = CType(lMsg.m_Network, String)
                             channel = Regex.Replace(channel, "[^0-9]", "")
-                            Dim lastItem As Integer = CInt(channel) + 1
-                            channel = CStr(lastItem)
+                            channel = CStr(CInt(channel) + 1)
                         End If
-                        writeToFileLine = writeToFileLine + " " + channel.ToString() + "  "
+                        writeToFileLine = writeToFileLine + " " + channel + "  "
 
                         Dim dwidStr As String = Hex(lMsg.m_dwID).PadLeft(8, "0"c) + "x"
                         writeToFileLine = writeToFileLine + dwidStr + "       "
@@ -1090,9 +1085,8 @@ Public Class ApplicationLayer
                                 ' becomes channel 1. A key without digits makes CInt throw, and
                                 ' the Catch below drops that line.
                                 Dim channel As String = Regex.Replace(CStr(lMsg.m_Network), "[^0-9]", "")
-                                Dim nChannel As Integer = CInt(channel) + 1
-                                channel = nChannel.ToString
-                                writeToFileLine = writeToFileLine + channel.ToString + " "
+                                channel = (CInt(channel) + 1).ToString
+                                writeToFileLine = writeToFileLine + channel + " "
                             End If
 
                             ' Standard IDs are indented by 5 spaces, so both ID forms take 8
