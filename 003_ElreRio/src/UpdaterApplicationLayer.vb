@@ -512,9 +512,9 @@ Public Class UpdaterApplicationLayer
                         If entry.Value.address = 16 And entry.Value.addressClaimed = False Then
 
                         Else
-                            Dim funtionalECUInfo As ECUPartner = entry.Value
+                            Dim functionalECUInfo As ECUPartner = entry.Value
 
-                            Console.WriteLine(funtionalECUInfo.GetECUPN)
+                            Console.WriteLine(functionalECUInfo.GetECUPN)
                             If ecuFilter.CheckCompatability(entry.Value) Then
                                 updaterState = UpdaterStateEnum.US_TARGET_ECU_FOUND
                                 myTargetECU = entry.Value
