@@ -190,7 +190,7 @@ Public Class MemoryReaderApplicationLayer
             mrState = MemoryReaderStateEnum.MR_CONNECTION_FAILURE
             ShutDown("Unable to connect to hardware")
         Else
-            myNetwork.SetMyName(1, 151, 129, 0, 0, 0, 0, 0, True, 249, 128, 132)
+            myNetwork.SetMyName(1, Network.RAVEN_MC, 129, 0, 0, 0, 0, 0, True, 249, 128, 132)
             AddHandler NetworkMgt.CanMsgRxEvent, AddressOf J1939StackRxMsg
             AddHandler Network.AddressTableUpdate, AddressOf J1939StackAddressTableUpdate
             AddHandler NetworkMgt.TransmitCANMessage, AddressOf CanHwdTxMsgEvent

@@ -405,7 +405,7 @@ Public Class UpdaterApplicationLayer
                 myNetwork = NetworkMgt.CreateNetwork(probeHandle, New CANDef.NetworkDBDef, NetworkMgt.NetworkMgtResponseEnum.OK)
 
                 If IsNothing(myNetwork) = False Then
-                    myNetwork.SetMyName(1, 151, 129, 0, 0, 0, 0, 0, True, 249, 128, 132)
+                    myNetwork.SetMyName(1, Network.RAVEN_MC, 129, 0, 0, 0, 0, 0, True, 249, 128, 132)
 
                     ' Handlers are attached only once a network exists, and the same set is
                     ' removed in CloseObj.
