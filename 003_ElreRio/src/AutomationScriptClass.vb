@@ -151,7 +151,7 @@ Public Class AutomationScriptClass
                     ' The payload is "channel,hexID,DLC,hexbyte,...". For example,
                     ' "1,18FEF100,2,AA,BB" sends bytes AA BB with ID 18FEF100 on network 1.
                     ' Exactly DLC byte fields are read after the third field.
-                    Dim msg As New LongCanMsg(&H6F9)
+                    Dim msg As New LongCanMsg(1785)
                     Dim dataSplit As String() = currentLine.Split(",")
 
                     If IsNumeric(dataSplit(0)) Then
@@ -281,7 +281,7 @@ Public Class AutomationScriptClass
                     ' action and is sent from RxMsgHandler when a matching message arrives, not
                     ' now.
                     If (automationState = AUTOMATION_STATE_ENUM.AS_ON_EVENT) Then
-                        Dim msg As New LongCanMsg(&H6F9)
+                        Dim msg As New LongCanMsg(1785)
                         Dim dataSplit As String() = currentLine.Split(",")
 
                         If IsNumeric(dataSplit(0)) Then
