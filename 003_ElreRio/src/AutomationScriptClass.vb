@@ -401,12 +401,12 @@ Public Class AutomationScriptClass
                             Dim dataSet As String() = currentLine.Substring(startBracket + 1, endBrack - startBracket - 1).Split(";")
 
                             For Each data In dataSet
-                                Dim v2 As String() = data.Split(",")
-                                If Not v2.Length < 2 Then
-                                    v2(0) = v2(0).Trim(" ").Replace("0x", "&H")
-                                    v2(1) = v2(1).Trim(" ").Replace("0x", "&H")
-                                    If IsNumeric(v2(0)) AndAlso IsNumeric(v2(1)) Then
-                                        memAccessList.Add(ExtractAndCreateMAReadRequest(CInt(v2(0)), CInt(v2(1))))
+                                Dim addressAndLength As String() = data.Split(",")
+                                If Not addressAndLength.Length < 2 Then
+                                    addressAndLength(0) = addressAndLength(0).Trim(" ").Replace("0x", "&H")
+                                    addressAndLength(1) = addressAndLength(1).Trim(" ").Replace("0x", "&H")
+                                    If IsNumeric(addressAndLength(0)) AndAlso IsNumeric(addressAndLength(1)) Then
+                                        memAccessList.Add(ExtractAndCreateMAReadRequest(CInt(addressAndLength(0)), CInt(addressAndLength(1))))
                                     Else
                                         dataOK = False
                                         MsgBox("Format Is 'Address, Length' for type '" & lineTag & "' at line " & x & " is not correct.")
@@ -504,14 +504,14 @@ Public Class AutomationScriptClass
                         Dim dataSet As String() = currentLine.Substring(startBracket + 1, endBrack - startBracket - 1).Split(";")
 
                         For Each data In dataSet
-                            Dim v2 As String() = data.Split(",")
-                            If Not v2.Length < 2 Then
+                            Dim addressAndLength As String() = data.Split(",")
+                            If Not addressAndLength.Length < 2 Then
                                 ' "0x" prefixes become "&H" so IsNumeric and CInt accept hex, for
                                 ' example "0x1000, 64". Decimal values pass unchanged.
-                                v2(0) = v2(0).Trim(" ").Replace("0x", "&H")
-                                v2(1) = v2(1).Trim(" ").Replace("0x", "&H")
-                                If IsNumeric(v2(0)) AndAlso IsNumeric(v2(1)) Then
-                                    memAccessList.Add(ExtractAndCreateMAReadRequest(CInt(v2(0)), CInt(v2(1))))
+                                addressAndLength(0) = addressAndLength(0).Trim(" ").Replace("0x", "&H")
+                                addressAndLength(1) = addressAndLength(1).Trim(" ").Replace("0x", "&H")
+                                If IsNumeric(addressAndLength(0)) AndAlso IsNumeric(addressAndLength(1)) Then
+                                    memAccessList.Add(ExtractAndCreateMAReadRequest(CInt(addressAndLength(0)), CInt(addressAndLength(1))))
                                 Else
                                     dataOK = False
                                     MsgBox("Format Is 'Address, Length' for type '" & lineTag & "' at line " & x & " is not correct.")
