@@ -405,7 +405,7 @@ Public Class UpdaterApplicationLayer
                 myNetwork = NetworkMgt.CreateNetwork(probeHandle, New CANDef.NetworkDBDef, NetworkMgt.NetworkMgtResponseEnum.OK)
 
                 If IsNothing(myNetwork) = False Then
-                    myNetwork.SetMyName(1, 151, 129, 0, 0, 0, 0, 0, True, 249, 128, 132)
+                    myNetwork.SetMyName(1, Network.RAVEN_MC, 129, 0, 0, 0, 0, 0, True, 249, 128, 132)
 
                     ' Handlers are attached only once a network exists, and the same set is
                     ' removed in CloseObj.
@@ -512,9 +512,9 @@ Public Class UpdaterApplicationLayer
                         If entry.Value.address = 16 And entry.Value.addressClaimed = False Then
 
                         Else
-                            Dim funtionalECUInfo As ECUPartner = entry.Value
+                            Dim functionalECUInfo As ECUPartner = entry.Value
 
-                            Console.WriteLine(funtionalECUInfo.GetECUPN)
+                            Console.WriteLine(functionalECUInfo.GetECUPN)
                             If ecuFilter.CheckCompatability(entry.Value) Then
                                 updaterState = UpdaterStateEnum.US_TARGET_ECU_FOUND
                                 myTargetECU = entry.Value
