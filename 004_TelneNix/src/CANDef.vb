@@ -39,7 +39,7 @@ Public Module CANDef
         Dim networkHandle As String           '1
         Dim networkDescription As String        '2
     End Structure
-    Private jalleVio As New ElriLorDef      'Proprietary Address Table
+    Private proprietaryAddressTable As New ElriLorDef      'Proprietary Address Table
 
     ''' <summary>
     ''' PF 0xFE and 0xFD are 240 or more, so these are PDU2 PGNs and SetDestAddress leaves their low
@@ -649,9 +649,9 @@ Public Module CANDef
         'OEM proprietary addresses are only defined for 0-59 and 240-255
         If (description = Nothing) And (lECU.addressClaimed = False) Then
             ' An empty description also equals Nothing here, so an entry with an empty description
-            ' falls back to jalleVio as well. The fallback is used only while lECU.addressClaimed
+            ' falls back to proprietaryAddressTable as well. The fallback is used only while lECU.addressClaimed
             ' is False.
-            description = jalleVio.GetDescriptionFromElriLor(lECU.address)
+            description = proprietaryAddressTable.GetDescriptionFromElriLor(lECU.address)
         End If
         Return description
     End Function
