@@ -356,7 +356,7 @@ Public Class ECUPartner
     ''' Only acts while the status is still PROGRAMMING. The hex address is appended, e.g.
     ''' address &amp;H25 gives "... (25)".
     ''' </summary>
-    Public Sub ECUProgammingComplete()
+    Public Sub ECUProgrammingComplete()
         Programming = False
 
         If MyStatus = ECUStatus.PROGRAMMING Then

@@ -360,7 +360,7 @@ Public Class ECUProgrammingClass
            Loop Until Me.J1939LoadHexFileThreadStop
            ' Called on every exit, whether it succeeds or fails, and before any message box is
            ' shown.
-           Me.Parent.ECUProgammingComplete()
+           Me.Parent.ECUProgrammingComplete()
 
            'Error Situations
            Dim errorHandleMsgBox As String
