@@ -739,7 +739,7 @@ Public Class ApplicationLayer
                 With CType(nw.Value, Network)
                     For Each entry As DictionaryEntry In .MyAddressToECUPartnerTable
                         Dim partner As ECUPartner = CType(entry.Value, ECUPartner)
-                        If deviceToProgramFilter.CheckCompatability(partner) Then
+                        If deviceToProgramFilter.CheckCompatibility(partner) Then
                             ' Keyed by address: Hashtable.Add throws on a repeated key, so the
                             ' same address cannot be added twice across networks.
                             ' deviceToProgramFilter must be non-Nothing here.
@@ -902,7 +902,7 @@ Public Class ApplicationLayer
                         Dim partner As ECUPartner = CType(entry.Value, ECUPartner)
                         If deviceToProgramDiscovered = False Then
                             If Not (IsNothing(deviceToProgramFilter)) Then
-                                If deviceToProgramFilter.CheckCompatability(partner) Then
+                                If deviceToProgramFilter.CheckCompatibility(partner) Then
                                     ' Only a transition from SCANNING is made, so later address
                                     ' table updates leave the state alone.
                                     If updaterState = UpdaterStateEnum.US_SCANNING_FOR_DEVICES Then

@@ -515,7 +515,7 @@ Public Class UpdaterApplicationLayer
                             Dim funtionalECUInfo As ECUPartner = entry.Value
 
                             Console.WriteLine(funtionalECUInfo.GetECUPN)
-                            If ecuFilter.CheckCompatability(entry.Value) Then
+                            If ecuFilter.CheckCompatibility(entry.Value) Then
                                 updaterState = UpdaterStateEnum.US_TARGET_ECU_FOUND
                                 myTargetECU = entry.Value
 

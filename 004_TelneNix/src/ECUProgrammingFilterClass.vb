@@ -13,7 +13,7 @@ Public Class ECUProgrammingFilterClass
 	''' after the first mismatch. Numeric fields holding non-numeric text impose no constraint
 	''' instead of failing.
 	''' </summary>
-	Public Function CheckCompatability(ByRef lECUPartner As ECUPartner) As Boolean
+	Public Function CheckCompatibility(ByRef lECUPartner As ECUPartner) As Boolean
            Dim returnCode As Boolean = True
 
            ' In Visual Basic, Nothing compares equal to "", so an unset field is also treated as
