@@ -378,12 +378,12 @@ Public Module CANDef
             ' Each present NAME field goes into name, and the same setter is given an all-ones
             ' value for nameMask, so nameMask marks which fields the file supplied.
             Network.jSetManfCode(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetManfCode(CurrentECUInfo.nameMask, CInt(&H7FFFFFFF))
+            Network.jSetManfCode(CurrentECUInfo.nameMask, &H7FFFFFFF)
         End If
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetFuncCode(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetFuncCode(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetFuncCode(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         ' The product family is kept as text, outside name, and compared separately during lookup.
@@ -391,27 +391,27 @@ Public Module CANDef
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetIndGroup(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetIndGroup(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetIndGroup(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetFuncInst(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetFuncInst(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetFuncInst(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetVehSys(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetVehSys(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetVehSys(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetVehSysInst(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetVehSysInst(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetVehSysInst(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetECUInst(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetECUInst(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetECUInst(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         'Database version 4 enables the use of the arbitrary address.

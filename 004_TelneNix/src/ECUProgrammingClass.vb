@@ -288,7 +288,7 @@ Public Class ECUProgrammingClass
                                ' The wait of 11000 ms is longer than the 5000 ms session timeout,
                                ' so a session timeout is normally reported through the handler
                                ' first.
-                               If Not Me.loadHexFileWaitHandle.WaitOne(CInt(11000)) Then Me.J1939LoadHexFileThreadStop = True
+                               If Not Me.loadHexFileWaitHandle.WaitOne(11000) Then Me.J1939LoadHexFileThreadStop = True
                            End If
                            If Me.J1939LoadHexFileThreadStop Then Continue Do
 

@@ -240,7 +240,7 @@ Public Class FastPacketProtocol
             Dim msgSequenceCounter As Byte = (lMsg.m_bData(0) And &HE0) >> 5
             ' Byte 0 holds a 3-bit sequence number and a 5-bit frame number; e.g. 0x45 gives
             ' sequence 2, frame 5.
-            Dim msgFrameCounter As Byte = CByte(lMsg.m_bData(0)) And &H1F
+            Dim msgFrameCounter As Byte = lMsg.m_bData(0) And &H1F
             Dim fpm As fpMsg
             ' Masking drops the 3 priority bits of the 29-bit id, so frames are matched on PGN and
             ' addresses only.

@@ -255,8 +255,8 @@ Partial Public Class Nmea2000Class
                     temp = temp Or (CType(lMsg.m_bData(2), Int32) << 8)
                     ' The low byte is zero, so the division is exact and restores the 24-bit
                     ' magnitude with its sign. Bytes FF FF FF give -256 / 256 = -1.
-                    temp = temp / CType(256, Int32)
-                    locParsedSignalStruct.value = CType(temp * 1.0E-5, Double)
+                    temp = temp / 256
+                    locParsedSignalStruct.value = temp * 1.0E-5
                     locParsedSignalStruct.units = "sec"
                     parsedDataList.Add(locParsedSignalStruct)
 
@@ -267,7 +267,7 @@ Partial Public Class Nmea2000Class
                     temp = temp Or (CType(lMsg.m_bData(6), Int32) << 16)
                     temp = temp Or (CType(lMsg.m_bData(5), Int32) << 8)
                     temp = temp / 256
-                    locParsedSignalStruct.value = CType(temp * 1.0E-5, Double)
+                    locParsedSignalStruct.value = temp * 1.0E-5
                     parsedDataList.Add(locParsedSignalStruct)
                 Case NMEA_2000_PGN_ENUM.ALTITUDE_DELTA_HP_RAPID_UPDATE_PGN
                     Dim locParsedSignalStruct As New CANParse.ParsedSignalStruct
@@ -304,7 +304,7 @@ Partial Public Class Nmea2000Class
                     temp = temp Or (CType(lMsg.m_bData(6), Int32) << 16)
                     temp = temp Or (CType(lMsg.m_bData(5), Int32) << 8)
                     temp = temp / 256
-                    locParsedSignalStruct.value = CType(temp * 1.0E-3, Double)
+                    locParsedSignalStruct.value = temp * 1.0E-3
                     locParsedSignalStruct.units = "m"
                     parsedDataList.Add(locParsedSignalStruct)
 

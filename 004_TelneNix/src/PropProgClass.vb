@@ -362,7 +362,7 @@ Public Class PropProgClass
             'fully process the current hex file line
             While strIndex < hexFileLine.Length
                 ' myTxMsg is reused, so bytes past the DLC keep values from the previous frame.
-                myTxMsg.m_bData(charCount) = CInt(Asc(hexFileLine.Substring(strIndex, 1)))
+                myTxMsg.m_bData(charCount) = Asc(hexFileLine.Substring(strIndex, 1))
                 strIndex += 1
                 charCount += 1
 
@@ -387,7 +387,7 @@ Public Class PropProgClass
 
                     ElseIf (Not (charCount = 8)) And (strIndex = hexFileLine.Length) Then
 
-                        myTxMsg.m_bData(charCount) = CByte(&HA) 'control byte
+                        myTxMsg.m_bData(charCount) = &HA 'control byte
                         myTxMsg.m_bDLC = charCount + 1
 
                         NetworkMgt.TxMsgHandler(myTxMsg, , Me.Parent)
@@ -447,7 +447,7 @@ Public Class PropProgClass
 
             'fully process the current hex file line
             While strIndex < hexFileLine.Length
-                myTxMsg.m_bData(charCount) = CInt(Asc(hexFileLine.Substring(strIndex, 1)))
+                myTxMsg.m_bData(charCount) = Asc(hexFileLine.Substring(strIndex, 1))
                 strIndex += 1
                 charCount += 1
 
@@ -468,7 +468,7 @@ Public Class PropProgClass
 
                     charCount = 0
                 ElseIf (Not (charCount = 8)) And (strIndex = hexFileLine.Length) Then
-                    myTxMsg.m_bData(charCount) = CByte(&HA)  'control byte
+                    myTxMsg.m_bData(charCount) = &HA  'control byte
                     myTxMsg.m_bDLC = charCount + 1
                     NetworkMgt.TxMsgHandler(myTxMsg, , Me.Parent)
                     charCount = 0

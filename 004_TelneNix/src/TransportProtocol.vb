@@ -639,7 +639,7 @@ Public Class TransportProtocol
     End Function
 
     Public Shared Function GetPGNFromTPCmdMsg(ByRef data() As Byte) As Integer
-        Return CType(CUInt(CInt(data(6)) << 8 Or data(5)), Integer)
+        Return CInt(data(6)) << 8 Or data(5)
     End Function
 
     Public Shared Function GetNextPacketFromTPCTSMsg(ByRef data() As Byte) As Byte
