@@ -49,15 +49,13 @@ Public Class ECUProgrammingFilterClass
 
            ' Part and serial numbers are compared as exact strings, with no numeric conversion.
            If returnCode = True AndAlso Me.mTargetInfo.ecuPN <> "" Then
-               Dim ecuPN As String = Me.mTargetInfo.ecuPN
                'Compare
-               If ecuPN <> lECUPartner.GetECUPN() Then returnCode = False
+               If Me.mTargetInfo.ecuPN <> lECUPartner.GetECUPN() Then returnCode = False
            End If
 
            If returnCode = True AndAlso Me.mTargetInfo.ecuSN <> "" Then
-               Dim ecuSN As String = Me.mTargetInfo.ecuSN
                'Compare
-               If ecuSN <> lECUPartner.GetECUSN() Then returnCode = False
+               If Me.mTargetInfo.ecuSN <> lECUPartner.GetECUSN() Then returnCode = False
            End If
 
            If returnCode = True AndAlso Me.mTargetInfo.funcCode <> "" Then

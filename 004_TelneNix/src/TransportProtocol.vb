@@ -296,8 +296,7 @@ Public Class TransportProtocol
             ElseIf Not IsNothing(currentTpTxMsg) Then
                 Dim nHandshake As Integer = 0
                 If GetSourceAddress(lMsg) = currentTpTxMsg.destAddr Then nHandshake = nHandshake + 1
-                Dim temp As Byte = GetDestAddress(lMsg)
-                If temp = currentTpTxMsg.sourceAddr Then nHandshake = nHandshake + 1
+                If GetDestAddress(lMsg) = currentTpTxMsg.sourceAddr Then nHandshake = nHandshake + 1
                 If lMsg.m_bData(0) = CommandByteEnum.CTS Then nHandshake = nHandshake + 1
                 If currentTpTxMsg.state = StateEnum.CMD_MSG_COMPLETE Then nHandshake = nHandshake + 1
 
