@@ -518,7 +518,7 @@ Public Class ECUPartner
         Select Case msg.GetPGN
             ' Address claim. Getting one proves the controller is alive, and an address
             ' different from the last one opens the claim window.
-            Case &HEE00
+            Case CANDef.ADDRESS_CLAIM_ID
                 If (addressClaimReset) Then
                     ' receiving address claimed messages but we previously reset - ECU works again - reset flag
                     addressClaimReset = False
@@ -535,12 +535,12 @@ Public Class ECUPartner
             Case &HE800
 
                 Dim reqPGN As Integer = PGNRequests.GetRequestedPGN(msg)
-                If (reqPGN = &HFEDA) Then
+                If (reqPGN = CANDef.SFT_PGN_ID) Then
                     softwareReqIDTmr.Enabled = False
-                ElseIf (reqPGN = &HFDC5) Then
+                ElseIf (reqPGN = CANDef.ECU_PGN_ID) Then
                     ecuReqIDTmr.Enabled = False
                 End If
-            Case &HFEDA
+            Case CANDef.SFT_PGN_ID
                 ' Software
                 softwareReqIDTmr.Enabled = False
 
@@ -555,7 +555,7 @@ Public Class ECUPartner
                     AddCanMsg = True
                 End If
 
-            Case &HFDC5
+            Case CANDef.ECU_PGN_ID
                 ' ECUID
                 ecuReqIDTmr.Enabled = False
 

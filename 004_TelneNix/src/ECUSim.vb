@@ -74,16 +74,16 @@ Public Class ECUSim
         PGN = lMsg.GetPGN
         ' 60928 (0xEE00) is the address-claim PGN. Any claim seen after ours was sent forces a
         ' recheck of our address on the next UpdateLoop.
-        If PGN = 60928 Then
+        If PGN = CANDef.ADDRESS_CLAIM_ID Then
             If (addrClaimState = AddressClaimStateEnum.ADDR_CLAIM_SENT) Or _
                (addrClaimState = AddressClaimStateEnum.ADDR_CLAIM_COMPLETE) Then
                 addrClaimState = AddressClaimStateEnum.ADDR_CLAIM_CHECK
             End If
-        ElseIf PGN = 59904 Then
+        ElseIf PGN = CANDef.PGN_REQUEST_ID Then
             Dim pgnRequested As Integer
             ' The requested PGN is 3 bytes, low byte first; e.g. 00 EE 00 gives 0xEE00 = 60928.
             pgnRequested = lMsg.m_bData(0) + (CInt(lMsg.m_bData(1)) << 8) + (CInt(lMsg.m_bData(2)) << 16)
-            If pgnRequested = 60928 Then
+            If pgnRequested = CANDef.ADDRESS_CLAIM_ID Then
                 ' A request that arrives before startup skips the start delay and our own request,
                 ' and goes straight to address selection.
                 If (addrClaimState = AddressClaimStateEnum.ADDR_CLAIM_NOT_STARTED) Or _

@@ -259,10 +259,10 @@ Public Class Network
             'message not a j1939 address claim check for other messages here
 
             'check for other J1939 managed messages here
-            If CANDef.GetPGN(lMsg) = &HEA00 Then 'time to send an address claim due to a request PGN EA00 for the address claim PGN EE00
+            If CANDef.GetPGN(lMsg) = CANDef.PGN_REQUEST_ID Then 'time to send an address claim due to a request PGN EA00 for the address claim PGN EE00
                 ' A request for PGN EE00 from the null address makes every known partner re-claim
                 ' on its next periodic, and we send our own claim.
-                If PGNRequests.GetRequestedPGN(lMsg) = &HEE00 Then
+                If PGNRequests.GetRequestedPGN(lMsg) = CANDef.ADDRESS_CLAIM_ID Then
                     Dim indexedECUEnumerator As IDictionaryEnumerator = addressToECUPartnerTable.GetEnumerator()
                     While indexedECUEnumerator.MoveNext()
                         Dim data As DictionaryEntry = CType(indexedECUEnumerator.Current, DictionaryEntry)
@@ -294,14 +294,14 @@ Public Class Network
                 messageHandled = lECU.AddCanMsg(lMsg)
                 addressToECUPartnerTable.Add(sourceAddress, lECU)
                 ' Address claims raise the update from the claim handler instead.
-                If ((pgn And 65535) <> &HEE00) Then 'ignore address claim during pre-arbitration as the ECU will be placed in the address table
+                If ((pgn And 65535) <> CANDef.ADDRESS_CLAIM_ID) Then 'ignore address claim during pre-arbitration as the ECU will be placed in the address table
 
                     RaiseEvent AddressTableUpdate()
                 End If
             End If
 
             'handle Address Claim here
-            If (pgn And 65535) = &HEE00 Then
+            If (pgn And 65535) = CANDef.ADDRESS_CLAIM_ID Then
                 AddrClaimHandler(lMsg, status)
             End If
             If messageHandled = True Then
@@ -347,7 +347,7 @@ Public Class Network
         Dim newECU As ECUPartner
 
         ua.m_dwID = 0
-        If CANDef.GetPGN(lMsg) = &HEE00 Then
+        If CANDef.GetPGN(lMsg) = CANDef.ADDRESS_CLAIM_ID Then
             name = 0
             sourceAddress = CANDef.GetSourceAddress(lMsg)
             ' The NAME is assembled least significant byte first. A shorter DLC leaves the high

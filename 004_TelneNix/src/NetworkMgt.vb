@@ -315,7 +315,7 @@ Public Module NetworkMgt
                 ' it is 254, the J1939 null address, because a node with no claimed address may
                 ' still send these two. Every other PGN is refused while this node's address is
                 ' 254.
-                Case 59904, 60928 'Request or address claimed so source address is null and we ignore what's preloaded in Msg
+                Case CANDef.PGN_REQUEST_ID, CANDef.ADDRESS_CLAIM_ID 'Request or address claimed so source address is null and we ignore what's preloaded in Msg
                     CANDef.SetSourceAddress(lMsg, myAddress)
                 Case Else
                     If myAddress <> 254 Then

@@ -49,13 +49,13 @@ Public Class PGNRequests
     ''' </summary>
     Sub PGNReqMsgHandler(ByVal lMsg As LongCANMsg, Optional ByRef status As MessageStatus = Nothing)
 
-        If (GetPGN(lMsg) = &HEA00) Then 'Request PGN
+        If (GetPGN(lMsg) = PGN_REQUEST_ID) Then 'Request PGN
             ' GetRequestedPGN reads data bytes 0 to 2, so shorter requests are skipped here.
             If lMsg.m_bDLC > 2 Then 'Must have at least 3 bytes of data
                 'Have to find out if the requested PGN from the message...
                 Dim rqPGN As Integer
                 rqPGN = GetRequestedPGN(lMsg)
-                If (rqPGN = &HEE00) Then 'Address claim
+                If (rqPGN = ADDRESS_CLAIM_ID) Then 'Address claim
                     ' Every partner in the network's address table is flagged before our own claim
                     ' goes out.
                     Dim tblEnumerator As IDictionaryEnumerator = Me.Parent.Parent.MyAddressToECUPartnerTable.GetEnumerator()

@@ -195,7 +195,7 @@ Public Class TransportProtocol
     <CLSCompliant(False)>
     Function TPMsgHandler(ByRef lMsg As LongCANMsg) As LongCANMsg
         Dim tmpMsg As LongCanMsg = Nothing
-        If GetPGN(lMsg) = &HEC00 Then
+        If GetPGN(lMsg) = TP_CM Then
             Dim tpPGN As Integer = (CInt(lMsg.m_bData(5)) Or CInt(lMsg.m_bData(6)) << 8 Or CInt(lMsg.m_bData(7)) << 16)
             Dim totalMessageSize As Integer
 
@@ -232,7 +232,7 @@ Public Class TransportProtocol
                     If lMsg.m_bData(0) = CommandByteEnum.RTS And GetDestAddress(lMsg) = Parent.MyAddress Then
                         Dim tmpMsg2 As New LongCanMsgLib.LongCANMsg(8)
                         SetMsgPriority(tmpMsg2, PRIORITY_DEF.PRIORITY_6)
-                        SetPGN(tmpMsg2, &HEC00)
+                        SetPGN(tmpMsg2, TP_CM)
                         SetDestAddress(tmpMsg2, GetSourceAddress(lMsg))
                         tmpMsg2.m_bDLC = 8
                         tmpMsg2.m_bData(0) = CommandByteEnum.ABORT
@@ -271,7 +271,7 @@ Public Class TransportProtocol
                     If lMsg.m_bData(0) = CommandByteEnum.RTS And GetDestAddress(lMsg) = Parent.MyAddress Then
                         Dim tmpMsg2 As New LongCanMsgLib.LongCANMsg(8)
                         SetMsgPriority(tmpMsg2, PRIORITY_DEF.PRIORITY_6)
-                        SetPGN(tmpMsg2, &HEC00)
+                        SetPGN(tmpMsg2, TP_CM)
                         SetDestAddress(tmpMsg2, GetSourceAddress(lMsg))
                         tmpMsg2.m_bDLC = 8
                         tmpMsg2.m_bData(0) = CommandByteEnum.CTS
@@ -317,7 +317,7 @@ Public Class TransportProtocol
                 End If
             End If
 
-        ElseIf GetPGN(lMsg) = &HEB00 Then
+        ElseIf GetPGN(lMsg) = TP_DT Then
             Dim key As String = Hex(GetDestAddress(lMsg)).PadLeft(2, "0"c) & "." & Hex(GetSourceAddress(lMsg)).PadLeft(2, "0"c)
             If tpHash.ContainsKey(key) Then
                 Dim tmpTP As tpMsg = CType(tpHash(key), tpMsg)
@@ -360,7 +360,7 @@ Public Class TransportProtocol
                             Dim cmMsg As LongCanMsg
                             cmMsg = New LongCanMsgLib.LongCANMsg(8)
                             SetMsgPriority(cmMsg, PRIORITY_DEF.PRIORITY_6)
-                            SetPGN(cmMsg, &HEC00)
+                            SetPGN(cmMsg, TP_CM)
                             SetDestAddress(cmMsg, GetSourceAddress(lMsg))
                             cmMsg.m_bDLC = 8
                             cmMsg.m_bData(0) = CommandByteEnum.EOM_ACK
@@ -563,7 +563,7 @@ Public Class TransportProtocol
     Private Sub SendTPAbortUnexpectedSequence(ByVal pgn As Integer, ByVal sa As Byte, ByVal da As Byte)
         Dim tmpMsg As New LongCanMsgLib.LongCANMsg(8)
         SetMsgPriority(tmpMsg, PRIORITY_DEF.PRIORITY_6)
-        SetPGN(tmpMsg, &HEC00)
+        SetPGN(tmpMsg, TP_CM)
         SetDestAddress(tmpMsg, da)
         SetSourceAddress(tmpMsg, sa)
         tmpMsg.m_bDLC = 8
@@ -582,7 +582,7 @@ Public Class TransportProtocol
     Private Sub SendTPAbortTimeout(ByVal pgn As Integer, ByVal sa As Byte, ByVal da As Byte)
         Dim tmpMsg As New LongCanMsgLib.LongCANMsg(8)
         SetMsgPriority(tmpMsg, PRIORITY_DEF.PRIORITY_6)
-        SetPGN(tmpMsg, &HEC00)
+        SetPGN(tmpMsg, TP_CM)
         SetDestAddress(tmpMsg, da)
         SetSourceAddress(tmpMsg, sa)
         tmpMsg.m_bDLC = 8
