@@ -539,7 +539,7 @@ Public Module CANDef
                         ' With manufacturer code 151 and a product family in the entry, the
                         ' product family must also be equal. A mismatch moves on to the next entry
                         ' instead of ending the search.
-                        If (Network.jGetManfCode(lECU.name) = 151 And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
+                        If (Network.jGetManfCode(lECU.name) = Network.RAVEN_MC And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
                             If Network.jGetProdFam(lECU.name) = ecuEntry.productFamily Then
                                 eHandle = ecuEntry.ecuHandle
                                 Exit For
@@ -565,7 +565,7 @@ Public Module CANDef
                     ' Same NAME rule as above, and the entry's network must also equal the
                     ' parent's handle.
                     If (ecuEntry.nameMask <> 0) And (lECU.name And ecuEntry.nameMask) = ecuEntry.name And lECU.Parent.MyHandle = ecuEntry.networkHandle Then 'Reversed sequence of bivwise AND
-                        If (Network.jGetManfCode(lECU.name) = 151 And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
+                        If (Network.jGetManfCode(lECU.name) = Network.RAVEN_MC And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
                             If Network.jGetProdFam(lECU.name) = ecuEntry.productFamily Then
                                 eHandle = ecuEntry.ecuHandle
                                 Exit For
@@ -607,7 +607,7 @@ Public Module CANDef
             Else
                 For Each ecuEntry In ecuDefDatabase
                     If ecuEntry.nameMask <> 0 And (lECU.name And ecuEntry.nameMask) = ecuEntry.name Then 'Reversed sequence of bivwise AND
-                        If (Network.jGetManfCode(lECU.name) = 151 And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
+                        If (Network.jGetManfCode(lECU.name) = Network.RAVEN_MC And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
                             If Network.jGetProdFam(lECU.name) = ecuEntry.productFamily Then
                                 description = ecuEntry.description
                                 Exit For
@@ -631,7 +631,7 @@ Public Module CANDef
             Else
                 For Each ecuEntry In ecuDefDatabase
                     If ecuEntry.nameMask <> 0 And (lECU.name And ecuEntry.nameMask) = ecuEntry.name And lECU.Parent.MyHandle = ecuEntry.networkHandle Then 'Reversed sequence of bivwise AND
-                        If (Network.jGetManfCode(lECU.name) = 151 And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
+                        If (Network.jGetManfCode(lECU.name) = Network.RAVEN_MC And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
                             If Network.jGetProdFam(lECU.name) = ecuEntry.productFamily Then
                                 description = ecuEntry.description
                                 Exit For

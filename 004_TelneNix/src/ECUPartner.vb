@@ -816,7 +816,7 @@ Public Class ECUPartner
         ' Parsed only for manufacturer code &H97. The text runs from "APP" to the next '*',
         ' and the version is its third ','-field. For example, "APP,X,1.2*" gives "1.2".
         ' Without a '*' after it, Nothing is returned.
-        If Network.jGetManfCode(name) = &H97 Then
+        If Network.jGetManfCode(name) = Network.RAVEN_MC Then
             'Manufacturer code
             'try to find version from software ID
             If (MySoftwareID <> vbNullString) Then
@@ -847,7 +847,7 @@ Public Class ECUPartner
         Dim vrsnStr As String = Nothing
 
         ' Same layout as the application version, keyed on "BLD".
-        If Network.jGetManfCode(name) = &H97 Then
+        If Network.jGetManfCode(name) = Network.RAVEN_MC Then
             'Manufacturer code
             'try to find version from software ID
             If (MySoftwareID <> vbNullString) Then

@@ -56,7 +56,7 @@ Public Class ECUSim
         myName = name
         ' 254 is the placeholder until a claim runs. GetAvailableSourceAddress also returns 254
         ' when it finds no address.
-        myAddress = 254
+        myAddress = Network.InvalidAddress
         myPreferredAddress = prefAddr
         myAddressArbLow = addrArbLow
         myAddressArbHi = addrArbHi
@@ -241,7 +241,7 @@ Public Class ECUSim
         ' Go to the preferred address if it is not taken
         Dim availAddr As Byte
         Dim i As Byte
-        availAddr = 254
+        availAddr = Network.InvalidAddress
         If forceAddressStealing = False Then
             If myParentNet.addressToECUPartnerTable.ContainsKey(myAddress) = False Then
                 availAddr = myAddress

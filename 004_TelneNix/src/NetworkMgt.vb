@@ -318,7 +318,7 @@ Public Module NetworkMgt
                 Case CANDef.PGN_REQUEST_ID, CANDef.ADDRESS_CLAIM_ID 'Request or address claimed so source address is null and we ignore what's preloaded in Msg
                     CANDef.SetSourceAddress(lMsg, myAddress)
                 Case Else
-                    If myAddress <> 254 Then
+                    If myAddress <> Network.InvalidAddress Then
                         CANDef.SetSourceAddress(lMsg, myAddress)
                     Else
                         If Not IsNothing(status) Then status.errorState = MessageStatus.ERROR_STATE_ENUM.MY_ADDRESS_INVALID
