@@ -90,9 +90,9 @@ Public Class HexFileInfoClass
     Public Sub Reset()
         ' ReDim bounds are inclusive, so this makes 301 rows (index 0 to 300) of two columns
         ' each.
-        ReDim FlashData.regions(300, 1)
+        ReDim FlashData.regions(MAX_NUM_FLASH_REGIONS, 1)
         ' This bound must match the ReDim above; a larger one throws IndexOutOfRangeException.
-        For i As Integer = 0 To 300
+        For i As Integer = 0 To MAX_NUM_FLASH_REGIONS
             FlashData.regions(i, 0) = 0
             FlashData.regions(i, 1) = 0
         Next

@@ -98,7 +98,7 @@ Public Class MemAccess
         Public stateTimeStampMs As Integer
         Public lastPointer As Integer
         Public prevWriteInfo As MAWriteStruct
-        Public txBuffer(223 * 8 + 1) As Byte
+        Public txBuffer(TP_MAX_DATA_SIZE + 1) As Byte
         Public tx As Boolean
         Public ID As Integer
         Public timeoutMs As Integer
