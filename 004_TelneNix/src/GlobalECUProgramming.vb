@@ -4,8 +4,7 @@ Imports System.Threading
 Public Class GlobalECUProgramming
     ''' <summary>
     ''' These are bit positions in the 16-bit field mask sent after the NAME, marking which NAME
-    ''' fields were filled from config data. ARB_CAP_MASK and FUNC_CODE_MASK are also used as plain
-    ''' numbers elsewhere.
+    ''' fields were filled from config data.
     ''' </summary>
     Const SERIAL_NR_MASK = 1 << 0
     Const MANF_CODE_MASK = 1 << 1
@@ -362,10 +361,9 @@ Public Class GlobalECUProgramming
                     ' alone would be typed Byte and could overflow.
                     Dim sum As Integer = CInt(lMsg.m_bData(1)) + lMsg.m_bData(2) + lMsg.m_bData(3) + lMsg.m_bData(4)
                     lMsg.m_bData(5) = sum And &HFF
-                    ' Bytes 5 and 6 add up to 0 modulo 256, because ARB_CAP_MASK is 256. With the
-                    ' four 1 bytes, sum is 4, byte 5 is 4 and byte 6 is 252. Changing ARB_CAP_MASK
-                    ' changes this check value.
-                    lMsg.m_bData(6) = (ARB_CAP_MASK - sum) And &HFF
+                    ' Bytes 5 and 6 add up to 0 modulo 256. With the four 1 bytes, sum is 4, byte 5
+                    ' is 4 and byte 6 is 252.
+                    lMsg.m_bData(6) = (256 - sum) And &HFF
                     lMsg.m_bData(7) = &HA5
                     lMsg.m_bDLC = 8
                     ' On a transmit failure the loop ends in START_BL, and the final summary
@@ -445,9 +443,7 @@ Public Class GlobalECUProgramming
                         lMsg.m_bData(3) = 0
                         lMsg.m_bData(4) = CByte(programData.ProgrammingData(i).address And &HFFUL)
                         lMsg.m_bData(5) = CByte(programData.ProgrammingData(i).address >> 8 And &HFFUL)
-                        ' The shift amount is FUNC_CODE_MASK, which is 16, so byte 6 holds address
-                        ' bits 16-23. Changing that constant changes this layout too.
-                        lMsg.m_bData(6) = CByte(programData.ProgrammingData(i).address >> FUNC_CODE_MASK And &HFFUL)
+                        lMsg.m_bData(6) = CByte(programData.ProgrammingData(i).address >> 16 And &HFFUL)
                         lMsg.m_bData(7) = CByte(programData.ProgrammingData(i).address >> 24 And &HFFUL)
                         J1939LoadHexFileThreadStop = Not NetworkMgt.TxMsgHandler(lMsg, Nothing, Parent, Nothing)
                         ' Leaving here keeps updateState at WRITING_DATA, so the final Select Case
@@ -515,8 +511,7 @@ Public Class GlobalECUProgramming
                     lMsg.m_bData(0) = GLOBAL_PROG_MULT_BYTE_ENUM.PROG_CHECKSUM
                     lMsg.m_bData(1) = CByte(programData.dataChecksum And &HFF)
                     lMsg.m_bData(2) = CByte(programData.dataChecksum >> 8 And &HFF)
-                    ' As with the segment address, FUNC_CODE_MASK is used as the 16-bit shift.
-                    lMsg.m_bData(3) = CByte(programData.dataChecksum >> FUNC_CODE_MASK And &HFF)
+                    lMsg.m_bData(3) = CByte(programData.dataChecksum >> 16 And &HFF)
                     lMsg.m_bData(4) = CByte(programData.dataChecksum >> 24 And &HFF)
                     J1939LoadHexFileThreadStop = Not NetworkMgt.TxMsgHandler(lMsg, Nothing, Parent, Nothing)
 
