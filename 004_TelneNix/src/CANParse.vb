@@ -138,10 +138,10 @@ Public Class CANParse
         Dim commandByteArray(4) As Integer
         Dim cmdNum As UInt32 = 0
         Dim numberOfCommandBytes As Integer
-        Dim signalName As String = ""
+        Dim msgName As String = ""
         Dim hashKey As String
-        Dim pgn As String
-        Dim cmdByteNum As String
+        Dim destECUHandle As String
+        Dim sourceECUHandle As String
         Dim newData(8) As Byte
 
         ' Field layout: field 0 is not read; 1 is the hex PGN; 2 and 3 are key parts; 4 is the
@@ -158,23 +158,23 @@ Public Class CANParse
 
         index += 1
         If (Not (msgParameters(index) Is Nothing)) Then
-            cmdByteNum = msgParameters(index)
+            sourceECUHandle = msgParameters(index)
         Else
-            cmdByteNum = "_XXX"
+            sourceECUHandle = "_XXX"
         End If
 
         index += 1
         If (Not (msgParameters(index) Is Nothing)) Then
-            pgn = msgParameters(index)
+            destECUHandle = msgParameters(index)
         Else
-            pgn = "_XXX"
+            destECUHandle = "_XXX"
         End If
 
         index += 1
         If (Not (msgParameters(index) Is Nothing)) Then
-            signalName = msgParameters(index)
+            msgName = msgParameters(index)
         Else
-            signalName = ""
+            msgName = ""
         End If
 
         index += 1
@@ -430,9 +430,9 @@ Public Class CANParse
         ' up leave out field 3, for example "FEF1.B".
         hashKey = Hex(pgnNum)
         If (pgnNum < &HF000) Then
-            hashKey = hashKey & "." & pgn & "." & cmdByteNum
+            hashKey = hashKey & "." & destECUHandle & "." & sourceECUHandle
         Else
-            hashKey = hashKey & "." & cmdByteNum
+            hashKey = hashKey & "." & sourceECUHandle
         End If
 
         If (pgnHashTable.ContainsKey(hashKey)) Then
@@ -466,7 +466,7 @@ Public Class CANParse
                 End If
 
                 newCommandTable.signalTable.Add(newCANSignal.signalName, newCANSignal)
-                newCommandTable.msgName = signalName
+                newCommandTable.msgName = msgName
                 newPgnStruct.commandByteTable.Add(cmdNum, newCommandTable)
                 ' Writing the copy back is what keeps a newly added command byte length. Without
                 ' it, lookups would never try that length.
@@ -479,8 +479,8 @@ Public Class CANParse
 
             ' The first line seen for a key names both the PGN and its command table. Later lines
             ' for new commands name only their own command table.
-            newPgnStruct.name = signalName
-            newCommandTable.msgName = signalName
+            newPgnStruct.name = msgName
+            newCommandTable.msgName = msgName
             newCommandTable.signalTable.Add(newCANSignal.signalName, newCANSignal)
             newPgnStruct.commandByteTable.Add(cmdNum, newCommandTable)
             pgnHashTable.Add(hashKey, newPgnStruct)
@@ -502,7 +502,7 @@ Public Class CANParse
         Dim commandByteArray(4) As Integer
         Dim cmdNum As UInt32 = 0
         Dim numberOfCommandBytes As Integer
-        Dim signalName As String = ""
+        Dim msgName As String = ""
         Dim pgn As UInt32
         Dim newData(8) As Byte
 
@@ -519,9 +519,9 @@ Public Class CANParse
 
         index += 1
         If (Not (msgParameters(index) Is Nothing)) Then
-            signalName = msgParameters(index)
+            msgName = msgParameters(index)
         Else
-            signalName = ""
+            msgName = ""
         End If
 
 
@@ -745,8 +745,8 @@ Public Class CANParse
             ReDim newPgnStruct.numOfCmdBytes(0)
             newPgnStruct.numOfCmdBytes(0) = numberOfCommandBytes
 
-            newPgnStruct.name = signalName
-            newCommandTable.msgName = signalName
+            newPgnStruct.name = msgName
+            newCommandTable.msgName = msgName
             newCommandTable.signalTable.Add(newCANSignal.signalName, newCANSignal)
             newPgnStruct.commandByteTable.Add(cmdNum, newCommandTable)
             pgnHashTable.Add(pgn, newPgnStruct)
@@ -776,7 +776,7 @@ Public Class CANParse
                 End If
 
                 newCommandTable.signalTable.Add(newCANSignal.signalName, newCANSignal)
-                newCommandTable.msgName = signalName
+                newCommandTable.msgName = msgName
                 pgnHashTable(pgn).commandByteTable.Add(cmdNum, newCommandTable)
                 ' The command table was already added through the shared Hashtable on the line
                 ' above. This write-back stores the resized numOfCmdBytes array.
@@ -872,7 +872,7 @@ Public Class CANParse
         Dim pgn As UInt32
         Dim ecuAdd, ecuSA As Integer
         Dim ecuStat As ECUPartner.ECUStatus
-        Dim ecuName, PGNName As String
+        Dim ecuName, sourceECUHandle As String
 
         Try
 
@@ -895,7 +895,7 @@ Public Class CANParse
 
                 pgn = ((msg.m_dwID >> 8) And &H3FFFF)
                 ecuName = Nothing
-                PGNName = Nothing
+                sourceECUHandle = Nothing
                 ecuSA = ((msg.m_dwID >> 0) And &HFF) 'Last byte is the SA. The lower 16 bits are the message ID, of which the first 8 of the last 16 bits is our SA
                 ecuAdd = ((msg.m_dwID >> 8) And &HFF) 'Last byte is the SA. The lower 16 bits are the message ID, of which the first 8 of the last 16 bits is our SA
 
@@ -912,7 +912,7 @@ Public Class CANParse
                     If (Information.IsNothing(msg.Parent)) Then
                         Return ""
                     End If
-                    PGNName = msg.Parent.MyHandle
+                    sourceECUHandle = msg.Parent.MyHandle
 
                     ecuStat = Nothing
                     ecuName = msg.Parent.Parent.GetECUHandleFromAddress(ecuAdd, ecuStat)
@@ -920,15 +920,15 @@ Public Class CANParse
                         ecuName = CANDef.GetECUHandleFromDatabase(ecuAdd, msg.Parent.Parent)
                     End If
 
-                    If (Not (Information.IsNothing(PGNName)) And (Not (Information.IsNothing(ecuName)))) Then
-                        hashKey = Hex(pgn) & "." & ecuName & "." & PGNName
+                    If (Not (Information.IsNothing(sourceECUHandle)) And (Not (Information.IsNothing(ecuName)))) Then
+                        hashKey = Hex(pgn) & "." & ecuName & "." & sourceECUHandle
                         If (pgnHashTable.ContainsKey(hashKey)) Then
                             GoTo startLookHere
                         End If
                     End If
 
-                    If (Not (Information.IsNothing(PGNName))) Then
-                        hashKey = Hex(pgn) & "." & "_XXX" & "." & PGNName
+                    If (Not (Information.IsNothing(sourceECUHandle))) Then
+                        hashKey = Hex(pgn) & "." & "_XXX" & "." & sourceECUHandle
                         If (pgnHashTable.ContainsKey(hashKey)) Then
                             GoTo startLookHere
                         End If
@@ -944,9 +944,9 @@ Public Class CANParse
                     If (Information.IsNothing(msg.Parent)) Then
                         Return ""
                     End If
-                    PGNName = msg.Parent.MyHandle
-                    If (Not (Information.IsNothing(PGNName))) Then
-                        hashKey = Hex(pgn) & "." & PGNName
+                    sourceECUHandle = msg.Parent.MyHandle
+                    If (Not (Information.IsNothing(sourceECUHandle))) Then
+                        hashKey = Hex(pgn) & "." & sourceECUHandle
                         If (pgnHashTable.ContainsKey(hashKey)) Then
                             GoTo startLookHere
                         End If
@@ -1002,7 +1002,7 @@ startLookHere:
         Dim pgnNum As UInt32
         Dim ecuAdd, ecuSA As Integer
         Dim ecuStat As ECUPartner.ECUStatus
-        Dim ecuName, PGNName As String
+        Dim ecuName, sourceECUHandle As String
 
         Dim parsedSigStruct As New ParsedSignalStruct
 
@@ -1034,7 +1034,7 @@ startLookHere:
             Else 'now check for other variations based on the DBC file
                 pgnNum = (CUInt(CANDef.GetPGN(canMsgStruct_p)))
                 ecuName = Nothing
-                PGNName = Nothing
+                sourceECUHandle = Nothing
 
                 If (pgnNum = 129029) And (canMsgStruct_p.m_bDLC = 47) Then
                     pgnNum = 129029
@@ -1055,7 +1055,7 @@ startLookHere:
                     ' is tried.
                     If (Not (Information.IsNothing(canMsgStruct_p.Parent))) Then
 
-                        PGNName = canMsgStruct_p.Parent.MyHandle
+                        sourceECUHandle = canMsgStruct_p.Parent.MyHandle
 
                         ecuStat = Nothing
                         ' When the address is not a present partner, the handle comes from the
@@ -1065,15 +1065,15 @@ startLookHere:
                             ecuName = CANDef.GetECUHandleFromDatabase(ecuAdd, canMsgStruct_p.Parent.Parent)
                         End If
 
-                        If (Not (Information.IsNothing(PGNName)) And (Not (Information.IsNothing(ecuName)))) Then
-                            hashKey = Hex(pgnNum) & "." & ecuName & "." & PGNName
+                        If (Not (Information.IsNothing(sourceECUHandle)) And (Not (Information.IsNothing(ecuName)))) Then
+                            hashKey = Hex(pgnNum) & "." & ecuName & "." & sourceECUHandle
                             If (pgnHashTable.ContainsKey(hashKey)) Then
                                 GoTo startLookHere
                             End If
                         End If
 
-                        If (Not (Information.IsNothing(PGNName))) Then
-                            hashKey = Hex(pgnNum) & "." & "_XXX" & "." & PGNName
+                        If (Not (Information.IsNothing(sourceECUHandle))) Then
+                            hashKey = Hex(pgnNum) & "." & "_XXX" & "." & sourceECUHandle
                             If (pgnHashTable.ContainsKey(hashKey)) Then
                                 GoTo startLookHere
                             End If
@@ -1094,9 +1094,9 @@ startLookHere:
 
                     ' PDU2 PGNs try PGN.NAME, then PGN._XXX.
                     If (Not (Information.IsNothing(canMsgStruct_p.Parent))) Then
-                        PGNName = canMsgStruct_p.Parent.MyHandle
-                        If (Not (Information.IsNothing(PGNName))) Then
-                            hashKey = Hex(pgnNum) & "." & PGNName
+                        sourceECUHandle = canMsgStruct_p.Parent.MyHandle
+                        If (Not (Information.IsNothing(sourceECUHandle))) Then
+                            hashKey = Hex(pgnNum) & "." & sourceECUHandle
                             If (pgnHashTable.ContainsKey(hashKey)) Then
                                 GoTo startLookHere
                             End If
