@@ -1060,38 +1060,38 @@ Public Class Network
             searchCount = 0
             While (Not l_StopACThread And NetworkMgt.SendECUInfoRequests)
                 Dim sentAReq As Boolean
-                Dim jkntr As Byte
+                Dim scanAddress As Byte
                 ' Each pass sends requests to at most one ECU and then waits 100 ms. This loop is
                 ' the only place l_StopACThread is read.
-                For jkntr = CByte(searchCount) To &HFD
+                For scanAddress = CByte(searchCount) To &HFD
                     sentAReq = False
-                    If (addressToECUPartnerTable.ContainsKey(jkntr)) Then
-                        Dim hECU As ECUPartner = addressToECUPartnerTable.Item(jkntr)
+                    If (addressToECUPartnerTable.ContainsKey(scanAddress)) Then
+                        Dim hECU As ECUPartner = addressToECUPartnerTable.Item(scanAddress)
                         If (hECU.IsECUReadyForIDRequests = True) Then
                             'send out ECU ID and software ID requests. Request only one item at a time as were address requesting ECU's on the bus
                             If (hECU.ecuIDRequested = False) Then
                                 hECU.SendECUIDRequest()
-                                searchCount = jkntr
+                                searchCount = scanAddress
                                 sentAReq = True
                             End If
                             If hECU.softwareIDRequested = False Then
                                 hECU.SendSoftwareIDRequest()
-                                searchCount = jkntr
+                                searchCount = scanAddress
                                 sentAReq = True
                             End If
                         End If
 
                     Else
-                        searchCount = jkntr
+                        searchCount = scanAddress
                     End If
                     If sentAReq = True Then
                         Exit For
                     End If
                 Next
-                ' After a full pass, jkntr ends at 254, one past the limit of 253, so the scan
-                ' wraps to 0. An Exit For leaves jkntr at the address just served, so the next
+                ' After a full pass, scanAddress ends at 254, one past the limit of 253, so the scan
+                ' wraps to 0. An Exit For leaves scanAddress at the address just served, so the next
                 ' pass starts there again.
-                If (jkntr = &HFE) Then
+                If (scanAddress = &HFE) Then
                     searchCount = 0
                 End If
                 Thread.Sleep(100) 'release control and let other threads use the CPU
