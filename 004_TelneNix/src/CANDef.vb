@@ -39,7 +39,7 @@ Public Module CANDef
         Dim networkHandle As String           '1
         Dim networkDescription As String        '2
     End Structure
-    Private jalleVio As New ElriLorDef      'Proprietary Address Table
+    Private proprietaryAddressTable As New ElriLorDef      'Proprietary Address Table
 
     ''' <summary>
     ''' PF 0xFE and 0xFD are 240 or more, so these are PDU2 PGNs and SetDestAddress leaves their low
@@ -378,12 +378,12 @@ Public Module CANDef
             ' Each present NAME field goes into name, and the same setter is given an all-ones
             ' value for nameMask, so nameMask marks which fields the file supplied.
             Network.jSetManfCode(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetManfCode(CurrentECUInfo.nameMask, CInt(&H7FFFFFFF))
+            Network.jSetManfCode(CurrentECUInfo.nameMask, &H7FFFFFFF)
         End If
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetFuncCode(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetFuncCode(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetFuncCode(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         ' The product family is kept as text, outside name, and compared separately during lookup.
@@ -391,27 +391,27 @@ Public Module CANDef
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetIndGroup(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetIndGroup(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetIndGroup(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetFuncInst(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetFuncInst(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetFuncInst(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetVehSys(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetVehSys(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetVehSys(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetVehSysInst(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetVehSysInst(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetVehSysInst(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         If ECUDef(arrayEntry) <> Nothing Then
             Network.jSetECUInst(CurrentECUInfo.name, CInt(ECUDef(arrayEntry)))
-            Network.jSetECUInst(CurrentECUInfo.nameMask, CInt(&HFF))
+            Network.jSetECUInst(CurrentECUInfo.nameMask, &HFF)
         End If
         arrayEntry += 1
         'Database version 4 enables the use of the arbitrary address.
@@ -539,7 +539,7 @@ Public Module CANDef
                         ' With manufacturer code 151 and a product family in the entry, the
                         ' product family must also be equal. A mismatch moves on to the next entry
                         ' instead of ending the search.
-                        If (Network.jGetManfCode(lECU.name) = 151 And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
+                        If (Network.jGetManfCode(lECU.name) = Network.RAVEN_MC And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
                             If Network.jGetProdFam(lECU.name) = ecuEntry.productFamily Then
                                 eHandle = ecuEntry.ecuHandle
                                 Exit For
@@ -565,7 +565,7 @@ Public Module CANDef
                     ' Same NAME rule as above, and the entry's network must also equal the
                     ' parent's handle.
                     If (ecuEntry.nameMask <> 0) And (lECU.name And ecuEntry.nameMask) = ecuEntry.name And lECU.Parent.MyHandle = ecuEntry.networkHandle Then 'Reversed sequence of bivwise AND
-                        If (Network.jGetManfCode(lECU.name) = 151 And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
+                        If (Network.jGetManfCode(lECU.name) = Network.RAVEN_MC And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
                             If Network.jGetProdFam(lECU.name) = ecuEntry.productFamily Then
                                 eHandle = ecuEntry.ecuHandle
                                 Exit For
@@ -607,7 +607,7 @@ Public Module CANDef
             Else
                 For Each ecuEntry In ecuDefDatabase
                     If ecuEntry.nameMask <> 0 And (lECU.name And ecuEntry.nameMask) = ecuEntry.name Then 'Reversed sequence of bivwise AND
-                        If (Network.jGetManfCode(lECU.name) = 151 And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
+                        If (Network.jGetManfCode(lECU.name) = Network.RAVEN_MC And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
                             If Network.jGetProdFam(lECU.name) = ecuEntry.productFamily Then
                                 description = ecuEntry.description
                                 Exit For
@@ -631,7 +631,7 @@ Public Module CANDef
             Else
                 For Each ecuEntry In ecuDefDatabase
                     If ecuEntry.nameMask <> 0 And (lECU.name And ecuEntry.nameMask) = ecuEntry.name And lECU.Parent.MyHandle = ecuEntry.networkHandle Then 'Reversed sequence of bivwise AND
-                        If (Network.jGetManfCode(lECU.name) = 151 And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
+                        If (Network.jGetManfCode(lECU.name) = Network.RAVEN_MC And ecuEntry.productFamily <> Nothing) And ecuEntry.productFamily <> Nothing Then
                             If Network.jGetProdFam(lECU.name) = ecuEntry.productFamily Then
                                 description = ecuEntry.description
                                 Exit For
@@ -649,9 +649,9 @@ Public Module CANDef
         'OEM proprietary addresses are only defined for 0-59 and 240-255
         If (description = Nothing) And (lECU.addressClaimed = False) Then
             ' An empty description also equals Nothing here, so an entry with an empty description
-            ' falls back to jalleVio as well. The fallback is used only while lECU.addressClaimed
+            ' falls back to proprietaryAddressTable as well. The fallback is used only while lECU.addressClaimed
             ' is False.
-            description = jalleVio.GetDescriptionFromElriLor(lECU.address)
+            description = proprietaryAddressTable.GetDescriptionFromElriLor(lECU.address)
         End If
         Return description
     End Function

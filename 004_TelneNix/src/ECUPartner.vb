@@ -356,7 +356,7 @@ Public Class ECUPartner
     ''' Only acts while the status is still PROGRAMMING. The hex address is appended, e.g.
     ''' address &amp;H25 gives "... (25)".
     ''' </summary>
-    Public Sub ECUProgammingComplete()
+    Public Sub ECUProgrammingComplete()
         Programming = False
 
         If MyStatus = ECUStatus.PROGRAMMING Then
@@ -518,7 +518,7 @@ Public Class ECUPartner
         Select Case msg.GetPGN
             ' Address claim. Getting one proves the controller is alive, and an address
             ' different from the last one opens the claim window.
-            Case &HEE00
+            Case CANDef.ADDRESS_CLAIM_ID
                 If (addressClaimReset) Then
                     ' receiving address claimed messages but we previously reset - ECU works again - reset flag
                     addressClaimReset = False
@@ -535,12 +535,12 @@ Public Class ECUPartner
             Case &HE800
 
                 Dim reqPGN As Integer = PGNRequests.GetRequestedPGN(msg)
-                If (reqPGN = &HFEDA) Then
+                If (reqPGN = CANDef.SFT_PGN_ID) Then
                     softwareReqIDTmr.Enabled = False
-                ElseIf (reqPGN = &HFDC5) Then
+                ElseIf (reqPGN = CANDef.ECU_PGN_ID) Then
                     ecuReqIDTmr.Enabled = False
                 End If
-            Case &HFEDA
+            Case CANDef.SFT_PGN_ID
                 ' Software
                 softwareReqIDTmr.Enabled = False
 
@@ -555,7 +555,7 @@ Public Class ECUPartner
                     AddCanMsg = True
                 End If
 
-            Case &HFDC5
+            Case CANDef.ECU_PGN_ID
                 ' ECUID
                 ecuReqIDTmr.Enabled = False
 
@@ -816,7 +816,7 @@ Public Class ECUPartner
         ' Parsed only for manufacturer code &H97. The text runs from "APP" to the next '*',
         ' and the version is its third ','-field. For example, "APP,X,1.2*" gives "1.2".
         ' Without a '*' after it, Nothing is returned.
-        If Network.jGetManfCode(name) = &H97 Then
+        If Network.jGetManfCode(name) = Network.RAVEN_MC Then
             'Manufacturer code
             'try to find version from software ID
             If (MySoftwareID <> vbNullString) Then
@@ -847,7 +847,7 @@ Public Class ECUPartner
         Dim vrsnStr As String = Nothing
 
         ' Same layout as the application version, keyed on "BLD".
-        If Network.jGetManfCode(name) = &H97 Then
+        If Network.jGetManfCode(name) = Network.RAVEN_MC Then
             'Manufacturer code
             'try to find version from software ID
             If (MySoftwareID <> vbNullString) Then

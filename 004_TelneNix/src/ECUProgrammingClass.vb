@@ -288,7 +288,7 @@ Public Class ECUProgrammingClass
                                ' The wait of 11000 ms is longer than the 5000 ms session timeout,
                                ' so a session timeout is normally reported through the handler
                                ' first.
-                               If Not Me.loadHexFileWaitHandle.WaitOne(CInt(11000)) Then Me.J1939LoadHexFileThreadStop = True
+                               If Not Me.loadHexFileWaitHandle.WaitOne(11000) Then Me.J1939LoadHexFileThreadStop = True
                            End If
                            If Me.J1939LoadHexFileThreadStop Then Continue Do
 
@@ -360,7 +360,7 @@ Public Class ECUProgrammingClass
            Loop Until Me.J1939LoadHexFileThreadStop
            ' Called on every exit, whether it succeeds or fails, and before any message box is
            ' shown.
-           Me.Parent.ECUProgammingComplete()
+           Me.Parent.ECUProgrammingComplete()
 
            'Error Situations
            Dim errorHandleMsgBox As String
