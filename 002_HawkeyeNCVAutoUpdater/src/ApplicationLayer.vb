@@ -919,7 +919,7 @@ Public Class ApplicationLayer
     Private Sub StartCANLogging(ByVal logFile As String)
         Dim saveResult As Integer
         Dim today As DateTime = DateTime.Now
-        Dim Bvision As Boolean = False
+        Dim isAscFormat As Boolean = False
         Dim isOkayToLog As Boolean = False
 
         ' Log names carry the time to the second, so this prompt appears only for a repeat within
@@ -936,7 +936,7 @@ Public Class ApplicationLayer
         End If
 
         If isOkayToLog Then
-            If Bvision Then
+            If isAscFormat Then
                 f1Writer.WriteLine("date " & today.ToString("ddd MMM dd hh:mm:ss tt yyyy"))
                 f1Writer.WriteLine("base hex  timestamps absolue")
                 f1Writer.WriteLine("internal events logged")
@@ -971,12 +971,12 @@ Public Class ApplicationLayer
 
     Private Sub WriteErrorMsgToFile(ByRef statusInfo As CANInterfaceClass.StatusClass, ByVal probe As CANInterfaceClass.InterfaceInfoStruct)
         Dim writeToFileLine As String
-        Dim isVCast As Boolean = False
+        Dim isAscFormat As Boolean = False
 
         ' Waits at most 10 ms for the lock and drops the line if the lock is not free.
         If writeFileMutex.WaitOne(10) Then
             If loggingActive And Not IsNothing(f1Writer) And statusInfo.eMsg <> Nothing Then
-                If isVCast = True Then
+                If isAscFormat = True Then
                     writeToFileLine = "0.0"
 
                     If (IsNumeric(probe.appHandle)) Then
@@ -1022,13 +1022,13 @@ Public Class ApplicationLayer
     Private Sub WriteCANMsgToFile(lMsg As LongCANMsg)
         Dim writeToFileLine As String
         Dim signals As String
-        Dim isVCast As Boolean = False
+        Dim isAscFormat As Boolean = False
 
         If writeFileMutex.WaitOne(10) Then
             Try
                 ' Only frames of up to 8 data bytes are logged; longer messages are skipped.
                 If lMsg.m_bDLC <= 8 Then
-                    If loggingActive And Not IsNothing(f1Writer) And isVCast = True Then
+                    If loggingActive And Not IsNothing(f1Writer) And isAscFormat = True Then
                         writeToFileLine = CLng(lMsg.m_dblTime * 1000000).ToString.PadLeft(7, "0"c).PadLeft(10, " "c) 'formats time in micro sec.
                         writeToFileLine = writeToFileLine.Insert(writeToFileLine.Length - 6, ".")        'inserts the decimal into time
 
