@@ -1712,7 +1712,7 @@ Public Class STLINKCanProbeHWInterface
     End Sub
 
     ''' <summary>
-    ''' Polls the bridge continuously with no delay between rounds. Every USB command is taken under
+    ''' Polls the bridge with a 1 ms pause between rounds. Every USB command is taken under
     ''' sendMutex so that a TransmitMsg call cannot interleave with a count or read. The loop ends
     ''' only when the key leaves probeTable or msgRxCollection becomes Nothing.
     ''' </summary>
@@ -1830,6 +1830,9 @@ Public Class STLINKCanProbeHWInterface
                 ElseIf (calStatus <> Brg_StatusT.BRG_NO_ERR) Then
                     Console.WriteLine("STLINK CAN Get Message Count error: {0} (Number of Rx msg available: {1})", calStatus, msgNB)
                 End If
+                ' Mono does not hand a released mutex to a waiting thread, so this pause is what lets
+                ' a TransmitMsg or a disconnect waiting on sendMutex take it.
+                Thread.Sleep(1)
             Else
                 Console.WriteLine("STLINK Rx thread failed due to setup error, Rx thread shutdown")
                 Exit While
